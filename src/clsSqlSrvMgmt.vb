@@ -2,7 +2,7 @@ Imports System.Data.Common
 Imports System.IO
 Imports Microsoft.SqlServer.Management.Smo
 Imports Microsoft.SqlServer.Management.Common
-Imports WAEBaseLib
+Imports IXLAROBaseLib
 Imports System.Text
 Imports System.Data.SqlClient
 Imports System.Windows.Forms

@@ -1,5 +1,5 @@
 Imports System.Data.Common
-Imports WAEBaseLib
+Imports IXLAROBaseLib
 Imports Microsoft.SqlServer.Management.Common
 Imports System.Data.Common.DbConnection
 Imports System.Windows.Forms

@@ -72,11 +72,11 @@ Public Class frmLogin
 			Case ThreeStateReturnEnum.OK
 				StrErrMsg = "OK Login angelegt"
 
-			Case ThreeStateReturnEnum.OKCancelled
+			Case ThreeStateReturnEnum.Cancel
 				StrErrMsg = "Login ist bereits vorhanden" & vbNewLine _
 						  & txtSqlSrvLoginName.Text.Trim
 
-			Case ThreeStateReturnEnum.Cancelled
+			Case ThreeStateReturnEnum.Failed
 				StrErrMsg = "FEHLER" & vbNewLine _
 						  & "Login konnte NICHT angelegt werden" & vbNewLine _
 						  & txtSqlSrvLoginName.Text.Trim
@@ -234,11 +234,11 @@ Public Class frmLogin
 			Case ThreeStateReturnEnum.OK
 				StrErrMsg = "OK Login angelegt"
 
-			Case ThreeStateReturnEnum.OKCancelled
+			Case ThreeStateReturnEnum.Cancel
 				StrErrMsg = "Login ist bereits vorhanden" & vbNewLine _
 						  & StrWinAuthUser
 
-			Case ThreeStateReturnEnum.Cancelled
+			Case ThreeStateReturnEnum.Failed
 				StrErrMsg = "FEHLER" & vbNewLine _
 						  & "Login konnte NICHT angelegt werden" & vbNewLine _
 						  & StrWinAuthUser
