@@ -60,8 +60,8 @@ Partial Public Class clsSqlSrvMgmt
             End If
 
             ' The Server object is created without a connection; the login settings below must be
-            ' in place before Connect.
-            srv = New Microsoft.SqlServer.Management.Smo.Server(strServerAddress)
+            ' in place before Connect. Without an address the server entered in the dialog is used.
+            srv = New Microsoft.SqlServer.Management.Smo.Server(If(String.IsNullOrEmpty(strServerAddress), cLogIn.ServerAddress, strServerAddress))
             'Set Connection Properties according to cLogin
             If cLogIn.TrustedConnection Then
                 ' Windows authentication; Login and Password are left unset.
