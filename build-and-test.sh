@@ -3,7 +3,7 @@
 # starts the SQL Server stand-in (stubs/SqlServer/start) and runs the xunit tests under Mono and Xvfb.
 set -euo pipefail
 cd "$(dirname "$0")"
-pkgs="mono-runtime libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil xvfb xauth"
+pkgs="mono-runtime libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil mono-devel xvfb xauth"
 missing=""
 for p in $pkgs; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
