@@ -324,7 +324,7 @@ Partial Public Class clsSqlSrvMgmt
             clsErrHandler.DisplayError(ex, , , , , , )
             Return False
         Finally
-            If Not String.IsNullOrEmpty(strDftDB) Then cnn.ChangeDatabase(strDftDB)
+            If Not String.IsNullOrEmpty(strDftDB) AndAlso DatabaseExists(cnn, strDftDB) Then cnn.ChangeDatabase(strDftDB)
             clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
         End Try
 
@@ -791,7 +791,7 @@ Partial Public Class clsSqlSrvMgmt
             strSql = strSql & " OLD_PASSWORD=" & clsDataSQLTools.CreateSQLText(strOldPwd)
         End If
 
-        ' There is no Try here, so exceptions from the helper reach the caller.
+        ' There is no Try here; the helper displays an error and then returns 0, so the result is False.
         Dim intRetVal = clsDataSQLTools.ExecuteSqlText(cnn, strSql)
         Return intRetVal = -1
 

@@ -56,9 +56,15 @@ Public Class clsDataSQLTools
         End Try
     End Function
 
-    ''' <summary>ExecuteNonQuery of the SQL text; -1 for statements without row counts. Errors reach the caller.</summary>
+    ''' <summary>ExecuteNonQuery of the SQL text; -1 for statements without row counts. An error is displayed and gives 0,
+    ''' so callers that test for -1 report the failure.</summary>
     Public Shared Function ExecuteSqlText(cnn As DbConnection, strSql As String) As Integer
-        Return RunOpen(cnn, Function() NewCmd(cnn, strSql).ExecuteNonQuery())
+        Try
+            Return RunOpen(cnn, Function() NewCmd(cnn, strSql).ExecuteNonQuery())
+        Catch ex As Exception
+            clsErrHandler.DisplayError(ex, strSql)
+            Return 0
+        End Try
     End Function
 
     ''' <summary>The result of strSql, filled by a data adapter.</summary>
