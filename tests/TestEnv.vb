@@ -38,7 +38,7 @@ Public Module TestEnv
 
     ''' <summary>The folder that holds src/, tests/ and stubs/.</summary>
     Public Function RepoDir() As String
-        Dim dir As New IO.DirectoryInfo(IO.Path.GetDirectoryName(GetType(TestEnv).Assembly.Location))
+        Dim dir As New IO.DirectoryInfo(IO.Path.GetDirectoryName(New Uri(GetType(TestEnv).Assembly.CodeBase).LocalPath))
         While Not IO.Directory.Exists(IO.Path.Combine(dir.FullName, "stubs"))
             dir = dir.Parent
         End While

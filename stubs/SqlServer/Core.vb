@@ -1,0 +1,215 @@
+' Stand-in for SQL Server's basic statements (USE, EXEC), its built-in functions
+' (OBJECT_ID, SERVERPROPERTY, @@SERVERNAME, GETDATE, ...) and the core catalog views (sys.databases,
+' sys.server_principals, sys.sysprocesses, sys.objects, INFORMATION_SCHEMA.TABLES).
+Imports System.Globalization
+
+Public Module Core
+    ' SQL condition that hides the stand-in's own (__*) and SQLite's tables.
+    Public Function UserTable(col As String) As String
+        Return $"{col} NOT LIKE '\_\_%' ESCAPE '\' AND {col} NOT LIKE 'sqlite\_%' ESCAPE '\'"
+    End Function
+
+    ' ---- statements ----
+    <Statement("^USE\s+(?<db>.+)$")>
+    Sub Use(s As Session, m As Match)
+        s.UseDatabase(TSql.Unquote(m.Groups("db").Value))
+    End Sub
+
+    ' EXEC proc [@name =] value, ... -> the registered procedure.
+    <Statement("^EXEC(?:UTE)?\s+(?:@\w+\s*=\s*)?(?<proc>(?:\[[^\]]+\]|[\w#]+)(?:\s*\.\s*(?:\[[^\]]+\]|[\w#]*))*)(?<args>(?!\s*\().*)$", Order:=100)>
+    Sub Exec(s As Session, m As Match)
+        Dim p As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Dim args = m.Groups("args").Value.Trim()
+        If args <> "" Then
+            Dim toks = TSql.Lex(args), start = 0, d = 0, k = 1
+            For i = 0 To toks.Count
+                If i < toks.Count Then
+                    If toks(i).Text = "(" Then d += 1
+                    If toks(i).Text = ")" Then d -= 1
+                    If Not (toks(i).Text = "," AndAlso d = 0) Then Continue For
+                End If
+                Dim part = toks.GetRange(start, i - start)
+                Dim name = k.ToString()
+                If part.Count > 1 AndAlso part(0).Kind = "V"c AndAlso part(1).Text = "=" Then name = part(0).Text.Substring(1) : part = part.Skip(2).ToList()
+                If part.Count > 0 AndAlso part.Last().Is_("OUTPUT", "OUT") Then part.RemoveAt(part.Count - 1)
+                Dim expr = TSql.Join(part).Trim()
+                If expr <> "" Then p(name) = If(part.Count = 1 AndAlso part(0).Kind = "W"c AndAlso Not part(0).Is_("NULL"), part(0).Text,
+                                               s.Scalar("SELECT " & s.ToSqlite(expr), s.Params.Values.ToArray()))
+                start = i + 1 : k += 1
+            Next
+        End If
+        Engine.CallProcedure(s, TSql.SplitName(m.Groups("proc").Value).Last(), p)
+    End Sub
+
+    ' CREATE TABLE: drops what SQLite does not know (CLUSTERED, ON [PRIMARY], index options,
+    ' (max), a remaining IDENTITY(s,i)); runs after the areas' rewrites.
+    <Rewrite(Order:=100)>
+    Function CreateTableCleanup(s As Session, sql As String) As String
+        If Not Regex.IsMatch(sql, "^\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase) Then Return sql
+        sql = Regex.Replace(sql, "\b(NON)?CLUSTERED\b", "", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "\bWITH\s*\(\s*(PAD_INDEX|STATISTICS_NORECOMPUTE|IGNORE_DUP_KEY|ALLOW_ROW_LOCKS|ALLOW_PAGE_LOCKS|OPTIMIZE_FOR_SEQUENTIAL_KEY|FILLFACTOR|DATA_COMPRESSION)[^)]*\)", "", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "\b(TEXTIMAGE_)?ON\s+(\[PRIMARY\]|PRIMARY)", "", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "\(\s*max\s*\)", "(2147483647)", RegexOptions.IgnoreCase)
+        Return Regex.Replace(sql, "\bIDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)", "", RegexOptions.IgnoreCase)
+    End Function
+
+    ' ---- functions ----
+    <SqlFunction("GETDATE")>
+    Function GetDate(s As Session, a As Object()) As Object
+        Return Date.Now
+    End Function
+
+    ' CAST(x AS datetime/datetime2/date) and CONVERT(datetime, x, style).
+    <SqlFunction("DT")>
+    Function Dt(s As Session, a As Object()) As Object
+        If a(0) Is Nothing Then Return Nothing
+        Dim d = Server.TryDate(a(0))
+        If d Is Nothing Then Throw New SqlError(241, "Conversion failed when converting date and/or time from character string.")
+        Return d
+    End Function
+
+    <SqlFunction("BIT")>
+    Function Bit(s As Session, a As Object()) As Object
+        Dim v = a(0)
+        If v Is Nothing Then Return Nothing
+        If TypeOf v Is String Then
+            If String.Equals(CStr(v), "true", StringComparison.OrdinalIgnoreCase) Then Return 1L
+            If String.Equals(CStr(v), "false", StringComparison.OrdinalIgnoreCase) Then Return 0L
+        End If
+        Return If(Double.Parse(CStr(v), CultureInfo.InvariantCulture) <> 0, 1L, 0L)
+    End Function
+
+    <SqlFunction("DATEADD")>
+    Function DateAdd(s As Session, a As Object()) As Object
+        Dim d = Server.TryDate(a(2))
+        If d Is Nothing OrElse a(1) Is Nothing Then Return Nothing
+        Dim n = CDbl(a(1)), x = CDate(d)
+        Select Case CStr(a(0)).ToLowerInvariant()
+            Case "year", "yy", "yyyy" : Return x.AddYears(CInt(n))
+            Case "month", "mm", "m" : Return x.AddMonths(CInt(n))
+            Case "hour", "hh" : Return x.AddHours(n)
+            Case "minute", "mi", "n" : Return x.AddMinutes(n)
+            Case Else : Return x.AddDays(n)
+        End Select
+    End Function
+
+    <SqlFunction("OBJ_ID")>
+    Function ObjIdF(s As Session, a As Object()) As Object
+        If a.Length = 2 Then Return Server.ObjId(CStr(a(0)), CStr(a(1)))
+        Return Server.ObjId(ObjSchema(s, a), ObjName(s, a))
+    End Function
+
+    <SqlFunction("OBJ_SCHEMA")>
+    Function ObjSchema(s As Session, a As Object()) As Object
+        Dim n = CStr(a(0)), i = n.IndexOf("."c)
+        Return If(i > 0 AndAlso Not n.StartsWith("#"), n.Substring(0, i), "dbo")
+    End Function
+
+    <SqlFunction("OBJ_NAME")>
+    Function ObjName(s As Session, a As Object()) As Object
+        Dim n = CStr(a(0)), i = n.IndexOf("."c)
+        Return If(i > 0 AndAlso Not n.StartsWith("#"), n.Substring(i + 1), n)
+    End Function
+
+    <SqlFunction("SCHEMA_ID")>
+    Function SchemaId(s As Session, a As Object()) As Object
+        Dim n = If(CStr(a(0)), "dbo")
+        Dim i = Array.FindIndex({"dbo", "guest", "INFORMATION_SCHEMA", "sys"}, Function(x) x.Equals(n, StringComparison.OrdinalIgnoreCase))
+        Return If(i >= 0, i + 1, Server.ObjId("schema", n))
+    End Function
+
+    ' OBJECT_ID(name[, type]): the name looked up in sys.objects of the named or current database.
+    <SqlFunction("OBJECT_ID")>
+    Function ObjectId(s As Session, a As Object()) As Object
+        If a(0) Is Nothing Then Return Nothing
+        Dim p = TSql.SplitName(CStr(a(0)))
+        Dim obj = p.Last(), sch = If(p.Count > 1 AndAlso p(p.Count - 2) <> "", p(p.Count - 2), "dbo")
+        Dim db = If(p.Count > 2, p(p.Count - 3), Nothing)
+        Dim typ = If(a.Length > 1 AndAlso a(1) IsNot Nothing, CStr(a(1)).Trim(), Nothing)
+        If obj.StartsWith("#") Then
+            Return If(s.Scalar("SELECT 1 FROM temp.sqlite_master WHERE name=@p0 COLLATE NOCASE", obj) Is Nothing, Nothing, CObj(Server.ObjId("dbo", obj)))
+        End If
+        If db IsNot Nothing AndAlso Server.DbFile(db) Is Nothing Then Return Nothing
+        Dim v = TSql.Quote(s.CatalogView("sys.objects", db))
+        Return s.Scalar($"SELECT object_id FROM {v} WHERE name=@p0 COLLATE NOCASE AND schema_id=SCHEMA_ID(@p1) AND (@p2 IS NULL OR type=@p2 COLLATE NOCASE)", obj, sch, typ)
+    End Function
+
+    <SqlFunction("SERVERPROPERTY")>
+    Function ServerProperty(s As Session, a As Object()) As Object
+        Select Case CStr(a(0)).ToLowerInvariant()
+            Case "productmajorversion" : Return Settings.MajorVersion.ToString()
+            Case "productversion" : Return Settings.ProductVersion
+            Case "edition" : Return Settings.Edition
+            Case "engineedition" : Return If(Settings.Edition.ToUpperInvariant().Contains("EXPRESS"), 4, 3)
+            Case "servername" : Return Settings.ServerName
+            Case "machinename", "computernamephysicalnetbios" : Return Settings.ServerName.Split("\"c)(0)
+            Case "collation" : Return Settings.Collation
+            Case "instancedefaultbackuppath" : Return If(Settings.MajorVersion >= 15, Settings.BackupDir, Nothing)
+            Case "instancedefaultdatapath", "instancedefaultlogpath" : Return If(Settings.MajorVersion >= 15, Settings.DataDir, Nothing)
+            Case Else : Return Nothing
+        End Select
+    End Function
+
+    <SqlFunction("@@SERVERNAME")>
+    Function AtServerName(s As Session, a As Object()) As Object
+        Return Settings.ServerName
+    End Function
+
+    <SqlFunction("@@SERVICENAME")>
+    Function AtServiceName(s As Session, a As Object()) As Object
+        Return If(Settings.ServerName.Contains("\"), Settings.ServerName.Split("\"c)(1), "MSSQLSERVER")
+    End Function
+
+    <SqlFunction("@@SPID")>
+    Function AtSpid(s As Session, a As Object()) As Object
+        Return s.Spid
+    End Function
+
+    <SqlFunction("SUSER_SNAME")>
+    Function SuserSname(s As Session, a As Object()) As Object
+        If a.Length = 0 OrElse a(0) Is Nothing Then Return s.Login
+        If TypeOf a(0) Is Byte() Then Return s.Scalar("SELECT name FROM {master}.__principals WHERE sid=@p0", a(0))
+        Return s.Scalar("SELECT name FROM {master}.__principals WHERE principal_id=@p0", a(0))
+    End Function
+
+    ' ---- catalog views ----
+    <CatalogView("sys.databases")>
+    Function SysDatabases() As String
+        Return "SELECT name, database_id, owner_sid, create_date, compatibility_level, collation_name, user_access,
+            CASE user_access WHEN 1 THEN 'SINGLE_USER' WHEN 2 THEN 'RESTRICTED_USER' ELSE 'MULTI_USER' END AS user_access_desc,
+            is_read_only, state, CASE state WHEN 1 THEN 'RESTORING' WHEN 6 THEN 'OFFLINE' ELSE 'ONLINE' END AS state_desc,
+            recovery_model, CASE recovery_model WHEN 1 THEN 'FULL' WHEN 2 THEN 'BULK_LOGGED' ELSE 'SIMPLE' END AS recovery_model_desc
+            FROM {master}.__databases"
+    End Function
+
+    <CatalogView("sys.server_principals")>
+    Function SysServerPrincipals() As String
+        Return "SELECT name, principal_id, sid, type, CASE type WHEN 'S' THEN 'SQL_LOGIN' WHEN 'U' THEN 'WINDOWS_LOGIN' WHEN 'G' THEN 'WINDOWS_GROUP' ELSE 'SERVER_ROLE' END AS type_desc,
+            is_disabled, create_date, modify_date, default_database_name, default_language_name,
+            CASE WHEN type = 'R' AND principal_id <= 10 THEN 1 ELSE 0 END AS is_fixed_role FROM {master}.__principals"
+    End Function
+
+    <CatalogView("sys.sysprocesses")>
+    Function SysProcesses() As String
+        Return "SELECT s.spid, COALESCE(d.database_id, 0) AS dbid, s.login_name AS loginame, '' AS nt_domain, '' AS nt_username,
+            s.host_name AS hostname, s.program_name, CAST(s.host_process_id AS TEXT) AS hostprocess, s.login_time, s.last_batch,
+            s.status, 0 AS open_tran, p.sid FROM {master}.__sessions s LEFT JOIN {master}.__databases d ON d.name = s.database_name
+            LEFT JOIN {master}.__principals p ON p.name = s.login_name"
+    End Function
+
+    ' Tables and views; other areas add parts (same columns) for keys, constraints, ...
+    <CatalogView("sys.objects")>
+    Function SysObjects() As String
+        Return "SELECT OBJ_ID(m.name) AS object_id, OBJ_NAME(m.name) COLLATE NOCASE AS name, SCHEMA_ID(OBJ_SCHEMA(m.name)) AS schema_id,
+            0 AS parent_object_id, CASE m.type WHEN 'table' THEN 'U' ELSE 'V' END AS type,
+            CASE m.type WHEN 'table' THEN 'USER_TABLE' ELSE 'VIEW' END AS type_desc, 0 AS is_ms_shipped
+            FROM {db}.sqlite_master m WHERE m.type IN ('table', 'view') AND " & UserTable("m.name")
+    End Function
+
+    <CatalogView("INFORMATION_SCHEMA.TABLES")>
+    Function InfoTables() As String
+        Return "SELECT {dbname} AS TABLE_CATALOG, OBJ_SCHEMA(m.name) COLLATE NOCASE AS TABLE_SCHEMA, OBJ_NAME(m.name) COLLATE NOCASE AS TABLE_NAME,
+            CASE m.type WHEN 'table' THEN 'BASE TABLE' ELSE 'VIEW' END AS TABLE_TYPE
+            FROM {db}.sqlite_master m WHERE m.type IN ('table', 'view') AND " & UserTable("m.name")
+    End Function
+End Module
