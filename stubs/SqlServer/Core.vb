@@ -1,4 +1,4 @@
-' Stand-in for SQL Server's basic statements (USE, EXEC), its built-in functions
+' Stand-in for SQL Server's USE statement, its built-in functions
 ' (OBJECT_ID, SERVERPROPERTY, @@SERVERNAME, GETDATE, ...) and the core catalog views (sys.databases,
 ' sys.server_principals, sys.sysprocesses, sys.objects, INFORMATION_SCHEMA.TABLES).
 Imports System.Globalization
@@ -14,44 +14,6 @@ Public Module Core
     Sub Use(s As Session, m As Match)
         s.UseDatabase(TSql.Unquote(m.Groups("db").Value))
     End Sub
-
-    ' EXEC proc [@name =] value, ... -> the registered procedure.
-    <Statement("^EXEC(?:UTE)?\s+(?:@\w+\s*=\s*)?(?<proc>(?:\[[^\]]+\]|[\w#]+)(?:\s*\.\s*(?:\[[^\]]+\]|[\w#]*))*)(?<args>(?!\s*\().*)$", Order:=100)>
-    Sub Exec(s As Session, m As Match)
-        Dim p As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        Dim args = m.Groups("args").Value.Trim()
-        If args <> "" Then
-            Dim toks = TSql.Lex(args), start = 0, d = 0, k = 1
-            For i = 0 To toks.Count
-                If i < toks.Count Then
-                    If toks(i).Text = "(" Then d += 1
-                    If toks(i).Text = ")" Then d -= 1
-                    If Not (toks(i).Text = "," AndAlso d = 0) Then Continue For
-                End If
-                Dim part = toks.GetRange(start, i - start)
-                Dim name = k.ToString()
-                If part.Count > 1 AndAlso part(0).Kind = "V"c AndAlso part(1).Text = "=" Then name = part(0).Text.Substring(1) : part = part.Skip(2).ToList()
-                If part.Count > 0 AndAlso part.Last().Is_("OUTPUT", "OUT") Then part.RemoveAt(part.Count - 1)
-                Dim expr = TSql.Join(part).Trim()
-                If expr <> "" Then p(name) = If(part.Count = 1 AndAlso part(0).Kind = "W"c AndAlso Not part(0).Is_("NULL"), part(0).Text,
-                                               s.Scalar("SELECT " & s.ToSqlite(expr), s.Params.Values.ToArray()))
-                start = i + 1 : k += 1
-            Next
-        End If
-        Engine.CallProcedure(s, TSql.SplitName(m.Groups("proc").Value).Last(), p)
-    End Sub
-
-    ' CREATE TABLE: drops what SQLite does not know (CLUSTERED, ON [PRIMARY], index options,
-    ' (max), a remaining IDENTITY(s,i)); runs after the areas' rewrites.
-    <Rewrite(Order:=100)>
-    Function CreateTableCleanup(s As Session, sql As String) As String
-        If Not Regex.IsMatch(sql, "^\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase) Then Return sql
-        sql = Regex.Replace(sql, "\b(NON)?CLUSTERED\b", "", RegexOptions.IgnoreCase)
-        sql = Regex.Replace(sql, "\bWITH\s*\(\s*(PAD_INDEX|STATISTICS_NORECOMPUTE|IGNORE_DUP_KEY|ALLOW_ROW_LOCKS|ALLOW_PAGE_LOCKS|OPTIMIZE_FOR_SEQUENTIAL_KEY|FILLFACTOR|DATA_COMPRESSION)[^)]*\)", "", RegexOptions.IgnoreCase)
-        sql = Regex.Replace(sql, "\b(TEXTIMAGE_)?ON\s+(\[PRIMARY\]|PRIMARY)", "", RegexOptions.IgnoreCase)
-        sql = Regex.Replace(sql, "\(\s*max\s*\)", "(2147483647)", RegexOptions.IgnoreCase)
-        Return Regex.Replace(sql, "\bIDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)", "", RegexOptions.IgnoreCase)
-    End Function
 
     ' ---- functions ----
     <SqlFunction("GETDATE")>
@@ -79,18 +41,11 @@ Public Module Core
         Return If(Double.Parse(CStr(v), CultureInfo.InvariantCulture) <> 0, 1L, 0L)
     End Function
 
-    <SqlFunction("DATEADD")>
-    Function DateAdd(s As Session, a As Object()) As Object
-        Dim d = Server.TryDate(a(2))
-        If d Is Nothing OrElse a(1) Is Nothing Then Return Nothing
-        Dim n = CDbl(a(1)), x = CDate(d)
-        Select Case CStr(a(0)).ToLowerInvariant()
-            Case "year", "yy", "yyyy" : Return x.AddYears(CInt(n))
-            Case "month", "mm", "m" : Return x.AddMonths(CInt(n))
-            Case "hour", "hh" : Return x.AddHours(n)
-            Case "minute", "mi", "n" : Return x.AddMinutes(n)
-            Case Else : Return x.AddDays(n)
-        End Select
+    ' GETDATE() - n (days), as the core rewrite writes it.
+    <SqlFunction("ADD_DAYS")>
+    Function AddDays(s As Session, a As Object()) As Object
+        Dim d = Server.TryDate(a(0))
+        Return If(d Is Nothing OrElse a(1) Is Nothing, Nothing, CDate(d).AddDays(CDbl(a(1))))
     End Function
 
     <SqlFunction("OBJ_ID")>

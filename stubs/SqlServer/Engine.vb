@@ -135,6 +135,8 @@ Public Module Engine
         If TypeOf ex Is SqlError Then Return CType(ex, SqlError)
         If ex.InnerException IsNot Nothing AndAlso (TypeOf ex Is Reflection.TargetInvocationException OrElse TypeOf ex.InnerException Is SqlError) Then Return MapError(ex.InnerException)
         Dim m = Regex.Replace(ex.Message, "^SQLite Error \d+: '(.*)'\.?$", "$1", RegexOptions.Singleline)
+        Dim own = Regex.Match(m, "^(\d+)\|(.*)$", RegexOptions.Singleline) ' RAISE(ABORT, 'number|message') in a trigger
+        If own.Success Then Return New SqlError(CInt(own.Groups(1).Value), own.Groups(2).Value)
         For Each e In ErrorMap
             Dim g = Regex.Match(m, e.Rx)
             If g.Success Then Return New SqlError(e.Number, String.Format(e.Msg, g.Groups(0).Value, g.Groups(1).Value, g.Groups(2).Value), e.Cls)

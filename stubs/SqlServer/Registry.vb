@@ -20,7 +20,7 @@ Public MustInherit Class NamedAttribute : Inherits Attribute
     End Sub
 End Class
 
-' Sub X(s As Session, p As Dictionary(Of String, Object)): procedure by name (RPC or EXEC); keys without "@",
+' Sub X(s As Session, p As Dictionary(Of String, Object)): procedure called by name (RPC); keys without "@",
 ' positional arguments "1", "2", ...
 <AttributeUsage(AttributeTargets.Method, AllowMultiple:=True)>
 Public Class ProcedureAttribute : Inherits NamedAttribute

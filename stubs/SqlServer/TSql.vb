@@ -308,7 +308,8 @@ Public Module TSql
                     rep = ObjectRef(s, Nothing, parts(0), parts(1))
                 End If
             ElseIf n = 3 Then
-                If parts(1) = "" OrElse Not IsCatalogSchema(parts(0)) AndAlso Server.DbFile(parts(0)) IsNot Nothing Then
+                If parts(1) = "" OrElse IsCatalogSchema(parts(1)) OrElse String.Equals(parts(1), "dbo", StringComparison.OrdinalIgnoreCase) OrElse
+                        Not IsCatalogSchema(parts(0)) AndAlso Server.DbFile(parts(0)) IsNot Nothing Then
                     rep = ObjectRef(s, parts(0), parts(1), parts(2))
                 Else
                     rep = ObjectRef(s, Nothing, parts(0), parts(1)) & "." & col
@@ -346,11 +347,9 @@ Public Module TSql
             End While
             t.Insert(k, New Tok With {.Kind = "W"c, .Text = "LIMIT " & lim, .Value = "", .Ws = " "})
             If i < t.Count Then Functions(t, i)
-        ElseIf paren AndAlso x.Is_("DATEADD") AndAlso i + 2 < t.Count AndAlso t(i + 2).Kind = "W"c Then
-            t(i + 2).Text = "'" & t(i + 2).Text & "'"
         ElseIf paren AndAlso x.Is_("GETDATE") AndAlso i + 4 < t.Count AndAlso t(i + 2).Text = ")" AndAlso
                 (t(i + 3).Text = "-" OrElse t(i + 3).Text = "+") AndAlso t(i + 4).Kind = "N"c Then
-            x.Text = "DATEADD('day', " & t(i + 3).Text & t(i + 4).Text & ", " & x.Text & "())"
+            x.Text = "ADD_DAYS(" & x.Text & "(), " & t(i + 3).Text & t(i + 4).Text & ")"
             t.RemoveRange(i + 1, 4)
         ElseIf paren AndAlso x.Is_("CAST") Then
             Dim c = Close(t, i + 1), a = -1, d = 0

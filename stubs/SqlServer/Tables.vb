@@ -41,13 +41,14 @@ Public Module Tables
     End Function
 
     Private Function Bare(sqliteName As String) As String
-        Return Disp(sqliteName).Substring(Disp(sqliteName).IndexOf("."c) + 1)
+        Dim d = Disp(sqliteName)
+        Return d.Substring(d.IndexOf("."c) + 1)
     End Function
 
     ''' <summary>A table named as in T-SQL ([db].[schema].[T], 'dbo.T', #T) in SQLite terms.</summary>
     Private Function Resolve(s As Session, text As String) As TblRef
         text = text.Trim()
-        If text.StartsWith("'") OrElse text.StartsWith("N'", StringComparison.OrdinalIgnoreCase) Then text = TSql.Unquote("N" & text.TrimStart("N"c, "n"c))
+        If text.StartsWith("'") OrElse text.StartsWith("N'", StringComparison.OrdinalIgnoreCase) Then text = TSql.Unquote(text.TrimStart("N"c, "n"c))
         Dim p = TSql.SplitName(text)
         Dim tbl = p.Last(), sch = If(p.Count > 1, p(p.Count - 2), ""), db = If(p.Count > 2, p(p.Count - 3), "")
         Dim r As New TblRef With {.Shown = If(sch = "", "", sch & ".") & tbl, .Db = If(db = "", s.Database, Server.DbName(db))}
