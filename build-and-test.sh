@@ -10,6 +10,8 @@ if [ -n "$missing" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null
 fi
+# The stand-in keeps its data beside this checkout unless ELRETIX_SQL_DATA says otherwise.
+export ELRETIX_SQL_DATA="${ELRETIX_SQL_DATA:-$PWD/.sqlserver-data}"
 bash stubs/SqlServer/start
 cd tests
 xvfb-run -a dotnet test "$@"
