@@ -1,4 +1,4 @@
-''' <summary>A1 (database and object existence, scripts) and A9 (server name, host check) through the SQL Server
+''' <summary>A1 (database and object existence, scripts), A9 (server and connection information) and A11 through the SQL Server
 ''' stand-in's core, and the sign-in check of clsLogIn.</summary>
 Public Class ServerTests
     Private ReadOnly mgmt As New clsSqlSrvMgmt
@@ -60,6 +60,68 @@ Public Class ServerTests
         Using dc As New DialogCloser
             Assert.False(cLogIn.TestLoginIsValidByConnection())
             Assert.Contains("Login failed for user '" & SaLogin & "'.", dc.AllText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A9_CnnInfoString_And_CnnValue()
+        Using cnn As New SqlConnection(CnnString())
+            Assert.Equal("Server: " & ServerAddress & vbCrLf & "Login: " & SaLogin & vbCrLf & "Database: master", mgmt.GetCnnInfoString(cnn))
+            Assert.Equal("Server: " & ServerAddress & vbCrLf & "Login: ···", mgmt.GetCnnInfoString(cnn, False, True))
+            Assert.Equal("-", mgmt.GetCnnValue(cnn, "NoSuchKeyword", "-"))
+        End Using
+        Using cnn As New SqlConnection("Data Source=somehost;Integrated Security=True")
+            Assert.Equal("Server: somehost" & vbCrLf & "Login: Integrated Security (" & Environment.UserDomainName & "\" & Environment.UserName & ")" & vbCrLf & "Database: ",
+                         mgmt.GetCnnInfoString(cnn))
+        End Using
+        Assert.Equal("", mgmt.GetCnnInfoString(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub A9_ServiceAccount_Edition_ActiveLogins_And_SmoServers()
+        Using cnn As New SqlConnection(CnnString())
+            Assert.Null(mgmt.CreateSmoServerObjFromCnn(cnn, False))
+            Dim blnOpened As Boolean
+            Dim srv = mgmt.CreateSmoServerObjFromCnn(cnn, True, blnOpened)
+            Assert.True(blnOpened)
+            Assert.NotNull(srv.Databases("master"))
+            Assert.Equal(Environment.UserName, mgmt.GetSqlSrvServiceAccountName(cnn))
+            Assert.False(mgmt.IsExpressVersion(cnn))
+            mgmt.ShowActiveLoginsOnDatabases(cnn, "master.sys.databases.name='master'")
+            Dim frmView = OpenFormsOf(Of frmDataViewer).Single()
+            Assert.Contains(frmView.dgv1.Rows.Cast(Of DataGridViewRow), Function(r) CStr(r.Cells("loginname").Value) = SaLogin)
+            frmView.Close()
+        End Using
+        ' Without an address and a login the dialog asks for both; the server typed there is the one used.
+        Dim srvDlg As Microsoft.SqlServer.Management.Smo.Server = Nothing
+        Using dc As New DialogCloser(AddressOf LoginTests.FillLogin)
+            mgmt.CreateSmoServerObj(srvDlg)
+        End Using
+        Assert.NotNull(srvDlg.Databases("master"))
+        srvDlg.ConnectionContext.Disconnect()
+        Using dc As New DialogCloser
+            mgmt.CreateSmoServerObj(srvDlg)
+        End Using
+        Assert.Null(srvDlg)
+    End Sub
+
+    ''' <summary>A11: the Windows consoles can't start here; their error boxes are shown.</summary>
+    <Fact>
+    Public Sub A11_WindowsConsoles_ShowTheirErrors()
+        Using dc As New DialogCloser(Function(f)
+                                         If f.Name <> "frmValueDlg" Then Return False
+                                         Ctl(Of ListView)(f, "lvwValues").Items.Cast(Of ListViewItem).First(Function(i) CInt(i.Tag) = 15).Selected = True
+                                         f.DialogResult = DialogResult.OK
+                                         Return True
+                                     End Function)
+            mgmt.OpenSqlSrvConfigMgr()
+            Assert.Single(dc.Texts)
+            Using frm As New frmLogin
+                Invoke(frm, "btnOpen_Compmgmt_Click")
+                Invoke(frm, "btnOpenADMgmt_Click")
+            End Using
+            Assert.Equal(3, dc.Texts.Count)
+            Assert.Contains("Die AD-Verwaltng ist nur in einer (echten) Domäne verfügbar", dc.Texts(2))
         End Using
     End Sub
 End Class
