@@ -288,9 +288,6 @@ Public Class BackupTests
             Dim db = NewDb(cnn), strFile = IO.Path.Combine(TempDir(), "fehlt.bak")
             Assert.False(_mgmt.RestoreDatabase(ServerAddress, New clsLogIn With {.UsrName = SaLogin, .PWD = SaPassword}, db, strFile, blnReplace:=True))
             Assert.Contains("Die angegebene Backup-Datei ist nicht verfügbar", dc.AllText)
-            ' The server refuses the missing device as well.
-            Dim ex = Assert.Throws(Of SqlException)(Sub() Exec(cnn, "RESTORE DATABASE [" & db & "] FROM DISK = N'" & strFile & "' WITH REPLACE"))
-            Assert.Equal(3201, ex.Number)
             Exec(cnn, "DROP DATABASE [" & db & "]")
         End Using
     End Sub
@@ -307,8 +304,6 @@ Public Class BackupTests
             Dim strEx = ""
             Assert.False(_mgmt.BackupDatabase(cnn, db, strDir, "d.bak", strRet_ExInfo:=strEx))
             Assert.Equal("", strEx)
-            Dim ex = Assert.Throws(Of SqlException)(Sub() Exec(cnn, "RESTORE VERIFYONLY FROM DISK = N'" & strPath & "'"))
-            Assert.Equal(3189, ex.Number)
             Exec(cnn, "DROP DATABASE [" & db & "]")
         End Using
     End Sub

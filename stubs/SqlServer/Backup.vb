@@ -10,7 +10,7 @@ Imports System.Text.Json
 
 Module Backups
     Private Const MediaMagic As String = "ETXMEDIA", SetMagic As String = "ETXBKSET"
-    Private Const DbPat As String = "(?<db>\[(?:[^\]]|\]\])+\]|""[^""]+""|[\w@#$]+)"
+    Private Const DbPat As String = "(?<db>" & TSql.NamePat & ")"
     ''' <summary>sys.databases.recovery_model 1 to 3.</summary>
     Friend ReadOnly RecoveryModels As String() = {"FULL", "BULK_LOGGED", "SIMPLE"}
     Private Const DevPat As String = "\s+DISK\s*=\s*(?<dev>N?'(?:[^']|'')*')(?:\s+WITH\s+(?<opts>.*))?$"
@@ -43,7 +43,7 @@ Module Backups
                 backup_finish_date datetime, type char(1), compatibility_level tinyint, backup_size numeric(20,0), compressed_backup_size numeric(20,0),
                 database_name nvarchar(128), server_name nvarchar(128), machine_name nvarchar(128), collation_name nvarchar(128),
                 recovery_model nvarchar(60), is_copy_only bit);"
-        SqlExec(c, sql, {})
+        Server.Exec(c, sql)
         TxLog.EnsureLog(TxLog.LogFileOf(db))
     End Sub
 
@@ -140,23 +140,10 @@ Module Backups
         progress(data.Length)
     End Sub
 
-    Private Function Pages(bytes As Long) As Long
-        Return (bytes + 8191) \ 8192
-    End Function
-
     Private Sub Done(s As Session, what As String, pages As Long, started As Date)
         Dim sec = Math.Max(0.001, (Date.Now - started).TotalSeconds)
         s.Info(String.Format(Globalization.CultureInfo.InvariantCulture, "{0} successfully processed {1} pages in {2:0.000} seconds ({3:0.000} MB/sec).",
                              what, pages, sec, pages * 8192 / 1048576.0 / sec), 3014)
-    End Sub
-
-    ''' <summary>Runs an SQLite statement with parameters @p0, @p1, ... on c.</summary>
-    Private Sub SqlExec(c As SqliteConnection, sql As String, args As Object())
-        Using cmd = c.CreateCommand()
-            cmd.CommandText = sql
-            For i = 0 To args.Length - 1 : cmd.Parameters.AddWithValue("@p" & i, args(i)) : Next
-            cmd.ExecuteNonQuery()
-        End Using
     End Sub
 
     ''' <summary>An SQLite online backup of the database file, with baseSql run on the copy.</summary>
@@ -166,7 +153,7 @@ Module Backups
             Using d As New SqliteConnection($"Data Source={tmp};Pooling=False")
                 d.Open()
                 c.BackupDatabase(d)
-                If baseSql <> "" Then SqlExec(d, baseSql, args)
+                If baseSql <> "" Then Server.Exec(d, baseSql, args)
             End Using
             Return File.ReadAllBytes(tmp)
         Finally
@@ -182,7 +169,7 @@ Module Backups
 
     Private Sub DoBackup(s As Session, isLog As Boolean, name As String, path As String, o As Dictionary(Of String, String))
         Dim started = Date.Now
-        If Server.DbFile(name) Is Nothing Then Throw New SqlError(911, $"Database '{name}' does not exist. Make sure that the name is entered correctly.")
+        Server.RequireFile(name)
         name = Server.DbName(name)
         If name.Equals("tempdb", StringComparison.OrdinalIgnoreCase) Then Throw New SqlError(3147, "Backup and restore operations are not allowed on database tempdb.")
         If Not Directory.Exists(IO.Path.GetDirectoryName(path)) Then Throw New SqlError(3201, $"Cannot open backup device '{path}'. Operating system error 3(The system cannot find the path specified.).")
@@ -216,23 +203,19 @@ Module Backups
         If o.ContainsKey("RETAINDAYS") Then h("ExpirationDate") = Server.DateText(Date.Now.AddDays(CInt(o("RETAINDAYS"))))
 
         Dim data As Byte(), what = stmt, fileName = name, baseSql = "", baseArgs As Object() = {}
-        Using c = Server.Open(name), cmd = c.CreateCommand()
-            cmd.CommandText = "SELECT base_guid, base_lsn, log_chain FROM __backup_base"
-            Dim b(2) As Object
-            Using r = cmd.ExecuteReader()
-                r.Read() : r.GetValues(b)
-            End Using
-            h("DatabaseBackupLSN") = If(b(1) Is DBNull.Value, "0", b(1).ToString())
+        Using c = Server.Open(name)
+            Dim b = Server.Rows(c, "SELECT base_guid, base_lsn, log_chain FROM __backup_base")(0)
+            h("DatabaseBackupLSN") = If(b(1), 0L).ToString()
             h("FirstLSN") = logState.NextLsn.ToString()
             If isLog Then
                 If recovery = 3 Then Throw New SqlError(4208, "The statement BACKUP LOG is not allowed while the recovery model is SIMPLE. Use BACKUP DATABASE or change the recovery model using ALTER DATABASE.")
-                If b(2) Is DBNull.Value OrElse CLng(b(2)) = 0 Then Throw New SqlError(4214, "BACKUP LOG cannot be performed because there is no current database backup.")
+                If CLng(If(b(2), 0L)) = 0 Then Throw New SqlError(4214, "BACKUP LOG cannot be performed because there is no current database backup.")
                 data = TxLog.UsedRecords(logFile)
                 If data.Length >= 8 Then h("FirstLSN") = BitConverter.ToInt64(data, 0).ToString()
                 fileName = name & "_log"
             Else
                 If diff Then
-                    If b(0) Is DBNull.Value Then Throw New SqlError(3035, $"Cannot perform a differential backup for database ""{name}"", because a current database backup does not exist. Perform a full database backup by reissuing BACKUP DATABASE, omitting the WITH DIFFERENTIAL option.")
+                    If b(0) Is Nothing Then Throw New SqlError(3035, $"Cannot perform a differential backup for database ""{name}"", because a current database backup does not exist. Perform a full database backup by reissuing BACKUP DATABASE, omitting the WITH DIFFERENTIAL option.")
                     h("DifferentialBaseLSN") = b(1).ToString() : h("DifferentialBaseGUID") = b(0).ToString()
                     what = "BACKUP DATABASE WITH DIFFERENTIAL"
                 End If
@@ -270,13 +253,9 @@ Module Backups
             w.Write(SHA256.HashData(hb.Concat(data).ToArray()))
         End Using
         If isLog AndAlso Not copyOnly AndAlso Not o.ContainsKey("NO_TRUNCATE") Then TxLog.Truncate(logFile)
-        If baseSql <> "" Then
-            Using c = Server.Open(name)
-                SqlExec(c, baseSql, baseArgs)
-            End Using
-        End If
+        If baseSql <> "" Then Server.ExecOn(name, baseSql, baseArgs)
 
-        Dim n = Pages(CLng(h("BackupSize")))
+        Dim n = TxLog.Pages(CLng(h("BackupSize")))
         s.Info($"Processed {n} pages for database '{name}', file '{fileName}' on file {position}.", 4035)
         Done(s, what, n, started)
         History(s, h, mediaInfo, path)
@@ -393,15 +372,8 @@ Module Backups
         Server.MasterExec("UPDATE __databases SET file=@p0, log_file=@p1, recovery_model=@p2 WHERE name=@p3", dataFile, logFile,
                           Array.IndexOf(RecoveryModels, bs.V("RecoveryModel")) + 1, name)
         Dim n = bs.V("Position")
-        s.Info($"Processed {Pages(data.Length)} pages for database '{name}', file '{bs.V("DataName")}' on file {n}.", 4035)
+        s.Info($"Processed {TxLog.Pages(data.Length)} pages for database '{name}', file '{bs.V("DataName")}' on file {n}.", 4035)
         s.Info($"Processed 0 pages for database '{name}', file '{bs.V("LogName")}' on file {n}.", 4035)
-        Done(s, "RESTORE DATABASE", Pages(data.Length), started)
-    End Sub
-
-    ''' <summary>Switching to SIMPLE breaks the log chain: BACKUP LOG then needs a new full or differential backup.</summary>
-    Friend Sub BreakLogChain(name As String)
-        Using c = Server.Open(name)
-            SqlExec(c, "UPDATE __backup_base SET log_chain=0", {})
-        End Using
+        Done(s, "RESTORE DATABASE", TxLog.Pages(data.Length), started)
     End Sub
 End Module

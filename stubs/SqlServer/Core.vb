@@ -30,17 +30,6 @@ Public Module Core
         Return d
     End Function
 
-    <SqlFunction("BIT")>
-    Function Bit(s As Session, a As Object()) As Object
-        Dim v = a(0)
-        If v Is Nothing Then Return Nothing
-        If TypeOf v Is String Then
-            If String.Equals(CStr(v), "true", StringComparison.OrdinalIgnoreCase) Then Return 1L
-            If String.Equals(CStr(v), "false", StringComparison.OrdinalIgnoreCase) Then Return 0L
-        End If
-        Return If(Double.Parse(CStr(v), CultureInfo.InvariantCulture) <> 0, 1L, 0L)
-    End Function
-
     ' GETDATE() - n (days), as the core rewrite writes it.
     <SqlFunction("ADD_DAYS")>
     Function AddDays(s As Session, a As Object()) As Object
@@ -93,14 +82,8 @@ Public Module Core
     Function ServerProperty(s As Session, a As Object()) As Object
         Select Case CStr(a(0)).ToLowerInvariant()
             Case "productmajorversion" : Return Settings.MajorVersion.ToString()
-            Case "productversion" : Return Settings.ProductVersion
             Case "edition" : Return Settings.Edition
-            Case "engineedition" : Return If(Settings.Edition.ToUpperInvariant().Contains("EXPRESS"), 4, 3)
-            Case "servername" : Return Settings.ServerName
-            Case "machinename", "computernamephysicalnetbios" : Return Settings.ServerName.Split("\"c)(0)
-            Case "collation" : Return Settings.Collation
             Case "instancedefaultbackuppath" : Return If(Settings.MajorVersion >= 15, Settings.BackupDir, Nothing)
-            Case "instancedefaultdatapath", "instancedefaultlogpath" : Return If(Settings.MajorVersion >= 15, Settings.DataDir, Nothing)
             Case Else : Return Nothing
         End Select
     End Function
@@ -122,43 +105,35 @@ Public Module Core
 
     <SqlFunction("SUSER_SNAME")>
     Function SuserSname(s As Session, a As Object()) As Object
-        If a.Length = 0 OrElse a(0) Is Nothing Then Return s.Login
-        If TypeOf a(0) Is Byte() Then Return s.Scalar("SELECT name FROM {master}.__principals WHERE sid=@p0", a(0))
-        Return s.Scalar("SELECT name FROM {master}.__principals WHERE principal_id=@p0", a(0))
+        Return s.Scalar("SELECT name FROM {master}.__principals WHERE sid=@p0", a(0))
     End Function
 
     ' ---- catalog views ----
     <CatalogView("sys.databases")>
     Function SysDatabases() As String
-        Return "SELECT name, database_id, owner_sid, create_date, compatibility_level, collation_name, user_access,
-            CASE user_access WHEN 1 THEN 'SINGLE_USER' WHEN 2 THEN 'RESTRICTED_USER' ELSE 'MULTI_USER' END AS user_access_desc,
-            is_read_only, state, CASE state WHEN 1 THEN 'RESTORING' WHEN 6 THEN 'OFFLINE' ELSE 'ONLINE' END AS state_desc,
-            recovery_model, CASE recovery_model WHEN 1 THEN 'FULL' WHEN 2 THEN 'BULK_LOGGED' ELSE 'SIMPLE' END AS recovery_model_desc
+        Return "SELECT name, database_id, owner_sid, compatibility_level, collation_name,
+            CASE user_access WHEN 1 THEN 'SINGLE_USER' ELSE 'MULTI_USER' END AS user_access_desc, recovery_model, CASE recovery_model WHEN 1 THEN 'FULL' WHEN 2 THEN 'BULK_LOGGED' ELSE 'SIMPLE' END AS recovery_model_desc
             FROM {master}.__databases"
     End Function
 
     <CatalogView("sys.server_principals")>
     Function SysServerPrincipals() As String
         Return "SELECT name, principal_id, sid, type, CASE type WHEN 'S' THEN 'SQL_LOGIN' WHEN 'U' THEN 'WINDOWS_LOGIN' WHEN 'G' THEN 'WINDOWS_GROUP' ELSE 'SERVER_ROLE' END AS type_desc,
-            is_disabled, create_date, modify_date, default_database_name, default_language_name,
-            CASE WHEN type = 'R' AND principal_id <= 10 THEN 1 ELSE 0 END AS is_fixed_role FROM {master}.__principals"
+            create_date, modify_date FROM {master}.__principals"
     End Function
 
     <CatalogView("sys.sysprocesses")>
     Function SysProcesses() As String
         Return "SELECT s.spid, COALESCE(d.database_id, 0) AS dbid, s.login_name AS loginame, '' AS nt_domain, '' AS nt_username,
             s.host_name AS hostname, s.program_name, CAST(s.host_process_id AS TEXT) AS hostprocess, s.login_time, s.last_batch,
-            s.status, 0 AS open_tran, p.sid FROM {master}.__sessions s LEFT JOIN {master}.__databases d ON d.name = s.database_name
-            LEFT JOIN {master}.__principals p ON p.name = s.login_name"
+            s.status, 0 AS open_tran FROM {master}.__sessions s LEFT JOIN {master}.__databases d ON d.name = s.database_name"
     End Function
 
     ' Tables and views; other areas add parts (same columns) for keys, constraints, ...
     <CatalogView("sys.objects")>
     Function SysObjects() As String
         Return "SELECT OBJ_ID(m.name) AS object_id, OBJ_NAME(m.name) COLLATE NOCASE AS name, SCHEMA_ID(OBJ_SCHEMA(m.name)) AS schema_id,
-            0 AS parent_object_id, CASE m.type WHEN 'table' THEN 'U' ELSE 'V' END AS type,
-            CASE m.type WHEN 'table' THEN 'USER_TABLE' ELSE 'VIEW' END AS type_desc, 0 AS is_ms_shipped
-            FROM {db}.sqlite_master m WHERE m.type IN ('table', 'view') AND " & UserTable("m.name")
+            CASE m.type WHEN 'table' THEN 'U' ELSE 'V' END AS type FROM {db}.sqlite_master m WHERE m.type IN ('table', 'view') AND " & UserTable("m.name")
     End Function
 
     <CatalogView("INFORMATION_SCHEMA.TABLES")>

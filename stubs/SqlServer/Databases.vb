@@ -1,11 +1,12 @@
 ' Stand-in for SQL Server's database management: CREATE DATABASE (with ON / LOG ON files, FOR ATTACH),
 ' DROP DATABASE, ALTER DATABASE SET SINGLE_USER / MULTI_USER / READ_ONLY / READ_WRITE /
 ' COMPATIBILITY_LEVEL and COLLATE, ALTER AUTHORIZATION ON DATABASE::, sp_detach_db, KILL, the refusal
-' of writes to a read-only database and the catalog view sys.master_files.
+' of writes to a read-only database and the catalog views sys.master_files and sys.database_files.
 Public Module Databases
     Private Const Nm As String = Logins.Nm
     ''' <summary>A database's options kept in its own file while it is detached.</summary>
     Private Const DbInfoTable As String = "CREATE TABLE IF NOT EXISTS __dbinfo(user_access tinyint, is_read_only bit, compatibility_level tinyint, collation_name nvarchar(128), recovery_model tinyint);"
+    Private Const DbInfoCols As String = "user_access, is_read_only, compatibility_level, collation_name, recovery_model"
 
     Private Function IsSystem(name As String) As Boolean
         Return CLng(If(Server.MasterScalar("SELECT database_id FROM __databases WHERE name=@p0", name), 99L)) <= 4
@@ -54,12 +55,11 @@ Public Module Databases
         Server.NewDatabase(name, files.ElementAtOrDefault(0), files.ElementAtOrDefault(1), CType(Logins.LoginRow(s.Login)(1), Byte()), attach)
         If Not attach Then Return
         ' The options kept in the file at detach come back with it.
-        Using c = Server.Open(name), cmd = c.CreateCommand()
-            cmd.CommandText = DbInfoTable & "SELECT user_access, is_read_only, compatibility_level, collation_name, recovery_model FROM __dbinfo"
-            Using r = cmd.ExecuteReader()
-                If r.Read() Then Server.MasterExec("UPDATE __databases SET user_access=@p0, is_read_only=@p1, compatibility_level=@p2, collation_name=@p3, recovery_model=@p4 WHERE name=@p5",
-                                                   r(0), r(1), r(2), r(3), r(4), name)
-            End Using
+        Using c = Server.Open(name)
+            Server.Exec(c, DbInfoTable)
+            For Each r In Server.Rows(c, "SELECT " & DbInfoCols & " FROM __dbinfo")
+                Server.MasterExec("UPDATE __databases SET (" & DbInfoCols & ")=(@p0, @p1, @p2, @p3, @p4) WHERE name=@p5", r.Append(name).ToArray())
+            Next
         End Using
     End Sub
 
@@ -84,12 +84,11 @@ Public Module Databases
     ''' or the change is refused.</summary>
     <Statement("^ALTER\s+DATABASE\s+" & Nm & "\s+SET\s+(?<opt>SINGLE_USER|MULTI_USER|READ_ONLY|READ_WRITE)(?:\s+WITH\s+(?<term>ROLLBACK\s+IMMEDIATE|NO_WAIT))?$")>
     Sub AlterDatabaseState(s As Session, m As Match)
-        Dim name = TSql.Unquote(m.Groups(1).Value), opt = m.Groups("opt").Value.ToUpperInvariant()
-        RequireDatabase(name)
+        Dim name = RequireDatabase(m), opt = m.Groups("opt").Value.ToUpperInvariant()
         If opt <> "MULTI_USER" Then
             Dim others = UsersOf(name, s)
             If others.Count > 0 AndAlso Not m.Groups("term").Value.StartsWith("ROLLBACK", StringComparison.OrdinalIgnoreCase) Then
-                Throw New SqlError(5070, $"Database state cannot be changed while other users are using the database '{Server.DbName(name)}'")
+                Throw New SqlError(5070, $"Database state cannot be changed while other users are using the database '{name}'")
             End If
             For Each o In others : EndSession(o) : Next
         End If
@@ -99,8 +98,7 @@ Public Module Databases
 
     <Statement("^ALTER\s+DATABASE\s+" & Nm & "\s+SET\s+COMPATIBILITY_LEVEL\s*=\s*(?<lvl>\d+)$")>
     Sub AlterCompatibility(s As Session, m As Match)
-        Dim name = TSql.Unquote(m.Groups(1).Value), lvl = CInt(m.Groups("lvl").Value)
-        RequireDatabase(name)
+        Dim name = RequireDatabase(m), lvl = CInt(m.Groups("lvl").Value)
         Dim valid = Enumerable.Range(10, Settings.MajorVersion - 9).Select(Function(x) x * 10).ToList()
         If Not valid.Contains(lvl) Then Throw New SqlError(15048, "Valid values of the database compatibility level are " & String.Join(", ", valid) & ".")
         Server.MasterExec("UPDATE __databases SET compatibility_level=@p0 WHERE name=@p1", lvl, name)
@@ -108,14 +106,15 @@ Public Module Databases
 
     <Statement("^ALTER\s+DATABASE\s+" & Nm & "\s+COLLATE\s+(?<coll>\w+)$")>
     Sub AlterCollation(s As Session, m As Match)
-        Dim name = TSql.Unquote(m.Groups(1).Value)
-        RequireDatabase(name)
-        Server.MasterExec("UPDATE __databases SET collation_name=@p0 WHERE name=@p1", m.Groups("coll").Value, name)
+        Server.MasterExec("UPDATE __databases SET collation_name=@p0 WHERE name=@p1", m.Groups("coll").Value, RequireDatabase(m))
     End Sub
 
-    Private Sub RequireDatabase(name As String)
+    ''' <summary>The database that ALTER DATABASE names (group 1), as stored.</summary>
+    Friend Function RequireDatabase(m As Match) As String
+        Dim name = TSql.Unquote(m.Groups(1).Value)
         If Server.DbFile(name) Is Nothing Then Throw New SqlError(5011, $"User does not have permission to alter database '{name}', the database does not exist, or the database is not in a state that allows access checks.")
-    End Sub
+        Return Server.DbName(name)
+    End Function
 
     <Statement("^ALTER\s+AUTHORIZATION\s+ON\s+DATABASE\s*::\s*" & Nm & "\s+TO\s+" & Nm & "$")>
     Sub AlterOwner(s As Session, m As Match)
@@ -132,16 +131,14 @@ Public Module Databases
     ''' <summary>Removes the database from the server and keeps its files; its options go into the file.</summary>
     <Procedure("sp_detach_db")>
     Sub DetachDb(s As Session, p As Dictionary(Of String, Object))
-        Dim name = CStr(If(p.GetValueOrDefault("dbname"), p.GetValueOrDefault("1")))
-        Dim r = Server.MasterRows("SELECT user_access, is_read_only, compatibility_level, collation_name, recovery_model FROM __databases WHERE name=@p0", name).FirstOrDefault()
+        Dim name = CStr(p("dbname"))
+        Dim r = Server.MasterRows("SELECT " & DbInfoCols & " FROM __databases WHERE name=@p0", name).FirstOrDefault()
         If r Is Nothing Then Throw New SqlError(15010, $"The database '{name}' does not exist. Supply a valid database name. To see available databases, use sys.databases.")
         If IsSystem(name) Then Throw New SqlError(7940, "System databases master, model, msdb, and tempdb cannot be detached.")
         If UsersOf(name, Nothing).Count > 0 Then Throw New SqlError(3703, $"Cannot detach the database '{Server.DbName(name)}' because it is currently in use.")
         Server.ReleaseAll(name)
-        Using c = Server.Open(name), cmd = c.CreateCommand()
-            cmd.CommandText = DbInfoTable & "DELETE FROM __dbinfo; INSERT INTO __dbinfo VALUES(@p0, @p1, @p2, @p3, @p4)"
-            For i = 0 To 4 : cmd.Parameters.AddWithValue("@p" & i, If(r(i), DBNull.Value)) : Next
-            cmd.ExecuteNonQuery()
+        Using c = Server.Open(name)
+            Server.Exec(c, DbInfoTable & "DELETE FROM __dbinfo; INSERT INTO __dbinfo VALUES(@p0, @p1, @p2, @p3, @p4)", r)
         End Using
         SqliteConnection.ClearAllPools()
         Server.MasterExec("DELETE FROM __databases WHERE name=@p0", name)
@@ -151,23 +148,24 @@ Public Module Databases
     Sub Kill(s As Session, m As Match)
         Dim spid = CInt(m.Groups("spid").Value)
         If Not Logins.HasServerRole(s, "sysadmin", "processadmin") Then Throw New SqlError(6102, "User does not have permission to use the KILL statement.")
-        If spid = s.Spid Then Throw New SqlError(6104, "Cannot use KILL to kill your own process.")
         Dim other As Session = Nothing
         If Not Server.Sessions.TryGetValue(spid, other) Then Throw New SqlError(6106, $"Process ID {spid} is not an active process ID.")
         EndSession(other)
     End Sub
 
-    ''' <summary>Size in 8 KB pages of a file (0 when it is missing).</summary>
-    <SqlFunction("FILE_PAGES")>
-    Function FilePages(s As Session, a As Object()) As Object
-        Dim f = Convert.ToString(a(0))
-        Return If(f <> "" AndAlso File.Exists(f), (New FileInfo(f).Length + 8191) \ 8192, 0L)
+    ''' <summary>Data and log file of each database (sys.database_files: of the database in question).</summary>
+    Private Function Files(where As String) As String
+        Dim part = "SELECT d.database_id, {0} AS file_id, {1} AS type, '{2}' AS type_desc, {3} AS name, {4} AS physical_name, FILE_PAGES({4}) AS size FROM {{master}}.__databases d"
+        Return String.Format(part, 1, 0, "ROWS", "d.name", "d.file") & where & " UNION ALL " & String.Format(part, 2, 1, "LOG", "d.name || '_log'", "d.log_file") & where
     End Function
 
     <CatalogView("sys.master_files")>
     Function MasterFiles() As String
-        Return "SELECT d.database_id, 1 AS file_id, 0 AS type, 'ROWS' AS type_desc, 1 AS data_space_id, d.name AS name, d.file AS physical_name, 0 AS state, " &
-            "'ONLINE' AS state_desc, FILE_PAGES(d.file) AS size, -1 AS max_size, 8192 AS growth, 0 AS is_percent_growth FROM {master}.__databases d " &
-            "UNION ALL SELECT d.database_id, 2, 1, 'LOG', 0, d.name || '_log', d.log_file, 0, 'ONLINE', FILE_PAGES(d.log_file), 268435456, 8192, 0 FROM {master}.__databases d"
+        Return Files("")
+    End Function
+
+    <CatalogView("sys.database_files")>
+    Function DatabaseFiles() As String
+        Return Files(" WHERE d.name = {dbname}")
     End Function
 End Module

@@ -43,35 +43,23 @@ Public Module Logins
             "The password must be at least 8 characters long and contain characters from three of the following four sets: Uppercase letters, Lowercase letters, Base 10 digits, and Symbols.")
     End Sub
 
-    <Statement("^CREATE\s+LOGIN\s+" & Nm & "\s+(?<rest>.*)$")>
+    <Statement("^CREATE\s+LOGIN\s+" & Nm & "\s+(?:(?<win>FROM\s+WINDOWS)|WITH\s+PASSWORD\s*=\s*" & Lit & ")(?<opts>.*)$")>
     Sub CreateLogin(s As Session, m As Match)
-        Dim name = TSql.Unquote(m.Groups(1).Value), rest = m.Groups("rest").Value
+        Dim name = TSql.Unquote(m.Groups(1).Value), win = m.Groups("win").Success
         RequireSecurityAdmin(s)
         If Server.MasterScalar("SELECT 1 FROM __principals WHERE name=@p0", name) IsNot Nothing Then Throw New SqlError(15025, $"The server principal '{name}' already exists.")
-        Dim w = Regex.Match(rest, "^FROM\s+WINDOWS(?:\s+WITH\s+(?<opts>.*))?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Dim p = Regex.Match(rest, "^WITH\s+PASSWORD\s*=\s*" & Lit & "(?<mc>\s+MUST_CHANGE)?(?<opts>.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        If Not w.Success AndAlso Not p.Success Then Throw New SqlError(102, "Incorrect syntax near 'LOGIN'.")
+        If win AndAlso Not name.Contains("\") Then Throw New SqlError(15407, $"'{name}' is not a valid Windows NT name. Give the complete name: <domain\username>.")
         Dim opts As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        For Each o As Match In Regex.Matches(If(w.Success, w, p).Groups("opts").Value, "(\w+)\s*=\s*(\[(?:[^\]]|\]\])*\]|N?'(?:[^']|'')*'|\w+)")
+        For Each o As Match In Regex.Matches(m.Groups("opts").Value, "(\w+)\s*=\s*(\[(?:[^\]]|\]\])*\]|N?'(?:[^']|'')*'|\w+)")
             opts(o.Groups(1).Value) = TSql.Unquote(o.Groups(2).Value)
         Next
-        Dim pwd As String = Nothing, policy = False, expiration = False, type = "U"
-        If w.Success Then
-            If Not name.Contains("\") Then Throw New SqlError(15407, $"'{name}' is not a valid Windows NT name. Give the complete name: <domain\username>.")
-        Else
-            type = "S"
-            pwd = Unq(p.Groups(1).Value)
-            policy = Not opts.ContainsKey("CHECK_POLICY") OrElse opts("CHECK_POLICY").Equals("ON", StringComparison.OrdinalIgnoreCase)
-            expiration = opts.ContainsKey("CHECK_EXPIRATION") AndAlso opts("CHECK_EXPIRATION").Equals("ON", StringComparison.OrdinalIgnoreCase)
-            If expiration AndAlso Not policy Then Throw New SqlError(15122, "The CHECK_EXPIRATION option cannot be used when CHECK_POLICY is OFF.")
-            If p.Groups("mc").Success AndAlso Not (policy AndAlso expiration) Then Throw New SqlError(15128, "The CHECK_POLICY and CHECK_EXPIRATION options must both be ON when the MUST_CHANGE option is used.")
-            If policy Then CheckPolicy(pwd)
-        End If
-        Dim now = Server.NowText()
-        Server.MasterExec("INSERT INTO __principals(principal_id, name, sid, type, create_date, modify_date, default_database_name, default_language_name, pwd_hash,
-            is_policy_checked, is_expiration_checked) VALUES((SELECT MAX(MAX(principal_id) + 1, 256) FROM __principals), @p0, @p1, @p2, @p3, @p3, @p4, @p5, @p6, @p7, @p8)",
-            name, Guid.NewGuid().ToByteArray(), type, now, If(opts.GetValueOrDefault("DEFAULT_DATABASE"), "master"),
-            If(opts.GetValueOrDefault("DEFAULT_LANGUAGE"), "us_english"), If(pwd Is Nothing, Nothing, Server.HashPassword(pwd)), policy, expiration)
+        Dim pwd = If(win, Nothing, Unq(m.Groups(2).Value))
+        Dim policy = Not win AndAlso Not "OFF".Equals(opts.GetValueOrDefault("CHECK_POLICY"), StringComparison.OrdinalIgnoreCase)
+        If policy Then CheckPolicy(pwd)
+        Server.MasterExec("INSERT INTO __principals(principal_id, name, sid, type, create_date, modify_date, default_database_name, pwd_hash, is_policy_checked)
+            VALUES((SELECT MAX(MAX(principal_id) + 1, 256) FROM __principals), @p0, @p1, @p2, @p3, @p3, @p4, @p5, @p6)",
+            name, Guid.NewGuid().ToByteArray(), If(win, "U", "S"), Server.NowText(), If(opts.GetValueOrDefault("DEFAULT_DATABASE"), "master"),
+            If(win, Nothing, Server.HashPassword(pwd)), policy)
     End Sub
 
     <Statement("^ALTER\s+LOGIN\s+" & Nm & "\s+WITH\s+PASSWORD\s*=\s*" & Lit & "(?<rest>.*)$")>
@@ -110,60 +98,41 @@ Public Module Logins
 
     <CatalogView("sys.syslogins")>
     Function SysLogins() As String
-        Dim roles = {"sysadmin", "securityadmin", "serveradmin", "setupadmin", "processadmin", "diskadmin", "dbcreator", "bulkadmin"}
-        Return "SELECT p.sid, 9 AS status, p.create_date AS createdate, p.modify_date AS updatedate, p.name, p.name AS loginname, p.default_database_name AS dbname, " &
-            "p.default_language_name AS language, p.is_disabled AS denylogin, 1 - p.is_disabled AS hasaccess, CASE WHEN p.type IN ('U','G') THEN 1 ELSE 0 END AS isntname, " &
-            "CASE WHEN p.type='G' THEN 1 ELSE 0 END AS isntgroup, CASE WHEN p.type='U' THEN 1 ELSE 0 END AS isntuser, " &
-            String.Join(", ", roles.Select(Function(r) $"EXISTS(SELECT 1 FROM {{master}}.__role_members m JOIN {{master}}.__principals r ON r.principal_id=m.role_principal_id WHERE r.name='{r}' AND m.member_principal_id=p.principal_id) AS {r}")) &
-            " FROM {master}.__principals p WHERE p.type IN ('S','U','G')"
+        Return "SELECT p.sid, p.name AS loginname, EXISTS(SELECT 1 FROM {master}.__role_members m WHERE m.role_principal_id=3 AND m.member_principal_id=p.principal_id) AS sysadmin " &
+            "FROM {master}.__principals p WHERE p.type IN ('S','U','G')"
     End Function
 
     ''' <summary>CONNECT SQL, granted to each login when it is made (as SQL Server does).</summary>
     <CatalogView("sys.server_permissions")>
     Function ServerPermissions() As String
-        Return "SELECT 100 AS class, 'SERVER' AS class_desc, 0 AS major_id, 0 AS minor_id, p.principal_id AS grantee_principal_id, 1 AS grantor_principal_id, " &
-            "'COSQ' AS type, 'CONNECT SQL' AS permission_name, 'G' AS state, 'GRANT' AS state_desc FROM {master}.__principals p WHERE p.type IN ('S','U','G')"
+        Return "SELECT p.principal_id AS grantee_principal_id, 'CONNECT SQL' AS permission_name FROM {master}.__principals p WHERE p.type IN ('S','U','G')"
     End Function
 
     <DatabaseSetup>
     Sub InitDb(c As SqliteConnection, db As String)
-        Using cmd = c.CreateCommand()
-            cmd.CommandText = "CREATE TABLE IF NOT EXISTS __db_principals(principal_id INTEGER PRIMARY KEY, name nvarchar(128) COLLATE NOCASE UNIQUE NOT NULL, type char(1),
+        Server.Exec(c, "CREATE TABLE IF NOT EXISTS __db_principals(principal_id INTEGER PRIMARY KEY, name nvarchar(128) COLLATE NOCASE UNIQUE NOT NULL, type char(1),
                 sid varbinary(85), default_schema_name nvarchar(128), create_date datetime, modify_date datetime, authentication_type int);
                 CREATE TABLE IF NOT EXISTS __db_role_members(role_principal_id int, member_principal_id int, PRIMARY KEY(role_principal_id, member_principal_id));
                 CREATE TABLE IF NOT EXISTS __db_permissions(class int, major_id int, grantee_principal_id int, grantor_principal_id int, type char(4),
-                    permission_name nvarchar(128), state char(1), PRIMARY KEY(class, major_id, grantee_principal_id, permission_name));"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "INSERT OR IGNORE INTO __db_principals VALUES(@id, @name, @type, @sid, @schema, @now, @now, @auth)"
-            For Each p In FixedPrincipals
-                cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@id", p.Id) : cmd.Parameters.AddWithValue("@name", p.Name) : cmd.Parameters.AddWithValue("@type", p.Type)
-                cmd.Parameters.AddWithValue("@sid", If(p.Id = 1, CObj(New Byte() {1}), If(p.Id = 2, CObj(New Byte() {0}), DBNull.Value)))
-                cmd.Parameters.AddWithValue("@schema", If(p.Id = 1 OrElse p.Id = 2, CObj(p.Name), DBNull.Value))
-                cmd.Parameters.AddWithValue("@now", Server.NowText()) : cmd.Parameters.AddWithValue("@auth", If(p.Id = 1, 1, 0))
-                cmd.ExecuteNonQuery()
-            Next
-        End Using
+                    permission_name nvarchar(128), state char(1), PRIMARY KEY(class, major_id, grantee_principal_id, permission_name));")
+        For Each p In FixedPrincipals
+            Dim user = p.Id = 1 OrElse p.Id = 2 ' dbo (sid 0x01) and guest (sid 0x00)
+            Server.Exec(c, "INSERT OR IGNORE INTO __db_principals VALUES(@p0, @p1, @p2, @p3, @p4, @p5, @p5, @p6)", p.Id, p.Name, p.Type,
+                        If(user, New Byte() {CByte(2 - p.Id)}, Nothing), If(user, p.Name, Nothing), Server.NowText(), If(p.Id = 1, 1, 0))
+        Next
     End Sub
 
     ''' <summary>dbo's sid is the database owner's.</summary>
-    Private Const Sid As String = "CASE p.principal_id WHEN 1 THEN (SELECT owner_sid FROM {master}.__databases WHERE name={dbname}) ELSE p.sid END"
-
     <CatalogView("sys.database_principals")>
     Function DatabasePrincipals() As String
-        Return "SELECT p.name, p.principal_id, p.type, CASE p.type WHEN 'S' THEN 'SQL_USER' WHEN 'U' THEN 'WINDOWS_USER' WHEN 'G' THEN 'WINDOWS_GROUP' ELSE 'DATABASE_ROLE' END AS type_desc, " &
-            "p.default_schema_name, p.create_date, p.modify_date, CASE WHEN p.type='R' AND p.principal_id>0 THEN 1 END AS owning_principal_id, " & Sid & " AS sid, " &
-            "CASE WHEN p.principal_id>=16384 AND p.principal_id<16400 THEN 1 ELSE 0 END AS is_fixed_role, p.authentication_type, " &
+        Return "SELECT p.name, p.principal_id, p.type, p.default_schema_name, " &
+            "CASE p.principal_id WHEN 1 THEN (SELECT owner_sid FROM {master}.__databases WHERE name={dbname}) ELSE p.sid END AS sid, p.authentication_type, " &
             "CASE p.authentication_type WHEN 1 THEN 'INSTANCE' WHEN 3 THEN 'WINDOWS' ELSE 'NONE' END AS authentication_type_desc FROM {db}.__db_principals p"
     End Function
 
     <CatalogView("sys.sysusers")>
     Function SysUsers() As String
-        Return "SELECT p.principal_id AS uid, p.name, " & Sid & " AS sid, p.create_date AS createdate, p.modify_date AS updatedate, " &
-            "CASE WHEN p.type='R' THEN p.principal_id ELSE 0 END AS gid, CASE WHEN p.type<>'R' AND p.principal_id NOT IN (2,3,4) THEN 1 ELSE 0 END AS hasdbaccess, " &
-            "CASE WHEN p.type<>'R' AND p.principal_id NOT IN (2,3,4) THEN 1 ELSE 0 END AS islogin, CASE WHEN p.type IN ('U','G') THEN 1 ELSE 0 END AS isntname, " &
-            "CASE WHEN p.type='G' THEN 1 ELSE 0 END AS isntgroup, CASE WHEN p.type='U' THEN 1 ELSE 0 END AS isntuser, CASE WHEN p.type='S' THEN 1 ELSE 0 END AS issqluser, " &
-            "CASE WHEN p.type='R' THEN 1 ELSE 0 END AS issqlrole, 0 AS isapprole FROM {db}.__db_principals p"
+        Return "SELECT principal_id AS uid, name FROM {db}.__db_principals"
     End Function
 
     <CatalogView("sys.database_role_members")>
@@ -173,8 +142,8 @@ Public Module Logins
 
     <CatalogView("sys.database_permissions")>
     Function DatabasePermissions() As String
-        Return "SELECT class, CASE class WHEN 0 THEN 'DATABASE' WHEN 1 THEN 'OBJECT_OR_COLUMN' ELSE 'SCHEMA' END AS class_desc, major_id, 0 AS minor_id, " &
-            "grantee_principal_id, grantor_principal_id, type, permission_name, state, CASE state WHEN 'D' THEN 'DENY' ELSE 'GRANT' END AS state_desc FROM {db}.__db_permissions"
+        Return "SELECT class, CASE class WHEN 0 THEN 'DATABASE' ELSE 'SCHEMA' END AS class_desc, major_id, grantee_principal_id, permission_name, " &
+            "CASE state WHEN 'D' THEN 'DENY' ELSE 'GRANT' END AS state_desc FROM {db}.__db_permissions"
     End Function
 
     ''' <summary>dbo, guest, INFORMATION_SCHEMA, sys and the fixed roles' schemas (ids as their principals), and the

@@ -1,4 +1,4 @@
-' Stand-in for SQL Server's transaction log file, database files and maintenance: sys.database_files,
+' Stand-in for SQL Server's transaction log file, database files and maintenance: FILE_PAGES,
 ' FILEPROPERTY, DBCC SHRINKDATABASE / SHRINKFILE (VACUUM), DBCC CHECKDB (PRAGMA integrity_check), ALTER INDEX
 ' (REINDEX), INSERT .. EXEC, the recovery model (ALTER DATABASE .. SET RECOVERY) and sys.dm_server_services.
 ' The log file is the companion file __databases.log_file: page 0 holds its header (magic, next LSN, bytes in
@@ -9,7 +9,6 @@ Module TxLog
     Private Const Magic As String = "ETXLOG01", PageBytes As Integer = 8192
     Private Const InitialBytes As Long = 8L << 20, GrowthBytes As Long = 64L << 20, MinBytes As Long = 1L << 20
     Private ReadOnly Lock As New Object
-    Private ReadOnly Started As Date = Date.Now
 
     Friend Function LogFileOf(db As String) As String
         Return CStr(Server.MasterScalar("SELECT log_file FROM __databases WHERE name=@p0", db))
@@ -115,14 +114,24 @@ Module TxLog
         Return New List(Of (Id As Integer, Name As String, Path As String, IsLog As Boolean)) From {(1, CStr(r(0)(0)), CStr(r(0)(1)), False), (2, CStr(r(0)(0)) & "_log", CStr(r(0)(2)), True)}
     End Function
 
+    Friend Function Pages(bytes As Long) As Long
+        Return (bytes + PageBytes - 1) \ PageBytes
+    End Function
+
+    ''' <summary>Size in 8 KB pages of a file (0 when it is missing).</summary>
+    <SqlFunction("FILE_PAGES")>
+    Function FilePages(s As Session, a As Object()) As Object
+        Return SizePages(Convert.ToString(a(0)))
+    End Function
+
     Private Function SizePages(path As String) As Long
-        Return If(File.Exists(path), (New FileInfo(path).Length + PageBytes - 1) \ PageBytes, 0L)
+        Return If(File.Exists(path), Pages(New FileInfo(path).Length), 0L)
     End Function
 
     ''' <summary>8 KB pages in use: for the data file its SQLite pages less the free list (file header), for the log its
     ''' header page and records.</summary>
     Private Function UsedPages(f As (Id As Integer, Name As String, Path As String, IsLog As Boolean)) As Long
-        If f.IsLog Then Return (PageBytes + LogState(f.Path).Used + PageBytes - 1) \ PageBytes
+        If f.IsLog Then Return Pages(PageBytes + LogState(f.Path).Used)
         If Not File.Exists(f.Path) Then Return 0
         Dim h(99) As Byte
         Using fs As New FileStream(f.Path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
@@ -134,34 +143,15 @@ Module TxLog
                      Return v
                  End Function
         Dim pageSize = If(be(16, 2) = 1, 65536L, be(16, 2))
-        Return ((be(28, 4) - be(36, 4)) * pageSize + PageBytes - 1) \ PageBytes
+        Return Pages((be(28, 4) - be(36, 4)) * pageSize)
     End Function
 
-    <CatalogView("sys.database_files")>
-    Function DatabaseFiles() As String
-        Dim cols = " AS file_id, {0} AS type, '{1}' AS type_desc, {2} AS data_space_id, {3} AS name, {4} AS physical_name, 0 AS state, 'ONLINE' AS state_desc, FILE_PAGES({4}) AS size, {5} AS max_size, 8192 AS growth, 0 AS is_percent_growth FROM {{master}}.__databases d WHERE d.name = {{dbname}}"
-        Return "SELECT 1" & String.Format(cols, 0, "ROWS", 1, "d.name", "d.file", -1) & " UNION ALL SELECT 2" & String.Format(cols, 1, "LOG", 0, "d.name || '_log'", "d.log_file", 268435456)
-    End Function
-
+    ''' <summary>FILEPROPERTY(name, 'SpaceUsed').</summary>
     <SqlFunction("FILEPROPERTY")>
     Function FileProperty(s As Session, a As Object()) As Object
         Dim f = DbFiles(s.Database).FirstOrDefault(Function(x) x.Name.Equals(CStr(a(0)), StringComparison.OrdinalIgnoreCase))
-        If f.Name Is Nothing Then Return Nothing
-        Select Case CStr(a(1)).ToUpperInvariant()
-            Case "SPACEUSED" : Return UsedPages(f)
-            Case "ISLOGFILE" : Return If(f.IsLog, 1L, 0L)
-            Case "ISPRIMARYFILE" : Return If(f.IsLog, 0L, 1L)
-            Case "ISREADONLY" : Return 0L
-        End Select
-        Return Nothing
+        Return If(f.Name Is Nothing OrElse Not "SpaceUsed".Equals(CStr(a(1)), StringComparison.OrdinalIgnoreCase), Nothing, CObj(UsedPages(f)))
     End Function
-
-    Private Sub Vacuum(db As String)
-        Using c = Server.Open(db), cmd = c.CreateCommand()
-            cmd.CommandText = "VACUUM"
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
 
     Private Function DbArg(s As Session, text As String) As String
         Dim db = If(text = "" OrElse text = "0", s.Database, TSql.Unquote(text))
@@ -181,12 +171,12 @@ Module TxLog
         s.Send(rs)
     End Sub
 
-    Private Const DbArgPat As String = "(?<db>N?'(?:[^']|'')*'|""[^""]+""|\[[^\]]+\]|[\w$#@]+)"
+    Private Const DbArgPat As String = "(?<db>N?'(?:[^']|'')*'|" & TSql.NamePat & ")"
 
     <Statement("^DBCC\s+SHRINKDATABASE\s*\(\s*" & DbArgPat & "\s*(?:,\s*(?<pct>\d+)\s*)?(?:,\s*\w+\s*)?\)(?:\s+WITH\s+NO_INFOMSGS)?$")>
     Sub ShrinkDatabase(s As Session, m As Match)
         Dim db = DbArg(s, m.Groups("db").Value), files = DbFiles(db)
-        Vacuum(db)
+        Server.ExecOn(db, "VACUUM")
         Dim pct = If(m.Groups("pct").Success, Math.Min(99, CInt(m.Groups("pct").Value)), 0)
         Shrink(files(1).Path, UsedPages(files(1)) * PageBytes * 100 \ (100 - pct))
         SendShrink(s, db, files)
@@ -201,7 +191,7 @@ Module TxLog
         If f.IsLog Then
             Shrink(f.Path, target)
         ElseIf target < New FileInfo(f.Path).Length Then
-            Vacuum(s.Database)
+            Server.ExecOn(s.Database, "VACUUM")
         End If
         SendShrink(s, s.Database, {f})
     End Sub
@@ -210,14 +200,9 @@ Module TxLog
     <Statement("^DBCC\s+CHECKDB(?:\s*\(\s*" & DbArgPat & "?\s*(?:,\s*\w+\s*)?\))?(?:\s+WITH\s+(?<opts>.*))?$")>
     Sub CheckDb(s As Session, m As Match)
         Dim db = DbArg(s, m.Groups("db").Value), opts = m.Groups("opts").Value.ToUpperInvariant()
-        Dim problems As New List(Of String)
-        Using c = Server.Open(db), cmd = c.CreateCommand()
-            cmd.CommandText = "PRAGMA integrity_check"
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    If r.GetString(0) <> "ok" Then problems.Add(r.GetString(0))
-                End While
-            End Using
+        Dim problems As List(Of String)
+        Using c = Server.Open(db)
+            problems = Server.Rows(c, "PRAGMA integrity_check").Select(Function(r) CStr(r(0))).Where(Function(x) x <> "ok").ToList()
         End Using
         Dim id = CLng(Server.MasterScalar("SELECT database_id FROM __databases WHERE name=@p0", db))
         Dim msgs As New List(Of (Num As Integer, Level As Integer, Text As String))
@@ -253,16 +238,14 @@ Module TxLog
         s.Exec($"REINDEX {sch}.{TSql.Quote(If(ix.Equals("ALL", StringComparison.OrdinalIgnoreCase), tbl, ix))}")
     End Sub
 
-    <Statement("^ALTER\s+DATABASE\s+(?<db>\[(?:[^\]]|\]\])+\]|\S+)\s+SET\s+RECOVERY\s+(?<m>FULL|BULK_LOGGED|SIMPLE)(?:\s+WITH\s+.*)?$", Order:=-10)>
+    <Statement("^ALTER\s+DATABASE\s+" & Logins.Nm & "\s+SET\s+RECOVERY\s+(?<m>FULL|BULK_LOGGED|SIMPLE)(?:\s+WITH\s+.*)?$")>
     Sub SetRecovery(s As Session, m As Match)
-        Dim db = TSql.Unquote(m.Groups("db").Value)
-        If Server.DbFile(db) Is Nothing Then Throw New SqlError(5011, $"User does not have permission to alter database '{db}', the database does not exist, or the database is not in a state that allows access checks.")
-        db = Server.DbName(db)
+        Dim db = Databases.RequireDatabase(m)
         If db.Equals("tempdb", StringComparison.OrdinalIgnoreCase) Then Throw New SqlError(5058, "Option 'RECOVERY' cannot be set in database 'tempdb'.")
         Dim model = Array.IndexOf(Backups.RecoveryModels, m.Groups("m").Value.ToUpperInvariant()) + 1
         Server.MasterExec("UPDATE __databases SET recovery_model=@p0 WHERE name=@p1", model, db)
         If model = 3 Then
-            Backups.BreakLogChain(db)
+            Server.ExecOn(db, "UPDATE __backup_base SET log_chain=0") ' BACKUP LOG then needs a new full or differential backup
             Truncate(LogFileOf(db))
         End If
     End Sub
@@ -283,9 +266,6 @@ Module TxLog
 
     <CatalogView("sys.dm_server_services")>
     Function ServerServices() As String
-        Return $"SELECT 'SQL Server (' || AT_SERVICENAME() || ')' AS servicename, 2 AS startup_type, 'Automatic' AS startup_type_desc, 4 AS status,
-            'Running' AS status_desc, {Environment.ProcessId} AS process_id, '{Server.DateText(Started)}' AS last_startup_time,
-            '{Environment.UserName.Replace("'", "''")}' AS service_account, '{Environment.ProcessPath.Replace("'", "''")}' AS filename,
-            'N' AS is_clustered, NULL AS cluster_nodename, 'Y' AS instant_file_initialization_enabled"
+        Return $"SELECT 'SQL Server (' || AT_SERVICENAME() || ')' AS servicename, '{Environment.UserName.Replace("'", "''")}' AS service_account"
     End Function
 End Module

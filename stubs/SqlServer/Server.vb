@@ -27,8 +27,7 @@ Public Module Server
             collation_name nvarchar(128), recovery_model tinyint, state tinyint DEFAULT 0, user_access tinyint DEFAULT 0, is_read_only bit DEFAULT 0)")
         MasterExec("CREATE TABLE IF NOT EXISTS __principals(principal_id INTEGER PRIMARY KEY, name nvarchar(128) COLLATE NOCASE UNIQUE NOT NULL,
             sid varbinary(85), type char(1), is_disabled bit DEFAULT 0, create_date datetime, modify_date datetime,
-            default_database_name nvarchar(128), default_language_name nvarchar(128), pwd_hash nvarchar(200),
-            is_policy_checked bit DEFAULT 0, is_expiration_checked bit DEFAULT 0)")
+            default_database_name nvarchar(128), pwd_hash nvarchar(200), is_policy_checked bit DEFAULT 0)")
         MasterExec("CREATE TABLE IF NOT EXISTS __role_members(role_principal_id int, member_principal_id int, PRIMARY KEY(role_principal_id, member_principal_id))")
         MasterExec("CREATE TABLE IF NOT EXISTS __sessions(spid INTEGER PRIMARY KEY, login_name nvarchar(128), database_name nvarchar(128),
             host_name nvarchar(128), program_name nvarchar(128), host_process_id int, login_time datetime, last_batch datetime, status nvarchar(30))")
@@ -36,7 +35,7 @@ Public Module Server
         Dim now = NowText()
         Dim roles = {"sa", "public", "sysadmin", "securityadmin", "serveradmin", "setupadmin", "processadmin", "diskadmin", "dbcreator", "bulkadmin"}
         For i = 0 To roles.Length - 1
-            MasterExec("INSERT OR IGNORE INTO __principals(principal_id, name, sid, type, create_date, modify_date, default_database_name, default_language_name) VALUES(@p0, @p1, @p2, @p3, @p4, @p4, 'master', 'us_english')",
+            MasterExec("INSERT OR IGNORE INTO __principals(principal_id, name, sid, type, create_date, modify_date, default_database_name) VALUES(@p0, @p1, @p2, @p3, @p4, @p4, 'master')",
                        i + 1, roles(i), If(i = 0, New Byte() {1}, New Byte() {CByte(i + 1)}), If(i = 0, "S", "R"), now)
         Next
         MasterExec("UPDATE __principals SET pwd_hash=@p0 WHERE principal_id=1", HashPassword(Settings.SaPassword))
@@ -102,11 +101,16 @@ Public Module Server
         Return If(CStr(MasterScalar("SELECT name FROM __databases WHERE name=@p0", name)), name)
     End Function
 
+    ' The file of a database; error 911 when unknown.
+    Public Function RequireFile(name As String) As String
+        Dim f = DbFile(name)
+        If f Is Nothing Then Throw New SqlError(911, $"Database '{name}' does not exist. Make sure that the name is entered correctly.")
+        Return f
+    End Function
+
     ' A new SQLite connection on the database's file (caller disposes).
     Public Function Open(name As String) As SqliteConnection
-        Dim file = DbFile(name)
-        If file Is Nothing Then Throw New SqlError(911, $"Database '{name}' does not exist. Make sure that the name is entered correctly.")
-        Dim c As New SqliteConnection($"Data Source={file};Pooling=False;Foreign Keys=True")
+        Dim c As New SqliteConnection($"Data Source={RequireFile(name)};Pooling=False;Foreign Keys=True")
         c.Open()
         Return c
     End Function
@@ -121,9 +125,22 @@ Public Module Server
         Return x
     End Function
 
-    Public Function ReadRows(c As SqliteCommand) As List(Of Object())
+    Public Function Exec(c As SqliteConnection, sql As String, ParamArray args As Object()) As Integer
+        Using x = Cmd(c, sql, args)
+            Return x.ExecuteNonQuery()
+        End Using
+    End Function
+
+    ' Runs an SQLite statement on a database's file through a connection of its own.
+    Public Sub ExecOn(db As String, sql As String, ParamArray args As Object())
+        Using c = Open(db)
+            Exec(c, sql, args)
+        End Using
+    End Sub
+
+    Public Function Rows(c As SqliteConnection, sql As String, ParamArray args As Object()) As List(Of Object())
         Dim l As New List(Of Object())
-        Using r = c.ExecuteReader()
+        Using x = Cmd(c, sql, args), r = x.ExecuteReader()
             While r.Read()
                 Dim v(r.FieldCount - 1) As Object
                 For i = 0 To v.Length - 1 : v(i) = If(r.IsDBNull(i), Nothing, r.GetValue(i)) : Next
@@ -133,30 +150,21 @@ Public Module Server
         Return l
     End Function
 
-    ' Runs an SQLite statement on master's file (server-level tables, no schema prefix).
+    ' SQLite statements on master's file (server-level tables, no schema prefix).
     Public Function MasterExec(sql As String, ParamArray args As Object()) As Integer
         SyncLock masterLock
-            Using c = Cmd(masterConn, sql, args)
-                Return c.ExecuteNonQuery()
-            End Using
-        End SyncLock
-    End Function
-
-    Public Function MasterScalar(sql As String, ParamArray args As Object()) As Object
-        SyncLock masterLock
-            Using c = Cmd(masterConn, sql, args)
-                Dim v = c.ExecuteScalar()
-                Return If(TypeOf v Is DBNull, Nothing, v)
-            End Using
+            Return Exec(masterConn, sql, args)
         End SyncLock
     End Function
 
     Public Function MasterRows(sql As String, ParamArray args As Object()) As List(Of Object())
         SyncLock masterLock
-            Using c = Cmd(masterConn, sql, args)
-                Return ReadRows(c)
-            End Using
+            Return Rows(masterConn, sql, args)
         End SyncLock
+    End Function
+
+    Public Function MasterScalar(sql As String, ParamArray args As Object()) As Object
+        Return MasterRows(sql, args).FirstOrDefault()?(0)
     End Function
 
     ' Salted SHA-256 of a password, stored as "sha256:salt:hash" (hex).

@@ -103,10 +103,9 @@ Public Class Session
 
     ' Opens the SQLite connection on the database's file (the current database).
     Public Sub OpenDatabase(name As String)
-        Dim file = Server.DbFile(name)
-        If file Is Nothing Then Throw New SqlError(911, $"Database '{name}' does not exist. Make sure that the name is entered correctly.")
+        Dim c = Server.Open(name)
         Close()
-        Conn = Server.Open(name)
+        Conn = c
         Database = Server.DbName(name)
         For Each f In Registry.Functions
             Dim fn = f.Value
@@ -169,14 +168,8 @@ Public Class Session
         If String.Equals(db, "temp", StringComparison.OrdinalIgnoreCase) Then Return "temp"
         Dim q As String = Nothing
         If attached.TryGetValue(db, q) Then Return q
-        Dim file = Server.DbFile(db)
-        If file Is Nothing Then Throw New SqlError(911, $"Database '{db}' does not exist. Make sure that the name is entered correctly.")
         q = TSql.Quote(Server.DbName(db))
-        Using c = Conn.CreateCommand()
-            c.CommandText = "ATTACH DATABASE @f AS " & q
-            c.Parameters.AddWithValue("@f", file)
-            c.ExecuteNonQuery()
-        End Using
+        Server.Exec(Conn, "ATTACH DATABASE @p0 AS " & q, Server.RequireFile(db))
         attached(db) = q
         Return q
     End Function
@@ -205,27 +198,16 @@ Public Class Session
         Return Regex.Replace(text, "\{(master|msdb|db:([^}]+))\}", Function(m) Schema(If(m.Groups(2).Success, m.Groups(2).Value, m.Groups(1).Value)))
     End Function
 
-    Public Function Command(text As String, args As Object()) As SqliteCommand
-        Return Server.Cmd(Conn, Sql(text), args)
-    End Function
-
     Public Function Exec(text As String, ParamArray args As Object()) As Integer
-        Using c = Command(text, args)
-            Return c.ExecuteNonQuery()
-        End Using
+        Return Server.Exec(Conn, Sql(text), args)
     End Function
 
     Public Function Rows(text As String, ParamArray args As Object()) As List(Of Object())
-        Using c = Command(text, args)
-            Return Server.ReadRows(c)
-        End Using
+        Return Server.Rows(Conn, Sql(text), args)
     End Function
 
     Public Function Scalar(text As String, ParamArray args As Object()) As Object
-        Using c = Command(text, args)
-            Dim v = c.ExecuteScalar()
-            Return If(TypeOf v Is DBNull, Nothing, v)
-        End Using
+        Return Rows(text, args).FirstOrDefault()?(0)
     End Function
 
     ' Sends a result set (or keeps it when a nested batch is captured) and sets Count.

@@ -1,5 +1,5 @@
 ' Stand-in for SQL Server's instance configuration: the settings the stand-in reads from the
-' environment at start (names in LAYOUT.md / README).
+' environment at start (names in the README).
 Public Module Settings
     Private Function Env(name As String, dft As String) As String
         Dim v = Environment.GetEnvironmentVariable(name)
@@ -13,10 +13,5 @@ Public Module Settings
     Public ReadOnly ServerName As String = Env("ELRETIX_SQL_SERVERNAME", Environment.MachineName)
     Public ReadOnly Edition As String = Env("ELRETIX_SQL_EDITION", "Developer Edition (64-bit)")
     Public ReadOnly MajorVersion As Integer = CInt(Env("ELRETIX_SQL_VERSION", "15"))
-    Public ReadOnly Property ProductVersion As String
-        Get
-            Return MajorVersion & ".0.2000.5"
-        End Get
-    End Property
     Public Const Collation As String = "SQL_Latin1_General_CP1_CI_AS"
 End Module

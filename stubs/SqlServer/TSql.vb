@@ -14,6 +14,9 @@ Public Class Tok
 End Class
 
 Public Module TSql
+    ''' <summary>Regex of a name: [x], "x" or a bare word.</summary>
+    Public Const NamePat As String = "(?:\[(?:[^\]]|\]\])+\]|""[^""]+""|[\w@#$]+)"
+
     Public Function Quote(name As String) As String
         Return """" & name.Replace("""", """""") & """"
     End Function
@@ -169,7 +172,7 @@ Public Module TSql
         Return Join(t)
     End Function
 
-    Private Function Depths(t As List(Of Tok)) As Integer()
+    Friend Function Depths(t As List(Of Tok)) As Integer()
         Dim d(t.Count - 1) As Integer, x = 0
         For i = 0 To t.Count - 1
             If t(i).Text = ")" AndAlso t(i).Kind = "O"c Then x -= 1
@@ -390,7 +393,6 @@ Public Module TSql
     Private Function SqliteType(typ As String) As String
         Select Case TypeHint(typ)
             Case "datetime" : Return "=DT"
-            Case "bit" : Return "=BIT"
             Case "float" : Return "REAL"
             Case "int", "bigint" : Return "INTEGER"
             Case "decimal" : Return "NUMERIC"

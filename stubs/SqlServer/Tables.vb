@@ -9,7 +9,7 @@
 Imports System.Runtime.CompilerServices
 
 Public Module Tables
-    Private Const P1 As String = "(?:\[(?:[^\]]|\]\])+\]|""[^""]+""|[\w#@$]+)"
+    Private Const P1 As String = TSql.NamePat
     Private Const TblPat As String = P1 & "(?:\s*\.\s*" & P1 & "){0,2}"
     Private Const NmX As String = "(?<t>" & TblPat & ")"
     Private ReadOnly CI As StringComparer = StringComparer.OrdinalIgnoreCase
@@ -22,13 +22,10 @@ Public Module Tables
 
     <DatabaseSetup>
     Sub InitDb(c As SqliteConnection, db As String)
-        Using cmd = c.CreateCommand()
-            cmd.CommandText = "CREATE TABLE IF NOT EXISTS __keys(name nvarchar(128) COLLATE NOCASE PRIMARY KEY, type char(2), tbl nvarchar(256) COLLATE NOCASE,
+        Server.Exec(c, "CREATE TABLE IF NOT EXISTS __keys(name nvarchar(128) COLLATE NOCASE PRIMARY KEY, type char(2), tbl nvarchar(256) COLLATE NOCASE,
                 ref_tbl nvarchar(256) COLLATE NOCASE, is_disabled bit DEFAULT 0, is_not_trusted bit DEFAULT 0, del tinyint DEFAULT 0, upd tinyint DEFAULT 0);
                 CREATE TABLE IF NOT EXISTS __key_cols(name nvarchar(128) COLLATE NOCASE, ord int, col nvarchar(128) COLLATE NOCASE, ref_col nvarchar(128) COLLATE NOCASE);
-                CREATE TABLE IF NOT EXISTS __identity(tbl nvarchar(256) COLLATE NOCASE PRIMARY KEY, col nvarchar(128), seed int, incr int, cur int, used int DEFAULT 0);"
-            cmd.ExecuteNonQuery()
-        End Using
+                CREATE TABLE IF NOT EXISTS __identity(tbl nvarchar(256) COLLATE NOCASE PRIMARY KEY, col nvarchar(128), seed int, incr int, cur int, used int DEFAULT 0);")
     End Sub
 
     Private Function Lit(x As String) As String
@@ -386,7 +383,6 @@ Public Module Tables
         Select Case CStr(a(1)).ToLowerInvariant()
             Case "tablehasforeignref" : Return If(s.Scalar("SELECT 1 FROM main.__keys WHERE type='F' AND ref_tbl=@p0", tbl) Is Nothing, 0, 1)
             Case "tablehasidentity" : Return If(s.Scalar("SELECT 1 FROM main.__identity WHERE tbl=@p0", tbl) Is Nothing, 0, 1)
-            Case "isusertable" : Return 1
         End Select
         Return Nothing
     End Function
@@ -397,12 +393,7 @@ Public Module Tables
     <Rewrite(Order:=10)>
     Function NestedJoins(s As Session, sql As String) As String
         If Regex.Matches(sql, "\bJOIN\b", RegexOptions.IgnoreCase).Count < 2 Then Return sql
-        Dim t = TSql.Lex(sql), dep(t.Count - 1) As Integer, d = 0, changed = False
-        For i = 0 To t.Count - 1
-            If t(i).Kind = "O"c AndAlso t(i).Text = ")" Then d -= 1
-            dep(i) = d
-            If t(i).Kind = "O"c AndAlso t(i).Text = "(" Then d += 1
-        Next
+        Dim t = TSql.Lex(sql), dep = TSql.Depths(t), changed = False
         Dim inner = Function(j As Integer) Not t(j - 1).Is_("LEFT", "RIGHT", "FULL", "OUTER", "CROSS")
         Dim pend As New Dictionary(Of Integer, Stack(Of Integer))
         For i = 1 To t.Count - 1
@@ -444,30 +435,28 @@ Public Module Tables
     ' ---- catalog views ----
     <CatalogView("sys.tables")>
     Function SysTables() As String
-        Return "SELECT OBJ_ID(m.name) AS object_id, OBJ_NAME(m.name) COLLATE NOCASE AS name, NULL AS principal_id, SCHEMA_ID(OBJ_SCHEMA(m.name)) AS schema_id,
-            0 AS parent_object_id, 'U' AS type, 'USER_TABLE' AS type_desc FROM {db}.sqlite_master m WHERE m.type='table' AND " & Core.UserTable("m.name")
+        Return "SELECT OBJ_ID(m.name) AS object_id, OBJ_NAME(m.name) COLLATE NOCASE AS name, SCHEMA_ID(OBJ_SCHEMA(m.name)) AS schema_id
+            FROM {db}.sqlite_master m WHERE m.type='table' AND " & Core.UserTable("m.name")
     End Function
 
     <CatalogView("sys.objects")>
     Function SysObjectsKeys() As String
-        Return "SELECT OBJ_ID(OBJ_SCHEMA(k.tbl), k.name), k.name, SCHEMA_ID(OBJ_SCHEMA(k.tbl)), OBJ_ID(k.tbl), k.type,
-            CASE k.type WHEN 'F' THEN 'FOREIGN_KEY_CONSTRAINT' ELSE 'PRIMARY_KEY_CONSTRAINT' END, 0 FROM {db}.__keys k"
+        Return "SELECT OBJ_ID(OBJ_SCHEMA(k.tbl), k.name), k.name, SCHEMA_ID(OBJ_SCHEMA(k.tbl)), k.type FROM {db}.__keys k"
     End Function
 
     Private Const Actions As String = "CASE {0} WHEN 1 THEN 'CASCADE' WHEN 2 THEN 'SET_NULL' WHEN 3 THEN 'SET_DEFAULT' ELSE 'NO_ACTION' END"
 
     <CatalogView("sys.foreign_keys")>
     Function SysForeignKeys() As String
-        Return "SELECT k.name COLLATE NOCASE AS name, OBJ_ID(OBJ_SCHEMA(k.tbl), k.name) AS object_id, NULL AS principal_id, SCHEMA_ID(OBJ_SCHEMA(k.tbl)) AS schema_id,
-            OBJ_ID(k.tbl) AS parent_object_id, 'F' AS type, 'FOREIGN_KEY_CONSTRAINT' AS type_desc, 0 AS is_ms_shipped, OBJ_ID(k.ref_tbl) AS referenced_object_id,
-            k.is_disabled, k.is_not_trusted, 0 AS is_not_for_replication, k.del AS delete_referential_action, " & String.Format(Actions, "k.del") & " AS delete_referential_action_desc,
-            k.upd AS update_referential_action, " & String.Format(Actions, "k.upd") & " AS update_referential_action_desc, 0 AS is_system_named
-            FROM {db}.__keys k WHERE k.type='F'"
+        Return "SELECT k.name COLLATE NOCASE AS name, OBJ_ID(OBJ_SCHEMA(k.tbl), k.name) AS object_id, SCHEMA_ID(OBJ_SCHEMA(k.tbl)) AS schema_id,
+            OBJ_ID(k.tbl) AS parent_object_id, 0 AS is_ms_shipped, OBJ_ID(k.ref_tbl) AS referenced_object_id, k.is_disabled, k.is_not_trusted,
+            k.del AS delete_referential_action, " & String.Format(Actions, "k.del") & " AS delete_referential_action_desc,
+            k.upd AS update_referential_action, " & String.Format(Actions, "k.upd") & " AS update_referential_action_desc FROM {db}.__keys k WHERE k.type='F'"
     End Function
 
     <CatalogView("sys.foreign_key_columns")>
     Function SysForeignKeyColumns() As String
-        Return "SELECT OBJ_ID(OBJ_SCHEMA(k.tbl), k.name) AS constraint_object_id, c.ord AS constraint_column_id,
+        Return "SELECT OBJ_ID(OBJ_SCHEMA(k.tbl), k.name) AS constraint_object_id,
             OBJ_ID(k.tbl) AS parent_object_id, (SELECT cid + 1 FROM {db}.pragma_table_info(k.tbl) WHERE name=c.col COLLATE NOCASE) AS parent_column_id,
             OBJ_ID(k.ref_tbl) AS referenced_object_id, (SELECT cid + 1 FROM {db}.pragma_table_info(k.ref_tbl) WHERE name=c.ref_col COLLATE NOCASE) AS referenced_column_id
             FROM {db}.__keys k JOIN {db}.__key_cols c ON c.name=k.name WHERE k.type='F'"
@@ -475,16 +464,16 @@ Public Module Tables
 
     <CatalogView("sys.identity_columns")>
     Function SysIdentityColumns() As String
-        Return "SELECT OBJ_ID(i.tbl) AS object_id, i.col COLLATE NOCASE AS name, (SELECT cid + 1 FROM {db}.pragma_table_info(i.tbl) WHERE name=i.col COLLATE NOCASE) AS column_id,
-            i.seed AS seed_value, i.incr AS increment_value, CASE WHEN i.used=1 THEN i.cur END AS last_value FROM {db}.__identity i"
+        Return "SELECT OBJ_ID(i.tbl) AS object_id, i.col COLLATE NOCASE AS name, i.seed AS seed_value, i.incr AS increment_value,
+            CASE WHEN i.used=1 THEN i.cur END AS last_value FROM {db}.__identity i"
     End Function
 
-    Private Const KeyCols As String = "SELECT {dbname} AS CONSTRAINT_CATALOG, OBJ_SCHEMA(k.tbl) COLLATE NOCASE AS CONSTRAINT_SCHEMA, k.name COLLATE NOCASE AS CONSTRAINT_NAME,
-            {dbname} AS TABLE_CATALOG, OBJ_SCHEMA(k.tbl) COLLATE NOCASE AS TABLE_SCHEMA, OBJ_NAME(k.tbl) COLLATE NOCASE AS TABLE_NAME, "
+    Private Const KeyCols As String = "SELECT OBJ_SCHEMA(k.tbl) COLLATE NOCASE AS CONSTRAINT_SCHEMA, k.name COLLATE NOCASE AS CONSTRAINT_NAME,
+            OBJ_SCHEMA(k.tbl) COLLATE NOCASE AS TABLE_SCHEMA, OBJ_NAME(k.tbl) COLLATE NOCASE AS TABLE_NAME, "
 
     <CatalogView("INFORMATION_SCHEMA.TABLE_CONSTRAINTS")>
     Function InfoTableConstraints() As String
-        Return KeyCols & "CASE k.type WHEN 'F' THEN 'FOREIGN KEY' ELSE 'PRIMARY KEY' END AS CONSTRAINT_TYPE, 'NO' AS IS_DEFERRABLE, 'NO' AS INITIALLY_DEFERRED FROM {db}.__keys k"
+        Return KeyCols & "CASE k.type WHEN 'F' THEN 'FOREIGN KEY' ELSE 'PRIMARY KEY' END AS CONSTRAINT_TYPE FROM {db}.__keys k"
     End Function
 
     <CatalogView("INFORMATION_SCHEMA.KEY_COLUMN_USAGE")>
