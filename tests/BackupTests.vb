@@ -229,12 +229,7 @@ Public Class BackupTests
     <Fact>
     Public Sub F3_LogFileMgr_MoreTools_ShrinksTheLogAndSetsSimpleRecovery()
         Dim intChoice = 3
-        Using cnn = OpenSa(), frm As New frmLogFileMgr, dc As New DialogCloser(Function(f)
-                                                                                If f.Name <> "frmValueDlg" Then Return False
-                                                                                Ctl(Of ListView)(f, "lvwValues").Items.Cast(Of ListViewItem).First(Function(i) CInt(i.Tag) = intChoice).Selected = True
-                                                                                f.DialogResult = DialogResult.OK
-                                                                                Return True
-                                                                            End Function)
+        Using cnn = OpenSa(), frm As New frmLogFileMgr, dc As New DialogCloser(Function(f) ChooseValue(f, intChoice))
             Dim db = NewDb(cnn)
             frm.cnn = cnn
             frm.ShowLogFileInfo(db)

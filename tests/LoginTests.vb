@@ -124,12 +124,7 @@ Public Class LoginTests
         End Using
         Using frm As New frmLoginAndPermission
             frm.Show()
-            Using dc As New DialogCloser(Function(f)
-                                             If f.Name <> "frmValueDlg" Then Return FillLogin(f)
-                                             Ctl(Of ListView)(f, "lvwValues").Items.Cast(Of ListViewItem).First(Function(i) CInt(i.Tag) = 2).Selected = True
-                                             f.DialogResult = DialogResult.OK
-                                             Return True
-                                         End Function)
+            Using dc As New DialogCloser(Function(f) ChooseValue(f, 2) OrElse FillLogin(f))
                 Invoke(frm, "btnSrvCnn_Click")
                 Assert.Empty(dc.Texts)
             End Using

@@ -108,12 +108,7 @@ Public Class ServerTests
     ''' <summary>A11: the Windows consoles can't start here; their error boxes are shown.</summary>
     <Fact>
     Public Sub A11_WindowsConsoles_ShowTheirErrors()
-        Using dc As New DialogCloser(Function(f)
-                                         If f.Name <> "frmValueDlg" Then Return False
-                                         Ctl(Of ListView)(f, "lvwValues").Items.Cast(Of ListViewItem).First(Function(i) CInt(i.Tag) = 15).Selected = True
-                                         f.DialogResult = DialogResult.OK
-                                         Return True
-                                     End Function)
+        Using dc As New DialogCloser(Function(f) ChooseValue(f, 15))
             mgmt.OpenSqlSrvConfigMgr()
             Assert.Single(dc.Texts)
             Using frm As New frmLogin

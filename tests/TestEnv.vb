@@ -78,6 +78,14 @@ Public Module TestEnv
         Return CType(frm.Controls.Find(strName, True).First(), T)
     End Function
 
+    ''' <summary>For DialogCloser.OnForm: in the value dialog, picks the entry with value intValue and confirms it.</summary>
+    Public Function ChooseValue(f As Form, intValue As Integer) As Boolean
+        If f.Name <> "frmValueDlg" Then Return False
+        Ctl(Of ListView)(f, "lvwValues").Items.Cast(Of ListViewItem).First(Function(i) CInt(i.Tag) = intValue).Selected = True
+        f.DialogResult = DialogResult.OK
+        Return True
+    End Function
+
     ''' <summary>Calls a private member (an event handler such as btnX_Click) of a form or class.</summary>
     Public Sub Invoke(obj As Object, strMethod As String, ParamArray args() As Object)
         Dim mi As MethodInfo = obj.GetType.GetMethod(strMethod, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
