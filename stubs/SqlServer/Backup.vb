@@ -73,7 +73,7 @@ Module Backups
             act()
         Catch ex As SqlError
             Engine.Log($"{s.Spid} ERROR {ex.Number}: {ex.Message}")
-            s.Out.Message(True, ex.Number, ex.State, ex.Cls, ex.Message)
+            s.Out.Message(True, ex.Number, 1, ex.Cls, ex.Message)
             Throw New SqlError(3013, what & " is terminating abnormally.")
         End Try
     End Sub

@@ -1,4 +1,4 @@
-' Stand-in for SQL Server's USE statement, its built-in functions
+' Stand-in for SQL Server's built-in functions
 ' (OBJECT_ID, SERVERPROPERTY, @@SERVERNAME, GETDATE, ...) and the core catalog views (sys.databases,
 ' sys.server_principals, sys.sysprocesses, sys.objects, INFORMATION_SCHEMA.TABLES).
 Imports System.Globalization
@@ -8,12 +8,6 @@ Public Module Core
     Public Function UserTable(col As String) As String
         Return $"{col} NOT LIKE '\_\_%' ESCAPE '\' AND {col} NOT LIKE 'sqlite\_%' ESCAPE '\'"
     End Function
-
-    ' ---- statements ----
-    <Statement("^USE\s+(?<db>.+)$")>
-    Sub Use(s As Session, m As Match)
-        s.UseDatabase(TSql.Unquote(m.Groups("db").Value))
-    End Sub
 
     ' ---- functions ----
     <SqlFunction("GETDATE")>

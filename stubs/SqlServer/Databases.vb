@@ -37,7 +37,7 @@ Public Module Databases
     End Function
 
     ''' <summary>USE: a second session may not enter a SINGLE_USER database that already has its one user.</summary>
-    <Statement("^USE\s+(?<db>.+)$", Order:=-1)>
+    <Statement("^USE\s+(?<db>.+)$")>
     Sub Use(s As Session, m As Match)
         Dim name = TSql.Unquote(m.Groups("db").Value)
         If CLng(If(Server.MasterScalar("SELECT user_access FROM __databases WHERE name=@p0", name), 0L)) = 1 AndAlso UsersOf(name, s).Count > 0 Then

@@ -37,7 +37,11 @@ Public Module Engine
                 For k = 0 To r.Pars.Count - 1
                     p(If(r.Pars(k).Name = "", (k + 1).ToString(), r.Pars(k).Name.TrimStart("@"c))) = r.Pars(k).Value
                 Next
-                CallProcedure(s, name, p)
+                Dim h As Action(Of Session, Dictionary(Of String, Object)) = Nothing
+                If Not Registry.Procedures.TryGetValue(name, h) Then Throw New SqlError(2812, $"Could not find stored procedure '{name}'.")
+                s.Count = -1 : s.Sent = False
+                h(s, p)
+                If s.Count >= 0 Then s.Out.Done(&HFF, &H11, &HC3, s.Count)
             End If
             s.Out.ReturnStatus(0)
             s.Out.Done(&HFE, 0, &HE0, 0)
@@ -49,43 +53,24 @@ Public Module Engine
         s.Out.Finish()
     End Sub
 
-    Public Sub CallProcedure(s As Session, name As String, p As Dictionary(Of String, Object))
-        Dim h As Action(Of Session, Dictionary(Of String, Object)) = Nothing
-        If Not Registry.Procedures.TryGetValue(name, h) Then Throw New SqlError(2812, $"Could not find stored procedure '{name}'.")
-        s.Count = -1 : s.Sent = False
-        h(s, p)
-        If s.Count >= 0 Then s.Out.Done(&HFF, &H11, &HC3, s.Count)
-    End Sub
-
     Private Sub WriteError(s As Session, ex As Exception, doneToken As Integer)
         Dim e = MapError(ex)
         Log($"{s.Spid} ERROR {e.Number}: {e.Message}" & If(TypeOf ex Is SqlError OrElse TypeOf ex Is SqliteException, "", vbLf & ex.ToString()))
-        s.Out.Message(True, e.Number, e.State, e.Cls, e.Message)
+        s.Out.Message(True, e.Number, 1, e.Cls, e.Message)
         s.Out.Done(doneToken, 2, 0, 0)
     End Sub
 
     ' Runs the statements of a batch; an error ends the batch.
     Public Sub RunStatements(s As Session, text As String)
-        For Each st In TSql.Split(text)
-            RunStatement(s, st)
+        For Each t In TSql.Split(text)
+            Log($"{s.Spid} [{s.Database}] {t}")
+            s.Count = -1 : s.Sent = False
+            Dim h = Registry.Statements.FirstOrDefault(Function(x) x.Rx.IsMatch(t)), curCmd = 0
+            If h.Rx Is Nothing Then curCmd = Generic(s, t) Else h.Handler(s, h.Rx.Match(t))
+            If Not s.Sent OrElse s.Count >= 0 Then
+                s.Out.Done(If(s.InProc, &HFF, &HFD), 1 Or If(s.Count >= 0, &H10, 0), curCmd, Math.Max(0, s.Count))
+            End If
         Next
-    End Sub
-
-    Public Sub RunStatement(s As Session, stmt As String)
-        Dim t = stmt.Trim().TrimEnd(";"c).Trim()
-        If t = "" Then Return
-        Log($"{s.Spid} [{s.Database}] {t}")
-        s.Count = -1 : s.Sent = False
-        Dim curCmd = 0
-        Dim handled = False
-        For Each h In Registry.Statements
-            Dim m = h.Rx.Match(t)
-            If m.Success Then h.Handler(s, m) : handled = True : Exit For
-        Next
-        If Not handled Then curCmd = Generic(s, t)
-        If Not s.Sent OrElse s.Count >= 0 Then
-            s.Out.Done(If(s.InProc, &HFF, &HFD), 1 Or If(s.Count >= 0, &H10, 0), curCmd, Math.Max(0, s.Count))
-        End If
     End Sub
 
     ' Rewrites a statement to SQLite and runs it there. Returns the TDS command code.
@@ -98,14 +83,7 @@ Public Module Engine
             For Each p In s.Params
                 cmd.Parameters.AddWithValue(p.Key, If(Session.SqliteValue(p.Value), DBNull.Value))
             Next
-            Dim r As SqliteDataReader
-            Try
-                r = cmd.ExecuteReader()
-            Catch ex As SqliteException
-                Log($"{s.Spid} SQLite: {sql}")
-                Throw
-            End Try
-            Using r
+            Using r = cmd.ExecuteReader()
                 If r.FieldCount > 0 Then
                     s.Send(ResultSet.FromReader(r, hints))
                 ElseIf kw = "INSERT" OrElse kw = "UPDATE" OrElse kw = "DELETE" Then
@@ -133,7 +111,7 @@ Public Module Engine
     ' SQLite and other errors as the SQL Server errors a client expects.
     Public Function MapError(ex As Exception) As SqlError
         If TypeOf ex Is SqlError Then Return CType(ex, SqlError)
-        If ex.InnerException IsNot Nothing AndAlso (TypeOf ex Is Reflection.TargetInvocationException OrElse TypeOf ex.InnerException Is SqlError) Then Return MapError(ex.InnerException)
+        If TypeOf ex.InnerException Is SqlError Then Return CType(ex.InnerException, SqlError)
         Dim m = Regex.Replace(ex.Message, "^SQLite Error \d+: '(.*)'\.?$", "$1", RegexOptions.Singleline)
         Dim own = Regex.Match(m, "^(\d+)\|(.*)$", RegexOptions.Singleline) ' RAISE(ABORT, 'number|message') in a trigger
         If own.Success Then Return New SqlError(CInt(own.Groups(1).Value), own.Groups(2).Value)

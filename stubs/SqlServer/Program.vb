@@ -59,8 +59,6 @@ Module Program
                             w.EnvChange(1, s.Database, "master")
                             w.Message(False, 5701, 2, 0, $"Changed database context to '{s.Database}'.")
                             w.EnvCollation()
-                            w.EnvChange(2, "us_english", "")
-                            w.Message(False, 5703, 1, 0, "Changed language setting to us_english.")
                             w.LoginAck()
                             w.EnvChange(4, packetSize.ToString(), "4096")
                             w.Done(&HFD, 0, 0, 0)
@@ -75,20 +73,15 @@ Module Program
                             Tds.SendMessage(ns, 4, w.Buf.ToArray(), packetSize)
                             Exit Do
                         End Try
-                    Case &H1, &H3, &HE
+                    Case &H1, &H3
                         If s Is Nothing Then Exit Do
                         SyncLock s
                             s.Out = New TdsWriter
                             If (status And &H18) <> 0 Then s.OpenDatabase(s.OriginalDatabase) ' pooled connection reset (drops #tables)
                             If s.Conn Is Nothing Then s.OpenDatabase(If(s.Database, "master"))
                             Server.MasterExec("UPDATE __sessions SET last_batch=@p0, status='runnable' WHERE spid=@p1", Server.NowText(), s.Spid)
-                            If type = &H1 Then
-                                Engine.Batch(s, Encoding.Unicode.GetString(data, Tds.SkipHeaders(data), data.Length - Tds.SkipHeaders(data)))
-                            ElseIf type = &H3 Then
-                                Engine.Rpc(s, data)
-                            Else
-                                s.Out.Finish() ' transaction manager requests: nothing to do (autocommit)
-                            End If
+                            Dim h = BitConverter.ToInt32(data, 0) ' ALL_HEADERS
+                            If type = &H1 Then Engine.Batch(s, Encoding.Unicode.GetString(data, h, data.Length - h)) Else Engine.Rpc(s, data)
                             Server.MasterExec("UPDATE __sessions SET status='sleeping' WHERE spid=@p0", s.Spid)
                             Tds.SendMessage(ns, 4, s.Out.Buf.ToArray(), packetSize)
                         End SyncLock

@@ -7,7 +7,6 @@ Imports System.Reflection
 <AttributeUsage(AttributeTargets.Method, AllowMultiple:=True)>
 Public Class StatementAttribute : Inherits Attribute
     Public ReadOnly Pattern As String
-    Public Order As Integer
     Public Sub New(pattern As String)
         Me.Pattern = pattern
     End Sub
@@ -52,11 +51,6 @@ Public Class CatalogViewAttribute : Inherits NamedAttribute
     End Sub
 End Class
 
-' Sub X(c As SqliteConnection): run at start on master's file.
-<AttributeUsage(AttributeTargets.Method)>
-Public Class SetupAttribute : Inherits Attribute
-End Class
-
 ' Sub X(c As SqliteConnection, dbName As String): run on each database file when it is made and at start.
 <AttributeUsage(AttributeTargets.Method)>
 Public Class DatabaseSetupAttribute : Inherits Attribute
@@ -64,20 +58,19 @@ End Class
 
 ' A SQL Server error: becomes an ERROR token (class 16 unless given).
 Public Class SqlError : Inherits Exception
-    Public ReadOnly Number As Integer, State As Integer, Cls As Integer
-    Public Sub New(number As Integer, message As String, Optional cls As Integer = 16, Optional state As Integer = 1)
+    Public ReadOnly Number As Integer, Cls As Integer
+    Public Sub New(number As Integer, message As String, Optional cls As Integer = 16)
         MyBase.New(message)
-        Me.Number = number : Me.Cls = cls : Me.State = state
+        Me.Number = number : Me.Cls = cls
     End Sub
 End Class
 
 Public Module Registry
-    Public ReadOnly Statements As New List(Of (Rx As Regex, Order As Integer, Handler As Action(Of Session, Match)))
+    Public ReadOnly Statements As New List(Of (Rx As Regex, Handler As Action(Of Session, Match)))
     Public ReadOnly Procedures As New Dictionary(Of String, Action(Of Session, Dictionary(Of String, Object)))(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Functions As New Dictionary(Of String, Func(Of Session, Object(), Object))(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Rewrites As New List(Of (Order As Integer, F As Func(Of Session, String, String)))
     Public ReadOnly Views As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
-    Public ReadOnly Setups As New List(Of Action(Of SqliteConnection))
     Public ReadOnly DatabaseSetups As New List(Of Action(Of SqliteConnection, String))
 
     Private Function D(Of T As Class)(m As MethodInfo) As T
@@ -89,7 +82,7 @@ Public Module Registry
         For Each t In GetType(Registry).Assembly.GetTypes()
             For Each m In t.GetMethods(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static)
                 For Each a In m.GetCustomAttributes(Of StatementAttribute)()
-                    Statements.Add((New Regex(a.Pattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline), a.Order, D(Of Action(Of Session, Match))(m)))
+                    Statements.Add((New Regex(a.Pattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline), D(Of Action(Of Session, Match))(m)))
                 Next
                 For Each a In m.GetCustomAttributes(Of ProcedureAttribute)()
                     Procedures(a.Name) = D(Of Action(Of Session, Dictionary(Of String, Object)))(m)
@@ -104,11 +97,9 @@ Public Module Registry
                     If Not Views.ContainsKey(a.Name) Then Views(a.Name) = New List(Of String)
                     Views(a.Name).Insert(If(t Is GetType(Core), 0, Views(a.Name).Count), CStr(m.Invoke(Nothing, Nothing)))
                 Next
-                If m.IsDefined(GetType(SetupAttribute)) Then Setups.Add(D(Of Action(Of SqliteConnection))(m))
                 If m.IsDefined(GetType(DatabaseSetupAttribute)) Then DatabaseSetups.Add(D(Of Action(Of SqliteConnection, String))(m))
             Next
         Next
-        Dim st = Statements.OrderBy(Function(x) x.Order).ToList() : Statements.Clear() : Statements.AddRange(st)
-        Dim rw = Rewrites.OrderBy(Function(x) x.Order).ToList() : Rewrites.Clear() : Rewrites.AddRange(rw)
+        Rewrites.Sort(Function(x, y) x.Order - y.Order)
     End Sub
 End Module

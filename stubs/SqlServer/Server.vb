@@ -45,7 +45,6 @@ Public Module Server
             If MasterScalar("SELECT 1 FROM __databases WHERE name=@p0", sys(i)) Is Nothing Then AddDatabaseRow(i + 1, sys(i), Path.Combine(Settings.DataDir, sys(i) & ".mdf"), Path.Combine(Settings.DataDir, sys(i) & "_log.ldf"), New Byte() {1}, If(i = 2, 1, 3))
         Next
         File.Delete(DbFile("tempdb"))
-        For Each setup In Registry.Setups : setup(masterConn) : Next
         For Each r In MasterRows("SELECT name, file, database_id FROM __databases")
             If CLng(r(2)) <= 4 OrElse File.Exists(CStr(r(1))) Then SetupDatabase(CStr(r(0)))
         Next

@@ -117,11 +117,8 @@ Public Class Session
 
     Friend Shared Function SqliteValue(v As Object) As Object
         If TypeOf v Is Date Then Return Server.DateText(CDate(v))
-        If TypeOf v Is Boolean Then Return If(CBool(v), 1L, 0L)
-        If TypeOf v Is Integer OrElse TypeOf v Is Short OrElse TypeOf v Is Byte Then Return CLng(v)
-        If TypeOf v Is Decimal OrElse TypeOf v Is Single Then Return CDbl(v)
-        If TypeOf v Is Guid Then Return v.ToString().ToUpperInvariant()
-        Return v
+        If TypeOf v Is Decimal Then Return CDbl(v)
+        Return v ' SQLite binds Boolean, Integer and Double itself
     End Function
 
     ' Closes the SQLite connection (frees the database files of this session).

@@ -79,18 +79,8 @@ Public Module TSql
                     sb.Append(sql(i)) : i += 1
                 End While
                 t.Kind = "Q"c : t.Value = sb.ToString() : t.Text = Quote(t.Value)
-            ElseIf c = "0"c AndAlso i + 1 < n AndAlso (sql(i + 1) = "x"c OrElse sql(i + 1) = "X"c) Then
-                i += 2
-                While i < n AndAlso Uri.IsHexDigit(sql(i)) : i += 1 : End While
-                t.Kind = "N"c : t.Value = sql.Substring(st + 2, i - st - 2)
-                t.Text = "X'" & If(t.Value.Length Mod 2 = 1, "0", "") & t.Value & "'"
             ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < n AndAlso Char.IsDigit(sql(i + 1))) Then
                 While i < n AndAlso (Char.IsDigit(sql(i)) OrElse sql(i) = "."c) : i += 1 : End While
-                If i < n AndAlso (sql(i) = "e"c OrElse sql(i) = "E"c) Then
-                    i += 1
-                    If i < n AndAlso (sql(i) = "+"c OrElse sql(i) = "-"c) Then i += 1
-                    While i < n AndAlso Char.IsDigit(sql(i)) : i += 1 : End While
-                End If
                 t.Kind = "N"c : t.Text = sql.Substring(st, i - st)
             ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c OrElse c = "@"c Then
                 i += 1
@@ -101,7 +91,7 @@ Public Module TSql
             Else
                 Dim two = If(i + 1 < n, sql.Substring(i, 2), "")
                 t.Kind = "O"c
-                t.Text = If({"<=", ">=", "<>", "!=", "::", "||", "!<", "!>"}.Contains(two), two, c.ToString())
+                t.Text = If({"<=", ">=", "<>", "!=", "::"}.Contains(two), two, c.ToString())
                 i += t.Text.Length
             End If
             If t.Value Is Nothing Then t.Value = t.Text
@@ -120,7 +110,7 @@ Public Module TSql
     Private ReadOnly StartWords As String() = {"SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "USE", "EXEC", "EXECUTE",
         "DBCC", "BACKUP", "RESTORE", "GRANT", "REVOKE", "DENY", "TRUNCATE", "KILL", "PRINT", "DECLARE", "SET"}
 
-    ' Splits a batch into statements: at ";", at GO lines and where a statement keyword begins
+    ' Splits a batch into statements: at ";" and where a statement keyword begins
     ' a line at paren depth 0 and cannot continue the statement before.
     Public Function Split(sql As String) As List(Of String)
         Dim res As New List(Of String), cur As New List(Of Tok), depth = 0
@@ -136,11 +126,6 @@ Public Module TSql
             If t.Text = "(" Then depth += 1
             If t.Text = ")" Then depth -= 1
             If t.Text = ";" AndAlso depth <= 0 Then flush() : depth = 0 : Continue For
-            If lineStart AndAlso t.Is_("GO") AndAlso (i + 1 = toks.Count OrElse toks(i + 1).Ws.Contains(vbLf) OrElse toks(i + 1).Kind = "N"c) Then
-                flush() : depth = 0
-                If i + 1 < toks.Count AndAlso toks(i + 1).Kind = "N"c Then i += 1
-                Continue For
-            End If
             If lineStart AndAlso depth = 0 AndAlso cur.Count > 0 AndAlso t.Is_(StartWords) AndAlso Not Continues(cur, t) Then flush()
             cur.Add(t)
         Next
@@ -207,7 +192,7 @@ Public Module TSql
         If t.Count = 0 OrElse Not t(0).Is_("SELECT") Then Return Nothing
         Dim d = Depths(t), i = 1, res As New List(Of String)
         If i < t.Count AndAlso t(i).Is_("DISTINCT", "ALL") Then i += 1
-        If i < t.Count AndAlso t(i).Is_("TOP") Then i += If(i + 1 < t.Count AndAlso t(i + 1).Text = "(", Close(t, i + 1) - i + 1, 2)
+        If i < t.Count AndAlso t(i).Is_("TOP") Then i += 2
         Dim itemStart = i
         While i <= t.Count
             If i = t.Count OrElse d(i) = 0 AndAlso (t(i).Text = "," OrElse t(i).Is_("FROM", "INTO", "WHERE", "ORDER", "GROUP", "UNION", ";")) Then
@@ -335,12 +320,8 @@ Public Module TSql
         If x.Kind = "A"c Then
             x.Text = "AT_" & x.Text.Substring(2) & "()"
         ElseIf x.Is_("TOP") AndAlso i + 1 < t.Count Then
-            Dim d = 0, e = i + 2, lim = t(i + 1).Text
-            If paren Then
-                Dim c = Close(t, i + 1)
-                lim = Join(t.GetRange(i + 2, c - i - 2)) : e = c + 1
-            End If
-            t.RemoveRange(i, e - i)
+            Dim d = 0, lim = t(i + 1).Text
+            t.RemoveRange(i, 2)
             Dim k = i
             While k < t.Count
                 If t(k).Text = "(" Then d += 1

@@ -33,19 +33,9 @@ Public Module Tds
         ns.Flush()
     End Sub
 
-    ' PRELOGIN answer: version, encryption not supported, no instance, no MARS.
+    ' PRELOGIN answer: VERSION (at offset 11, 6 bytes) and ENCRYPTION (at 17, 1 byte) = not supported.
     Public Function PreloginReply() As Byte()
-        Dim opts = New(Id As Byte, Data As Byte())() {
-            (0, New Byte() {CByte(Settings.MajorVersion), 0, 7, 208, 0, 0}), (1, New Byte() {2}),
-            (2, New Byte() {0}), (3, New Byte() {0, 0, 0, 0}), (4, New Byte() {0})}
-        Dim ms As New MemoryStream, off = opts.Length * 5 + 1
-        For Each o In opts
-            ms.WriteByte(o.Id) : ms.WriteByte(CByte(off >> 8)) : ms.WriteByte(CByte(off And 255))
-            ms.WriteByte(0) : ms.WriteByte(CByte(o.Data.Length)) : off += o.Data.Length
-        Next
-        ms.WriteByte(255)
-        For Each o In opts : ms.Write(o.Data, 0, o.Data.Length) : Next
-        Return ms.ToArray()
+        Return {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, 255, CByte(Settings.MajorVersion), 0, 7, 208, 0, 0, 2}
     End Function
 
     ' LOGIN7 fields: user, password (decoded), database, host, app, packet size, SSPI used.
@@ -66,19 +56,10 @@ Public Module Tds
                 BitConverter.ToUInt16(d, 80) > 0, BitConverter.ToInt32(d, 16))
     End Function
 
-    ' Skips ALL_HEADERS at the start of a SQL batch or RPC request.
-    Public Function SkipHeaders(d As Byte()) As Integer
-        If d.Length >= 4 Then
-            Dim total = BitConverter.ToInt32(d, 0)
-            If total >= 4 AndAlso total <= d.Length AndAlso total < 4096 Then Return total
-        End If
-        Return 0
-    End Function
-
     ' RPC request: procedure name (or "sp_executesql" for id 10) and its parameters.
     Public Function ParseRpc(d As Byte()) As (Proc As String, Pars As List(Of (Name As String, Value As Object)))
         Dim r As New BinaryReader(New MemoryStream(d))
-        r.BaseStream.Position = SkipHeaders(d)
+        r.BaseStream.Position = r.ReadInt32() ' skips ALL_HEADERS
         Dim n = r.ReadUInt16(), proc As String
         If n = &HFFFF Then
             Dim id = r.ReadUInt16()
@@ -90,7 +71,6 @@ Public Module Tds
         Dim pars As New List(Of (String, Object))
         While r.BaseStream.Position < r.BaseStream.Length
             Dim b = r.ReadByte()
-            If b = &HFF OrElse b = &H80 Then Exit While ' next RPC of a batch: not used by the client
             Dim name = Encoding.Unicode.GetString(r.ReadBytes(b * 2))
             r.ReadByte() ' status flags
             pars.Add((name, ReadValue(r)))
@@ -106,10 +86,6 @@ Public Module Tds
             If n = 0 Then Return ms.ToArray()
             ms.Write(r.ReadBytes(n), 0, n)
         Loop
-    End Function
-
-    Private Function Le(b As Byte()) As BigInteger
-        Return New BigInteger(b.Concat({CByte(0)}).ToArray())
     End Function
 
     ' One typed value (TYPE_INFO + data) as the client sends RPC parameters.
@@ -132,18 +108,11 @@ Public Module Tds
                 Dim scale = r.ReadByte(), n = r.ReadByte()
                 If n = 0 Then Return Nothing
                 Dim sign = r.ReadByte()
-                Dim v = CDec(Le(r.ReadBytes(n - 1))) / CDec(Math.Pow(10, scale))
+                Dim v = CDec(New BigInteger(r.ReadBytes(n - 1).Append(CByte(0)).ToArray())) / CDec(Math.Pow(10, scale))
                 Return If(sign = 1, v, -v)
-            Case &H28, &H2A ' DATEN, DATETIME2N
-                Dim scale = If(t = &H28, 0, r.ReadByte())
-                Dim n = r.ReadByte()
-                If n = 0 Then Return Nothing
-                Dim b = r.ReadBytes(n), tl = n - 3
-                Dim ticks = CLng(Le(b.Take(tl).ToArray())) * CLng(Math.Pow(10, 7 - scale))
-                Return New DateTime(1, 1, 1).AddDays(CDbl(Le(b.Skip(tl).ToArray()))).AddTicks(ticks)
-            Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD ' NVARCHAR, NCHAR, VARCHAR, CHAR, VARBINARY, BINARY
+            Case &HE7, &HA5 ' NVARCHAR (String), VARBINARY (Byte())
                 Dim max = r.ReadUInt16()
-                If t <> &HA5 AndAlso t <> &HAD Then r.ReadBytes(5)
+                If t = &HE7 Then r.ReadBytes(5) ' collation
                 Dim b As Byte()
                 If max = &HFFFF Then
                     b = ReadPlp(r)
@@ -151,10 +120,8 @@ Public Module Tds
                     Dim n = r.ReadUInt16()
                     b = If(n = &HFFFF, Nothing, r.ReadBytes(n))
                 End If
-                If b Is Nothing Then Return Nothing
-                If t = &HE7 OrElse t = &HEF Then Return Encoding.Unicode.GetString(b)
-                If t = &HA7 OrElse t = &HAF Then Return Encoding.Latin1.GetString(b)
-                Return b
+                If b Is Nothing OrElse t = &HA5 Then Return b
+                Return Encoding.Unicode.GetString(b)
             Case Else
                 Throw New SqlError(8016, $"The incoming tabular data stream (TDS) remote procedure call (RPC) protocol stream is incorrect. Parameter type 0x{t:X2} is not supported by this server.")
         End Select
@@ -210,10 +177,10 @@ Public Class TdsWriter
                     End Sub)
     End Sub
 
-    Public Sub Message(isError As Boolean, number As Integer, state As Integer, cls As Integer, msg As String, Optional proc As String = "")
+    Public Sub Message(isError As Boolean, number As Integer, state As Integer, cls As Integer, msg As String)
         Sized(If(isError, &HAA, &HAB), Sub()
                                            I32(number) : B(state) : B(cls) : USVarChar(msg)
-                                           BVarChar(Settings.ServerName) : BVarChar(proc) : I32(1)
+                                           BVarChar(Settings.ServerName) : B(0) : I32(1)
                                        End Sub)
     End Sub
 
