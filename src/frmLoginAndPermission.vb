@@ -166,6 +166,14 @@ Public Class frmLoginAndPermission
     End Sub
 
     ''' <summary>
+    ''' Datenbank-Liste mit bzw. ohne System-DBs neu laden,
+    ''' sofern eine Verbindung besteht.
+    ''' </summary>
+    Private Sub cbxListSystemDBs_CheckedChanged(sender As Object, e As EventArgs) Handles cbxListSystemDBs.CheckedChanged
+        If cnn IsNot Nothing Then Me.LoadDatabaseList()
+    End Sub
+
+    ''' <summary>
     ''' Füllt dgvLoginList mit der Login-Liste des SQL-Servers
     ''' und einer auswählbaren Spalte "Checked".
     ''' </summary>

@@ -132,9 +132,13 @@ Public Class LoginTests
             Dim clb = Ctl(Of CheckedListBox)(frm, "clbDatabaseList")
             Assert.True(clb.GetItemChecked(clb.Items.IndexOf(strDB)))
             Assert.DoesNotContain("master", clb.Items.Cast(Of String))
-            Ctl(Of CheckBox)(frm, "cbxListSystemDBs").Checked = True
-            frm.LoadDatabaseList()
-            Assert.Contains("master", clb.Items.Cast(Of String))
+            Dim cbxSys = Ctl(Of CheckBox)(frm, "cbxListSystemDBs")
+            Dim sysDBs = {"master", "model", "msdb", "tempdb"}
+            cbxSys.Checked = True
+            Assert.Subset(clb.Items.Cast(Of String).ToHashSet(), sysDBs.ToHashSet())
+            cbxSys.Checked = False
+            Assert.Empty(clb.Items.Cast(Of String).Intersect(sysDBs))
+            Assert.True(clb.GetItemChecked(clb.Items.IndexOf(strDB)))
             For i As Integer = 0 To clb.Items.Count - 1
                 clb.SetItemChecked(i, CStr(clb.Items(i)) = strDB)
             Next
