@@ -245,8 +245,17 @@ Public Class BackupTests
         End Using
     End Sub
 
+    ''' <summary>On another host the folder is named in a message; on this host Explorer, which this machine lacks,
+    ''' gives an error box and the form stays open.</summary>
     <Fact>
-    Public Sub F3_LogFileMgr_OpenBackupDir_OnAnotherHost_ShowsTheFolder()
+    Public Sub F3_LogFileMgr_OpenBackupDir_NamesTheFolderOrShowsExplorersError()
+        Using cnn = OpenSa(), frm As New frmLogFileMgr, dc As New DialogCloser
+            frm.cnn = cnn
+            frm.Show()
+            Invoke(frm, "btnOpenBackupDir_Click")
+            Assert.Contains("explorer.exe", Assert.Single(dc.Texts))
+            Assert.True(frm.Visible)
+        End Using
         Dim proc = StartSecondServer(14395, "ELRETIX_SQL_SERVERNAME", "OTHERHOST\SQL")
         Try
             Using cnn As New SqlConnection(CnnString(strServer:="127.0.0.1,14395")), frm As New frmLogFileMgr, dc As New DialogCloser

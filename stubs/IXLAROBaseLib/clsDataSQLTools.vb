@@ -56,13 +56,13 @@ Public Class clsDataSQLTools
         End Try
     End Function
 
-    ''' <summary>ExecuteNonQuery of the SQL text; -1 for statements without row counts. An error is displayed and gives 0,
-    ''' so callers that test for -1 report the failure.</summary>
+    ''' <summary>ExecuteNonQuery of the SQL text; -1 for statements without row counts. An error is displayed (without the
+    ''' statement, which may hold passwords) and gives 0, so callers that test for -1 report the failure.</summary>
     Public Shared Function ExecuteSqlText(cnn As DbConnection, strSql As String) As Integer
         Try
             Return RunOpen(cnn, Function() NewCmd(cnn, strSql).ExecuteNonQuery())
         Catch ex As Exception
-            clsErrHandler.DisplayError(ex, strSql)
+            clsErrHandler.DisplayError(ex)
             Return 0
         End Try
     End Function

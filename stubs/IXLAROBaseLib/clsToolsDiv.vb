@@ -46,9 +46,13 @@ Public Class clsToolsDiv
         End Using
     End Function
 
-    ''' <summary>Opens the folder in the Windows Explorer. Where there is no explorer.exe the exception reaches the caller.</summary>
+    ''' <summary>Opens the folder in the Windows Explorer. Where there is no explorer.exe the error is displayed.</summary>
     Public Shared Sub ShowWinExplorer(strFolder As String, Optional eWindowStyle As clsEnums.ProcessWindowStyleEnum = clsEnums.ProcessWindowStyleEnum.Normal)
-        Process.Start(New ProcessStartInfo("explorer.exe", """" & strFolder & """") With {.UseShellExecute = False, .WindowStyle = CType(eWindowStyle, ProcessWindowStyle)})
+        Try
+            Process.Start(New ProcessStartInfo("explorer.exe", """" & strFolder & """") With {.UseShellExecute = False, .WindowStyle = CType(eWindowStyle, ProcessWindowStyle)})
+        Catch ex As Exception
+            clsErrHandler.DisplayError(ex)
+        End Try
     End Sub
 
     ''' <summary>A fixed dialog named strName, 420 wide: prompt label (lblPrompt) at the top, btnOK and btnCancel at the bottom.</summary>
