@@ -276,6 +276,7 @@ Public Class LoginTests
             Using dc As New DialogCloser
                 Assert.False(_mgmt.ChangeLoginPassword(cnn, strLogin, "Neu-" & Pwd, "falsch"))
                 Assert.Contains("Cannot alter the login '" & strLogin & "'", dc.AllText)
+                Assert.DoesNotContain("Neu-" & Pwd, dc.AllText)
             End Using
         End Using
         Assert.True(CanSignIn(strLogin, Pwd))
