@@ -166,7 +166,10 @@ Public Class LoginTests
                 Assert.Equal({"Bitte einen Schema-Namen angeben!"}, dc.Texts)
             End Using
             Assert.True(ev.Cancel)
+            ' The form's connection goes back to the pool while in strDB; the drop below would end that session, and
+            ' the pool could hand the dead connection to a later test.
             frm.cnn.Close()
+            SqlConnection.ClearAllPools()
         End Using
         Using cnn = OpenSa()
             Assert.True(_mgmt.LoginIsServerRoleMember(cnn, "dbcreator", strLogin))
@@ -174,9 +177,6 @@ Public Class LoginTests
             Dim strScript As String = ""
             Assert.Equal(6, _mgmt.ListDataBaseUserPermissionOnSchema(cnn, strDB, strLogin, "dbo", , strScript).Rows.Count)
             Assert.Contains("GRANT VIEW DEFINITION ON SCHEMA::dbo TO [" & strLogin & "];", strScript)
-            ' The form's connection went back to the pool while in strDB; the drop would end that session, and the
-            ' pool could hand the dead connection to a later test.
-            SqlConnection.ClearAllPools()
             _mgmt.DropDataBase(cnn, strDB, "IknowWhatIdo")
         End Using
     End Sub
