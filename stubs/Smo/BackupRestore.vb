@@ -174,6 +174,11 @@ Namespace Microsoft.SqlServer.Management.Smo
             Run(srv)
         End Sub
 
+        ''' <summary>RESTORE HEADERONLY: one row per backup set on the devices, with its Position.</summary>
+        Public Function ReadBackupHeader(srv As Server) As DataTable
+            Return srv.ConnectionContext.Table("RESTORE HEADERONLY FROM " & DevicesSql())
+        End Function
+
         ''' <summary>RESTORE VERIFYONLY of the backup set FileNumber; False when the server raises an error.</summary>
         Public Function SqlVerify(srv As Server) As Boolean
             Try

@@ -72,6 +72,8 @@ Namespace Microsoft.SqlServer.Management.Smo
         Friend ReadOnly Srv As Server
         Public ReadOnly Property Name As String
         Public ReadOnly Property IsSystemObject As Boolean
+        ''' <summary>The collection the object was read into; a drop takes it out, as in SMO.</summary>
+        Friend Parent As IList
 
         Friend Sub New(srv As Server, name As String, isSystemObject As Boolean)
             Me.Srv = srv
@@ -86,7 +88,9 @@ Namespace Microsoft.SqlServer.Management.Smo
 
         Friend Sub New(rows As DataTable, make As Func(Of DataRow, T))
             For Each r As DataRow In rows.Rows
-                Add(make(r))
+                Dim o As T = make(r)
+                o.Parent = Me
+                Add(o)
             Next
         End Sub
 
@@ -244,6 +248,7 @@ Namespace Microsoft.SqlServer.Management.Smo
 
         Public Sub DropIfExists()
             _db.Exec("DROP USER IF EXISTS " & Q(Name))
+            Parent.Remove(Me)
         End Sub
     End Class
 End Namespace

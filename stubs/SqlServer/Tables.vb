@@ -1,7 +1,7 @@
 ' Stand-in for SQL Server's tables, keys and identity columns: CREATE TABLE (T-SQL types, IDENTITY(seed,
 ' increment), named PRIMARY KEY / FOREIGN KEY constraints), ALTER TABLE .. ADD CONSTRAINT .. FOREIGN KEY and
 ' [WITH CHECK|NOCHECK] CHECK|NOCHECK CONSTRAINT, TRUNCATE TABLE, DROP TABLE, DBCC CHECKIDENT, SET
-' IDENTITY_INSERT, DISABLE/ENABLE TRIGGER ALL ON DATABASE, the catalog views sys.tables, sys.foreign_keys,
+' IDENTITY_INSERT, DISABLE/ENABLE TRIGGER ALL ON DATABASE or a table, the catalog views sys.tables, sys.foreign_keys,
 ' sys.foreign_key_columns, sys.identity_columns, INFORMATION_SCHEMA.TABLE_CONSTRAINTS / KEY_COLUMN_USAGE,
 ' COL_NAME, OBJECTPROPERTY and the rewrites for nested joins and INSERT without a column list.
 ' Keys and identity columns live in per-database tables (__keys, __key_cols, __identity); SQLite triggers
@@ -359,9 +359,11 @@ Public Module Tables
         Return If(IdentIns.TryGetValue(s, cur) AndAlso cur.EndsWith("." & Disp(CStr(a(0))), StringComparison.OrdinalIgnoreCase), 1, 0)
     End Function
 
-    ''' <summary>The stand-in keeps no DDL triggers, so there is none to switch: accepted as on a database without them.</summary>
-    <Statement("^(?:DISABLE|ENABLE)\s+TRIGGER\s+ALL\s+ON\s+DATABASE$")>
-    Sub DatabaseTriggers(s As Session, m As Match)
+    ''' <summary>The stand-in keeps no DDL triggers and no triggers on tables, so there is none to switch: accepted as on a
+    ''' database (or an existing table) without them.</summary>
+    <Statement("^(?:DISABLE|ENABLE)\s+TRIGGER\s+ALL\s+ON\s+(?:DATABASE|" & NmX & ")$")>
+    Sub Triggers(s As Session, m As Match)
+        If m.Groups("t").Success Then Existing(s, m.Groups("t").Value)
     End Sub
 
     ' ---- functions ----
