@@ -1008,7 +1008,7 @@ Partial Public Class clsSqlSrvMgmt
             , SUsr.name AS UserName
             FROM sys.database_permissions AS Perm
             INNER JOIN sys.database_principals AS Prin
-            ON Perm.major_ID = Prin.principal_id 
+            ON Perm.grantee_principal_id = Prin.principal_id 
             INNER JOIN sys.schemas AS Sche
             ON  Perm.major_id = Sche.schema_id
             INNER JOIN sys.sysusers AS SUsr
@@ -1717,7 +1717,8 @@ WHERE
             ' The exception list accepts "," or ";" as separators and is compared
             ' case-insensitively against the plain user names.
             Dim lstExceptions As List(Of String) = clsString.ValueListStringToList(strUserNameExceptionList.Replace(",", ";"))
-            For Each usr In srv.Databases.Item(strDBName).Users
+            ' A drop takes the user out of the Users collection, so a copy is walked.
+            For Each usr In srv.Databases.Item(strDBName).Users.Cast(Of User).ToList()
 
                 If lstExceptions.Contains(usr.Name, StringComparer.OrdinalIgnoreCase) Then
                     'Skip
@@ -2180,6 +2181,7 @@ ORDER BY TABLE_NAME;"
                            Optional ByRef strRet_ColName As String = "", Optional ByRef intRet_seed_value As Integer = 0,
                            Optional ByRef intRet_increment_value As Integer = 0, Optional ByRef intRet_last_value As Nullable(Of Integer) = Nothing)
         Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
+        Dim rdr As SqlClient.SqlDataReader = Nothing
         Try
             Dim strSql As String = "SELECT s.name AS SchemaName, t.name as TblName,  i.name AS ColName, i.seed_value, i.increment_value, i.last_value
                                 FROM      (sys.identity_columns AS i INNER JOIN  sys.tables AS t ON i.object_id = t.object_id) INNER JOIN sys.schemas s ON s.schema_id = t.schema_id
@@ -2187,7 +2189,7 @@ ORDER BY TABLE_NAME;"
             Dim cmd As SqlClient.SqlCommand = cnn.CreateCommand
             cmd.CommandText = strSql
             cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
-            Dim rdr As SqlClient.SqlDataReader = cmd.ExecuteReader
+            rdr = cmd.ExecuteReader
             If rdr.HasRows Then
                 rdr.Read()
                 strRet_ColName = rdr.GetString(2)
@@ -2218,6 +2220,8 @@ ORDER BY TABLE_NAME;"
             intRet_increment_value = 0
             intRet_last_value = Nothing
         Finally
+            ' The reader is closed before the connection may be closed, also after a failed read.
+            If rdr IsNot Nothing Then rdr.Close()
             clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
         End Try
 

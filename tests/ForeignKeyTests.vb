@@ -210,6 +210,12 @@ Public Class ForeignKeyTests
             _mgmt.ShowIdentityColumnValues(cnn, strDB)
             Assert.Equal({"Child", "Keep", "Parent"}, ViewerRows("Daten").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("TblName"))))
             Assert.Empty(dc.Texts)
+
+            ' A bigint seed can't be read as Integer; the connection stays usable.
+            Exec(cnn, "CREATE TABLE dbo.Big(ID bigint IDENTITY(3000000000,1) PRIMARY KEY)")
+            _mgmt.GetTableIdentityInfo(cnn, "Big", "dbo", strCol)
+            Assert.Equal("$ERROR$", strCol)
+            Assert.True(_mgmt.TableHasIdentityColumn(cnn, "[dbo].[Big]"))
         End Sub)
     End Sub
 

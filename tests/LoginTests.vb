@@ -285,7 +285,7 @@ Public Class LoginTests
     <Fact>
     Public Sub A4_DatabaseUsers_CreateGrantListScriptAndDrop()
         Dim strLogin = NewName("A4"), strDB = NewName("A4")
-        Using cnn = OpenSa()
+        Using cnn = OpenSa(), dc As New DialogCloser
             _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, Pwd)
             Assert.True(_mgmt.CreateDataBase(cnn, strDB))
             Assert.Equal(ThreeStateReturnEnum.OK, _mgmt.CreateDataBaseUser(cnn, strDB, strLogin, strLogin))
@@ -307,8 +307,16 @@ Public Class LoginTests
             Assert.Contains("DROP USER IF EXISTS [" & strLogin & "];", strUserScript)
             Assert.Contains("CREATE USER [" & strLogin & "] FOR LOGIN [" & strLogin & "] WITH DEFAULT_SCHEMA=[dbo];", strUserScript)
             Assert.Equal("", _mgmt.ScriptDataBaseUser(cnn, strDB, "dbo"))
+            ' Schema Sales has an id that is no principal's.
+            Exec(cnn, "CREATE TABLE [" & strDB & "].Sales.X(id int)")
+            Assert.True(_mgmt.GrantDataBaseSchemaPermission(cnn, strDB, "Sales", strLogin))
+            Assert.Equal(6, _mgmt.ListDataBaseUserPermissionOnSchema(cnn, strDB, strLogin, "Sales").Rows.Count)
 
-            Assert.Equal(strLogin, _mgmt.DropDatabaseAllUsers(cnn, strDB))
+            Dim strLogin2 = NewName("A4")
+            _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin2, Pwd)
+            _mgmt.CreateDataBaseUser(cnn, strDB, strLogin2, strLogin2)
+            Assert.Equal(strLogin & ";" & strLogin2, _mgmt.DropDatabaseAllUsers(cnn, strDB))
+            Assert.Empty(dc.Texts)
             Assert.Empty(_mgmt.ListDataBaseUsers(cnn, strDB).Select("DBUserName='" & strLogin & "'"))
             Assert.Equal(0, RoleMembers(cnn, strDB, "db_datareader", strLogin))
             cnn.ChangeDatabase("master")
