@@ -135,9 +135,15 @@ Public Class frmOrphanRecords
                 objDBNullVal = System.DBNull.Value
             Else
                 ' The FK value of the first selected row decides the target type. For example,
-                ' with an Int32 column the input "42" becomes Int32 42, while "abc" throws.
+                ' with an Int32 column the input "42" becomes Int32 42, while "abc" is shown as an
+                ' error and nothing is changed.
                 TypeOfValue = Me.dgvOrphanRec.SelectedRows(0).Cells(strFK_Column).Value.GetType
-                objDBNullVal = Convert.ChangeType(objSetVal, TypeOfValue)
+                Try
+                    objDBNullVal = Convert.ChangeType(objSetVal, TypeOfValue)
+                Catch ex As Exception
+                    clsErrHandler.DisplayError(ex)
+                    Exit Sub
+                End Try
                 ' The new value is accepted only if it exists as a key in the parent table, so the
                 ' update cannot create new orphans.
                 If IsNothing(IXLAROBaseLib.clsDataSQLTools.DLookup(cnn, dgvrFKRowSel.Cells("PK_SchemaName").Value & "." & dgvrFKRowSel.Cells("PK_TableName").Value, dgvrFKRowSel.Cells("PK_ColumnName").Value, dgvrFKRowSel.Cells("PK_ColumnName").Value, objDBNullVal)) Then
@@ -174,6 +180,7 @@ Public Class frmOrphanRecords
             End Select
         Next dgvrOrphanRec
         MsgBox(intActCount.ToString & " Datensätze " & If(UpdOrDeleteAct = clsDataSQLTools.DataActionEnum.Update, "upgedatet.", "gelöscht."))
+        ShowOrphanRecList()
     End Sub
 
     Private Sub dgvFKList_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvFKList.CellClick
@@ -250,8 +257,6 @@ Public Class frmOrphanRecords
             ' Works on the database the connection currently points to.
             SqlHelper.EnableAllForeignKeysOnDBInfoFKTable(cnn, cnn.Database, True, intFkCount, strReturnMessage)
 
-            localBtn.Enabled = True
-            Me.UseWaitCursor = False
             Application.DoEvents()
 
             ' The message window opens only when intFkCount is greater than 0.
@@ -263,6 +268,9 @@ Public Class frmOrphanRecords
 
         Catch ex As Exception
             clsErrHandler.DisplayError(ex)
+        Finally
+            CType(sender, Button).Enabled = True
+            Me.UseWaitCursor = False
         End Try
     End Sub
 End Class

@@ -115,11 +115,13 @@ Public Class ForeignKeyTests
 
     <Fact>
     Public Sub F4_NewValueMissingInParent_And_CompositeKey_AreRefused()
-        WithOrphanDb(False, {"77"}, Sub(cnn, strDB, dc)
+        WithOrphanDb(False, {"77", "abc"}, Sub(cnn, strDB, dc)
             Dim frm = OpenOrphanForm(cnn, strDB)
             SelectOrphan(frm, 98)
             Invoke(frm, "SetValue_Click")
             Assert.Equal({"Der Wert 77 existiert in der Stammtabelle Parent nicht und kann daher nicht gesetzt werden!"}, dc.Texts)
+            Invoke(frm, "SetValue_Click")
+            Assert.StartsWith("System.FormatException", dc.Texts.Last())
             frm.Close()
 
             Dim strDB2 = NewDbWithOrphans(cnn, "ID, Pos")
