@@ -264,9 +264,10 @@ Public Class frmLogFileMgr
                 End If
 
             Case 3
+                ' The files of CurDBName, whatever the connection's current database.
                 ' HAVING COUNT(*)=1 returns no row unless there is exactly one log file. DLookup
                 ' then gives -1.
-                Dim iFileID As Integer = DLookup(cnn, "SELECT MIN(file_id) AS FileID FROM sys.database_files WHERE type=1 HAVING COUNT(*)=1", -1)
+                Dim iFileID As Integer = DLookup(cnn, "SELECT MIN(file_id) AS FileID FROM " & QuoteString(CurDBName) & ".sys.database_files WHERE type=1 HAVING COUNT(*)=1", -1)
 
                 If iFileID = -1 Then
                     MsgBox("Die File-ID des Log-Files konnte nicht ermittelt werden - möglicherweise gibt es mehr als 1 Log-File.")

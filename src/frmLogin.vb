@@ -214,8 +214,8 @@ Public Class frmLogin
 			Exit Sub
 		End If
 
-		' The "Domain\" text prefilled in OnLoad already passes both checks on its own.
-		If Not StrWinAuthUser.Contains("\") Then
+		' The "Domain\" text prefilled in OnLoad alone has no name after the "\" and is refused.
+		If Not StrWinAuthUser.Contains("\") OrElse StrWinAuthUser.EndsWith("\") Then
 			MsgBox("Benutzer- oder Gruppen-Namen im Format 'Domäne\Benuter(Gruppen)Name' eingeben!")
 			Exit Sub
 		End If
@@ -251,8 +251,7 @@ Public Class frmLogin
 	End Sub
 
 	''' <summary>
-	''' Only sets the hint text when there is no connection; otherwise the label keeps its current
-	''' text.
+	''' Sets the hint text when there is no connection; otherwise the label is cleared.
 	''' </summary>
 	Public Sub DisplayAdminLoginInfo()
 		'   Wenn keine Admin-Conn. vorhanaden ist, dann einen Text einblenden
@@ -260,6 +259,7 @@ Public Class frmLogin
 			Me.lblAdminLoginInfo.Text = "Bitte zunächst als berechtigter Admin anmelden."
 			Exit Sub
 		End If
+		Me.lblAdminLoginInfo.Text = ""
 	End Sub
 
 	Private Sub btnShowPwdClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnShowPwdClear.Click
@@ -297,10 +297,9 @@ Public Class frmLogin
 				If String.IsNullOrEmpty(_LogIn.ServerAddress) Then
 					MsgBox("Sie müssen im LogIn-Dialog den SQL-Server angeben!")
 					_cnn = Nothing
-				End If
 
 				'   Login OK?
-				If _LogIn.TestLoginIsValidByConnection Then
+				ElseIf _LogIn.TestLoginIsValidByConnection Then
 					'   Verbindung aufbauen
 					_cnn = _LogIn.CreateConnectionSql()
 

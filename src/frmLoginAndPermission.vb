@@ -96,8 +96,9 @@ Public Class frmLoginAndPermission
                     Dim strConnection As String = ""
                     If _cnn IsNot Nothing Then
                         ' This pre-fills the dialog with the server of the existing connection, if
-                        ' there is one.
+                        ' there is one. Every path below replaces that connection, so it is closed.
                         strConnection = _SQLSrvMgmt.GetCnnValue(_cnn, "server")
+                        _cnn.Close()
                     End If
                     _LogIn.ShowLogInDlg(
                         prompt:="SQL-Server-Login" & vbNewLine & "Server (mit Port), Name, Kennwort",
@@ -107,8 +108,7 @@ Public Class frmLoginAndPermission
                         If String.IsNullOrEmpty(_LogIn.ServerAddress) Then
                             MsgBox("Sie müssen im LogIn-Dialog den SQL-Server angeben!")
                             _cnn = Nothing
-                        End If
-                        If _LogIn.TestLoginIsValidByConnection Then
+                        ElseIf _LogIn.TestLoginIsValidByConnection Then
                             _cnn = _LogIn.CreateConnectionSql()
                         Else
                             _cnn = Nothing
@@ -120,6 +120,7 @@ Public Class frmLoginAndPermission
                     _LogIn = New IXLAROBaseLib.clsLogIn
                     _LogIn.ServerAddress = "localhost\WAESQL,50140"
                     _LogIn.TrustedConnection = True
+                    If _cnn IsNot Nothing Then _cnn.Close()
                     cnn = _LogIn.CreateConnectionSql()
             End Select
             btnSetPermission.Enabled = (_cnn IsNot Nothing)
@@ -232,7 +233,7 @@ Public Class frmLoginAndPermission
         Next
         ' Only rows whose Checked cell was actually ticked match. Rows never touched hold DBNull
         ' and are left out.
-        aryRows = CType(dgvLoginList.DataSource, DataTable).Select("Checked=1")
+        aryRows = CType(dgvLoginList.DataSource, DataTable).Select("Checked=True")
         If aryRows.Length = 0 Then
             MsgBox("Sie müssen zunächst mindenstens 1 Login auswählen!")
             Exit Sub
