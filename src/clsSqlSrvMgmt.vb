@@ -143,6 +143,8 @@ Partial Public Class clsSqlSrvMgmt
             ' same to the caller.
             clsErrHandler.DisplayError(ex, , , , , , )
             Return False
+        Finally
+            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
         End Try
     End Function
 
@@ -153,10 +155,11 @@ Partial Public Class clsSqlSrvMgmt
     ''' <returns></returns>
     <System.Runtime.InteropServices.ComVisible(False)>
     Public Function ExecuteSQLScript(cnn As SqlClient.SqlConnection, strSQLScript As String, Optional blnSQLScriptIsScriptPath As Boolean = False) As Integer
+        Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         Try
             Dim intRetVal As Integer
             Dim strScript As String = ""
-            Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
+            cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
             Dim srv As Smo.Server
             ' SMO runs the script through cnn itself, so it executes in the connection's current
             ' database.
@@ -171,12 +174,13 @@ Partial Public Class clsSqlSrvMgmt
             ' ExecuteSql runs statements immediately instead of only capturing them.
             srv.ConnectionContext.SqlExecutionModes = SqlExecutionModes.ExecuteSql
             intRetVal = srv.ConnectionContext.ExecuteNonQuery(strScript)
-            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
             Return intRetVal
         Catch ex As Exception
             clsErrHandler.DisplayError(ex, , , , , , )
             ' 0 is returned on error.
             Return 0
+        Finally
+            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
         End Try
     End Function
 
@@ -895,10 +899,10 @@ Partial Public Class clsSqlSrvMgmt
                                                   Optional blnUPDATE As Boolean = True, Optional blnDELETE As Boolean = True,
                                                   Optional blnEXECUTE As Boolean = True,
                                                   Optional blnViewDefinition As Boolean = True) As Boolean
+        Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         Try
 
             Dim srv As Server
-            Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
             cnnOpenRet = clsDataSQLTools.OpenCnn(cnnSql) 'Open Cnn (open only if closed)
             srv = CreateSmoServerObjFromCnn(cnnSql)
 
@@ -926,12 +930,12 @@ Partial Public Class clsSqlSrvMgmt
             ' Grant permissions on schema to user
             schema.Grant(objPermissionSet, clsString.UnQuoteString(strUser))
 
-            clsDataSQLTools.CloseCnnIfOpenedBefore(cnnSql, cnnOpenRet)
-
             Return True
         Catch ex As Exception
             clsErrHandler.DisplayError(ex, , , , , , )
             Return False
+        Finally
+            clsDataSQLTools.CloseCnnIfOpenedBefore(cnnSql, cnnOpenRet)
         End Try
     End Function
 
@@ -1087,8 +1091,8 @@ WHERE
                                    Optional strMediaName As String = "", Optional strMediaDescription As String = "", Optional ByRef dblRet_SizeMB As Double = 0,
                                    Optional ByRef strRet_BackupScript As String = "", Optional blnCreateBackupScriptOnly As Boolean = False, Optional intStatementTimeOut_s As Integer = 0,
                                    Optional ByRef strRet_ExInfo As String = "") As Boolean
+        Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         Try
-            Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
             cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
             Dim srcSvr = CreateSmoServerObjFromCnn(cnn)
             ' StatementTimeout applies to the ServerConnection that shares cnn. 0 means no limit,
@@ -1227,6 +1231,8 @@ WHERE
                 rs.Action = intRestoreAction
                 rs.Database = strDatabase
                 rs.Devices.Add(bkpDevItem1)
+                ' The set just written is the file's last one (NOINIT appends).
+                rs.FileNumber = rs.ReadBackupHeader(srcSvr).Rows.Count
                 ' The result is the verification outcome. A backup that ran but fails verification
                 ' returns False with strRet_ExInfo left empty.
                 blnVerifyOk = rs.SqlVerify(srcSvr)
@@ -1235,7 +1241,6 @@ WHERE
             End If
 
             Console.WriteLine("Backup complete.")
-            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
             Return blnVerifyOk
 
         Catch ex As Exception
@@ -1243,6 +1248,8 @@ WHERE
             ' Assigning the function name returns False, with the exception text kept in
             ' strRet_ExInfo.
             BackupDatabase = False
+        Finally
+            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
         End Try
     End Function
 
@@ -1840,8 +1847,8 @@ ORDER BY TABLE_NAME;"
             For Each strTblName As String In lstTblList
                 ' All tables are set to NOCHECK before anything is deleted. This lets the DELETEs
                 ' below run in any table order without foreign keys between cleared tables
-                ' blocking them.
-                strSql = "ALTER TABLE " & strTblName & " NOCHECK CONSTRAINT ALL;"
+                ' blocking them. The table's own triggers are disabled with the database's.
+                strSql = "ALTER TABLE " & strTblName & " NOCHECK CONSTRAINT ALL;" & If(blnDisableTriggers, " DISABLE TRIGGER ALL ON " & strTblName & ";", "")
                 cmd.CommandText = strSql
 
                 Try
@@ -1890,8 +1897,9 @@ ORDER BY TABLE_NAME;"
             For Each strTblName As String In lstTblList
                 ' WITH CHECK revalidates every existing row and marks the constraints trusted
                 ' again. Rows left in skipped tables that still point at cleared tables make this
-                ' fail, and the failure is counted in intErrCnt.
-                strSql = "ALTER TABLE " & strTblName & " WITH CHECK CHECK CONSTRAINT ALL;"
+                ' fail, and the failure is counted in intErrCnt. The table's triggers are enabled
+                ' first, so such a failure leaves them on.
+                strSql = If(blnDisableTriggers, "ENABLE TRIGGER ALL ON " & strTblName & "; ", "") & "ALTER TABLE " & strTblName & " WITH CHECK CHECK CONSTRAINT ALL;"
                 cmd.CommandText = strSql
                 Try
                     cmd.ExecuteNonQuery()
@@ -2494,19 +2502,24 @@ ORDER BY 1,2,3;"
         Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
         Dim strDftDB As String = ""
-        If Not cnn.Database.Equals(strDBName, StringComparison.OrdinalIgnoreCase) Then
-            strDftDB = cnn.Database
-            cnn.ChangeDatabase(strDBName)
-        End If
+        Try
+            If Not cnn.Database.Equals(strDBName, StringComparison.OrdinalIgnoreCase) Then
+                strDftDB = cnn.Database
+                cnn.ChangeDatabase(strDBName)
+            End If
 
-        Dim cmd As SqlClient.SqlCommand = cnn.CreateCommand
-        ' TRUNCATE also resets FKID to its seed. The table must already exist, created by the
-        ' script from GetCreateDBInfoFKSQL.
-        cmd.CommandText = "TRUNCATE TABLE DBInfoFK;"
-        cmd.ExecuteNonQuery()
-        cmd.CommandText = GetFillDBInfoFKTableSQL()
-        cmd.ExecuteNonQuery()
-        If Not String.IsNullOrEmpty(strDftDB) Then cnn.ChangeDatabase(strDftDB)
+            Dim cmd As SqlClient.SqlCommand = cnn.CreateCommand
+            ' TRUNCATE also resets FKID to its seed. The table must already exist, created by the
+            ' script from GetCreateDBInfoFKSQL.
+            cmd.CommandText = "TRUNCATE TABLE DBInfoFK;"
+            cmd.ExecuteNonQuery()
+            cmd.CommandText = GetFillDBInfoFKTableSQL()
+            ' The number of records written.
+            Return cmd.ExecuteNonQuery()
+        Finally
+            If Not String.IsNullOrEmpty(strDftDB) Then cnn.ChangeDatabase(strDftDB)
+            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
+        End Try
     End Function
 
 
@@ -2778,8 +2791,8 @@ ORDER BY 1,2,3;"
                 strOldDBName = cnn.Database
                 cnn.ChangeDatabase(strDBName)
             End If
-            ' sn is "schema.table" without quoting, e.g. "dbo.Orders". RebuildTableIndexes inserts
-            ' it into SQL as is.
+            ' sn is "schema.table" without quoting, e.g. "dbo.Orders". RebuildTableIndexes quotes
+            ' each part.
             Dim strSql As String = "SELECT  [TABLE_SCHEMA] AS s, [TABLE_NAME] AS n, ([TABLE_SCHEMA] + '.' + [TABLE_NAME]) AS sn,  [TABLE_CATALOG] ,[TABLE_TYPE] FROM [INFORMATION_SCHEMA].[TABLES] 
                             WHERE TABLE_TYPE ='BASE TABLE'"
             If Not String.IsNullOrEmpty(strOnlyForSchemaName) Then
@@ -2872,8 +2885,9 @@ ORDER BY 1,2,3;"
             cmd = cnn.CreateCommand
             cmd.CommandTimeout = intCmdTimeOut_s
             ' REORGANIZE compacts the existing index pages; REBUILD recreates all indexes of the
-            ' table. Example: ALTER INDEX ALL ON dbo.Orders REBUILD;
-            strSql = "ALTER INDEX ALL ON " & strTblName & If(blnDoReorganizeOnly, " REORGANIZE", " REBUILD") & ";"
+            ' table. Each part of the name is quoted unless it already is. Example: ALTER INDEX ALL
+            ' ON [dbo].[Orders] REBUILD;
+            strSql = "ALTER INDEX ALL ON " & String.Join(".", strTblName.Split(".").Select(Function(strPart) clsString.QuoteString(strPart))) & If(blnDoReorganizeOnly, " REORGANIZE", " REBUILD") & ";"
             cmd.CommandText = strSql
             cmd.ExecuteNonQuery()
             Return True

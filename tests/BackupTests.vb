@@ -297,17 +297,17 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub Err_Verify_DamagedFile_Fails()
+    Public Sub A5_Verify_ChecksTheSetJustWritten()
         Using cnn = OpenSa()
             Dim db = NewDb(cnn), strDir = TempDir(), strPath = IO.Path.Combine(strDir, "d.bak")
             Assert.True(_mgmt.BackupDatabase(cnn, db, strDir, "d.bak"))
             Dim b = IO.File.ReadAllBytes(strPath)
             b(b.Length - 2000) = CByte(b(b.Length - 2000) Xor &HFF)
             IO.File.WriteAllBytes(strPath, b)
-            ' The next backup appends set 2 and verifies set 1 of the file, which is damaged now.
+            ' The next backup appends set 2 and verifies that set, not set 1, which is damaged now.
             Dim strEx = ""
-            Assert.False(_mgmt.BackupDatabase(cnn, db, strDir, "d.bak", strRet_ExInfo:=strEx))
-            Assert.Equal("", strEx)
+            Assert.True(_mgmt.BackupDatabase(cnn, db, strDir, "d.bak", strRet_ExInfo:=strEx), strEx)
+            Assert.Equal(2, Headers(cnn, strPath).Rows.Count)
             Exec(cnn, "DROP DATABASE [" & db & "]")
         End Using
     End Sub
