@@ -697,7 +697,7 @@ Partial Public Class clsSqlSrvMgmt
                                 Optional strPwd As String = "", Optional strDftDataBase As String = "[master]",
                                 Optional strDftLanguage As String = "[Deutsch]", Optional blnPwdCheckPolicy As Boolean = True,
                                 Optional blnPwdCheckExpiration As Boolean = False, Optional blnPwdMustChange As Boolean = False) As ThreeStateReturnEnum
-
+        Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         Try
             Dim strSql As String = ""
 
@@ -751,9 +751,8 @@ Partial Public Class clsSqlSrvMgmt
             strCmd = strCmd & ";"
             Dim cmd As SqlClient.SqlCommand = cnn.CreateCommand
             cmd.CommandText = strCmd
-            Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
+            cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
             Dim intRetVal = cmd.ExecuteNonQuery()
-            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
 
             ' -1 is the ExecuteNonQuery result for DDL and means the login was created.
             Return If(intRetVal = -1, ThreeStateReturnEnum.OK, ThreeStateReturnEnum.Failed)
@@ -761,6 +760,8 @@ Partial Public Class clsSqlSrvMgmt
         Catch ex As Exception
             clsErrHandler.DisplayError(ex, , , , , , )
             Return ThreeStateReturnEnum.Failed
+        Finally
+            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
         End Try
 
     End Function
@@ -862,7 +863,7 @@ Partial Public Class clsSqlSrvMgmt
     <System.Runtime.InteropServices.ComVisible(False)>
     Public Function CreateDataBaseUser(cnn As SqlClient.SqlConnection, strDataBase As String, strForLogin As String, strUsrName As String,
                                        Optional strDftSchema As String = "[dbo]") As ThreeStateReturnEnum
-
+        Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         Try
             Dim strCmd As String = ""
 
@@ -879,17 +880,16 @@ Partial Public Class clsSqlSrvMgmt
             strCmd &= ";"
             Dim cmd As SqlClient.SqlCommand = cnn.CreateCommand
             cmd.CommandText = strCmd
-            Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
             cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
             Dim intRetVal = cmd.ExecuteNonQuery()
-
-            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
 
             Return If(intRetVal = -1, ThreeStateReturnEnum.OK, ThreeStateReturnEnum.Failed)
 
         Catch ex As Exception
             clsErrHandler.DisplayError(ex, , , , , , )
             Return ThreeStateReturnEnum.Failed
+        Finally
+            clsDataSQLTools.CloseCnnIfOpenedBefore(cnn, cnnOpenRet)
         End Try
     End Function
 
