@@ -164,6 +164,16 @@ Public Class BackupTests
             Assert.True(_mgmt.ShrinkDataBase(cnn, db))
             Assert.True(CInt(Exec(cnn, strSize)) < intBefore)
             Assert.Equal(0, _mgmt.CheckDB(cnn, db).Rows.Count)
+            ' A value that its index no longer holds is a consistency error, listed as a row.
+            Using cnnDb = OpenSa(db)
+                Exec(cnnDb, "CREATE INDEX ix_tv ON dbo.T(v); UPDATE dbo.T SET v = N'Marke-1' WHERE id = 1")
+            End Using
+            Dim strFile = CStr(Exec(cnn, "SELECT physical_name FROM sys.master_files WHERE type = 0 AND database_id = (SELECT database_id FROM sys.databases WHERE name = '" & db & "')"))
+            Dim b = IO.File.ReadAllBytes(strFile)
+            b(Text.Encoding.ASCII.GetString(b).LastIndexOf("Marke-1") + 6) = AscW("2"c)
+            b(27) = CByte((b(27) + 1) Mod 256) ' SQLite's change counter, so that cached pages are read again
+            IO.File.WriteAllBytes(strFile, b)
+            Assert.StartsWith("Table error", CStr(_mgmt.CheckDB(cnn, db).Rows(0)("MessageText")))
             Assert.Equal({"dbo.Big", "dbo.T"}, _mgmt.GetDataBaseTableNameList(cnn, db))
             Assert.Equal({"Big", "T"}, _mgmt.GetDataBaseTableNameList(cnn, db, False, "dbo"))
             Assert.True(_mgmt.RebuildDataBaseIndexes(cnn, db))

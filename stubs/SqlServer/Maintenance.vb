@@ -196,7 +196,7 @@ Module TxLog
         SendShrink(s, s.Database, {f})
     End Sub
 
-    ''' <summary>PRAGMA integrity_check; WITH TABLERESULTS as rows in the column layout the library's #table expects.</summary>
+    ''' <summary>PRAGMA integrity_check; WITH TABLERESULTS as rows in SQL Server's column layout (2012 and later).</summary>
     <Statement("^DBCC\s+CHECKDB(?:\s*\(\s*" & DbArgPat & "?\s*(?:,\s*\w+\s*)?\))?(?:\s+WITH\s+(?<opts>.*))?$")>
     Sub CheckDb(s As Session, m As Match)
         Dim db = DbArg(s, m.Groups("db").Value), opts = m.Groups("opts").Value.ToUpperInvariant()
@@ -211,12 +211,12 @@ Module TxLog
         If Not opts.Contains("NO_INFOMSGS") OrElse problems.Count > 0 Then msgs.Add((8989, 10, $"CHECKDB found 0 allocation errors and {problems.Count} consistency errors in database '{db}'."))
         If opts.Contains("TABLERESULTS") Then
             Dim rs As New ResultSet
-            For Each c In {"Error", "Level", "State", "MessageText", "RepairLevel", "Status", "DbId", "DbFragID", "ObjId", "IndId", "PartID", "AllocID",
-                           "File", "Page", "Slot", "RefFile", "RefPage", "RefSlot", "Allocation"}
+            For Each c In {"Error", "Level", "State", "MessageText", "RepairLevel", "Status", "DbId", "DbFragId", "ObjectId", "IndexId", "PartitionId", "AllocUnitId",
+                           "RidDbId", "RidPruId", "File", "Page", "Slot", "RefDbId", "RefPruId", "RefFile", "RefPage", "RefSlot", "Allocation"}
                 rs.Col(c, If(c = "MessageText" OrElse c = "RepairLevel", "nvarchar", "bigint"))
             Next
             For Each x In msgs
-                rs.Add(x.Num, x.Level, 1, x.Text, If(x.Level = 16, "repair_allow_data_loss", Nothing), 0, id, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0, 1)
+                rs.Add(x.Num, x.Level, 1, x.Text, If(x.Level = 16, "repair_allow_data_loss", Nothing), 0, id, 1, 0, 0, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0, 0, 0, 1)
             Next
             s.Send(rs)
         Else
