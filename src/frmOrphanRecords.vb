@@ -183,7 +183,7 @@ Public Class frmOrphanRecords
         ShowOrphanRecList()
     End Sub
 
-    Private Sub dgvFKList_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvFKList.CellClick
+    Private Sub dgvFKList_CellClick(sender As Object, e As EventArgs) Handles dgvFKList.CellClick, dgvFKList.KeyUp
         ShowOrphanRecList()
     End Sub
 

@@ -134,6 +134,20 @@ Public Class ForeignKeyTests
         End Sub)
     End Sub
 
+    ''' <summary>Moving to another key with the arrow keys lists that key's orphans, so the actions work on the rows shown.</summary>
+    <Fact>
+    Public Sub F4_ArrowKeyToAnotherKey_ListsItsOrphans()
+        WithOrphanDb(False, {}, Sub(cnn, strDB, dc)
+            Exec(cnn, "CREATE TABLE dbo.Other(ID int PRIMARY KEY, ParentID int NULL); INSERT INTO dbo.Other VALUES(1, 55);
+                ALTER TABLE dbo.Other WITH NOCHECK ADD CONSTRAINT FK_Other_Parent FOREIGN KEY (ParentID) REFERENCES dbo.Parent(ID)")
+            Dim frm = OpenOrphanForm(cnn, strDB)
+            Dim dgvFK = Ctl(Of DataGridView)(frm, "dgvFKList")
+            dgvFK.Rows(1).Selected = True
+            GetType(Control).GetMethod("OnKeyUp", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(dgvFK, {New KeyEventArgs(Keys.Down)})
+            Assert.Equal({55}, Ctl(Of DataGridView)(frm, "dgvOrphanRec").Rows.Cast(Of DataGridViewRow).Select(Function(r) CInt(r.Cells("ParentID").Value)))
+        End Sub)
+    End Sub
+
     <Fact>
     Public Sub A8_ForeignKeyList_DBInfoFK_DisableAndReEnable()
         WithOrphanDb(True, {}, Sub(cnn, strDB, dc)
