@@ -353,6 +353,11 @@ Public Class frmLoginAndPermission
                     'Permission-Schema vergeben:
                     blnRet = newSQLMgmt.GrantDataBaseSchemaPermission(
                         cnn, strDBName, strSchemaName, strUserNAme, blnSELECT, blnINSERT, blnUPDATE, blnDELETE, blnEXECUTE, blnViewDefinition)
+                    If blnRet = False Then
+                        intErrCnt = intErrCnt + 1
+                        strLogInfo = strLogInfo & vbNewLine & "~~~~~~~~~~~~~~" & vbNewLine &
+                                    "Login: " & strLoginName & "; Database: " & strDBName & ": Failed to set permissions." & vbNewLine
+                    End If
                 Else
                     intErrCnt = intErrCnt + 1
                     strLogInfo = strLogInfo & vbNewLine & "~~~~~~~~~~~~~~" & vbNewLine &

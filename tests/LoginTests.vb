@@ -203,6 +203,17 @@ Public Class LoginTests
                 Assert.StartsWith("Error-Count: 2!!!", txtLog.Text)
                 Assert.Contains("Failed to Add Database-Role db_backupoperator.", txtLog.Text)
                 Assert.Equal(Drawing.Color.OrangeRed, txtLog.BackColor)
+
+                ' A schema the database lacks: the user is made, the failed grant is counted.
+                Dim strLogin2 = NewName("F2s")
+                _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin2, Pwd)
+                frm.LoadLoginList()
+                CType(Ctl(Of DataGridView)(frm, "dgvLoginList").DataSource, DataTable).Select("Login_Name='" & strLogin2 & "'")(0)("Checked") = True
+                Ctl(Of TextBox)(frm, "txtSchemaName").Text = "Fehlt"
+                Using dc As New DialogCloser
+                    Invoke(frm, "btnSetPermission_Click")
+                End Using
+                Assert.StartsWith("Error-Count: 1!!!", txtLog.Text)
             End Using
             ' The failed role step left the session in the database: DropDataBase moves it to master and stays there.
             Assert.True(_mgmt.DropDataBase(cnn, strDB, "IknowWhatIdo"))
