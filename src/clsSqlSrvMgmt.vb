@@ -772,11 +772,11 @@ Partial Public Class clsSqlSrvMgmt
     <System.Runtime.InteropServices.ComVisible(False)>
     Public Function GetLoginList(cnn As SqlClient.SqlConnection) As DataTable
         Dim strSql As String = ""
-        ' The join to sys.server_permissions gives one row per server permission. A login can
-        ' therefore appear several times, and logins with no server permission are left out.
+        ' The join to sys.server_permissions leaves out logins with no server permission; DISTINCT
+        ' lists a login with several permissions once.
         ' Certificate logins (##), NT Service accounts and the local system account are filtered
         ' out.
-        strSql = "SELECT p.name AS Login_Name,p.type, type_desc,s.sysadmin, create_date, modify_date
+        strSql = "SELECT DISTINCT p.name AS Login_Name,p.type, type_desc,s.sysadmin, create_date, modify_date
                 FROM sys.server_principals p
                 JOIN sys.syslogins s ON p.sid = s.sid
                 JOIN sys.server_permissions sp ON p.principal_id = sp.grantee_principal_id				
