@@ -231,6 +231,8 @@ Public Class frmLoginAndPermission
         For Each strDBName As String In clbDatabaseList.CheckedItems
             lstDB.Add(strDBName)
         Next
+        ' A tick in the row that the grid still edits is taken over into the table first.
+        Me.BindingContext(dgvLoginList.DataSource).EndCurrentEdit()
         ' Only rows whose Checked cell was actually ticked match. Rows never touched hold DBNull
         ' and are left out.
         aryRows = CType(dgvLoginList.DataSource, DataTable).Select("Checked=True")

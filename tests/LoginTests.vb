@@ -143,9 +143,14 @@ Public Class LoginTests
                 clb.SetItemChecked(i, CStr(clb.Items(i)) = strDB)
             Next
             Invoke(frm, "btnRefreshLoginList_Click")
-            Dim tbl = CType(Ctl(Of DataGridView)(frm, "dgvLoginList").DataSource, DataTable)
-            tbl.Select("Login_Name='" & strLogin & "'")(0)("Checked") = True
-            tbl.Select("Login_Name='sa'")(0)("Checked") = True
+            Dim dgv = Ctl(Of DataGridView)(frm, "dgvLoginList")
+            CType(dgv.DataSource, DataTable).Select("Login_Name='sa'")(0)("Checked") = True
+            ' Ticked in the grid, and the button clicked while the grid still edits that row.
+            Dim row = dgv.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("Login_Name").Value) = strLogin)
+            dgv.CurrentCell = row.Cells("Checked")
+            Dim drv = CType(row.DataBoundItem, DataRowView)
+            drv.BeginEdit()
+            drv("Checked") = True
             Using dc As New DialogCloser
                 Invoke(frm, "btnSetPermission_Click")
                 Assert.Equal({"System-Admin-Logins werden aus der Liste ausgenommen!!"}, dc.Texts)
