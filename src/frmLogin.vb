@@ -290,6 +290,8 @@ Public Class frmLogin
 
 		Try
 			_LogIn = New clsLogIn()
+			' Every path below replaces the existing connection, so it is closed.
+			If Not _cnn Is Nothing Then _cnn.Close()
 			_LogIn.ShowLogInDlg("SQL-Server-Login" & vbNewLine _
 								  & "Server (mit Port), Name, Kennwort", _
 							 "", "", False, clsLogIn.AuthentModeEnum.SqlAuth, True)
