@@ -355,12 +355,9 @@ Public Class frmLoginAndPermission
                     'Permission-Schema vergeben:
                     blnRet = newSQLMgmt.GrantDataBaseSchemaPermission(
                         cnn, strDBName, strSchemaName, strUserNAme, blnSELECT, blnINSERT, blnUPDATE, blnDELETE, blnEXECUTE, blnViewDefinition)
-                    If blnRet = False Then
-                        intErrCnt = intErrCnt + 1
-                        strLogInfo = strLogInfo & vbNewLine & "~~~~~~~~~~~~~~" & vbNewLine &
-                                    "Login: " & strLoginName & "; Database: " & strDBName & ": Failed to set permissions." & vbNewLine
-                    End If
-                Else
+                End If
+                ' A failed user creation and a failed grant are logged alike.
+                If intRet = 0 OrElse blnRet = False Then
                     intErrCnt = intErrCnt + 1
                     strLogInfo = strLogInfo & vbNewLine & "~~~~~~~~~~~~~~" & vbNewLine &
                                 "Login: " & strLoginName & "; Database: " & strDBName & ": Failed to set permissions." & vbNewLine

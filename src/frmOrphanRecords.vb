@@ -242,8 +242,8 @@ Public Class frmOrphanRecords
     End Sub
 
     Private Sub btnEnableFK_Click(sender As Object, e As EventArgs) Handles btnEnableFK.Click
+        Dim localBtn As Button = CType(sender, Button)
         Try
-            Dim localBtn As Button = CType(sender, Button)
             Dim SqlHelper As New clsSqlSrvMgmt
             Dim intFkCount As Integer
             Dim strReturnMessage As String = ""
@@ -269,7 +269,7 @@ Public Class frmOrphanRecords
         Catch ex As Exception
             clsErrHandler.DisplayError(ex)
         Finally
-            CType(sender, Button).Enabled = True
+            localBtn.Enabled = True
             Me.UseWaitCursor = False
         End Try
     End Sub
