@@ -210,7 +210,6 @@ Partial Public Class clsSqlSrvMgmt
                                     Optional intCompatibilityLevel As SqlSrvcompatibilityLevelEnum = SqlSrvcompatibilityLevelEnum.None,
                                     Optional strCollatation As String = "") As Boolean
         Dim strSQLScriptCreateDB As String = ""
-        Dim clsData As New clsDataSQLTools
         Dim strFullNameMdf As String = ""
         Dim strFullNameLdf As String = ""
         Dim strDftDB As String = ""
@@ -244,8 +243,8 @@ Partial Public Class clsSqlSrvMgmt
             ' File clauses are written only when a folder was given; otherwise the server's
             ' default file locations apply.
             If Not String.IsNullOrEmpty(strFullNameMdf) Then
-                strSQLScriptCreateDB = strSQLScriptCreateDB & " ON (NAME = " & clsString.QuoteString(strDBName) & ", FILENAME = " & clsData.CreateSQLText(strFullNameMdf) & ")"
-                strSQLScriptCreateDB = strSQLScriptCreateDB & " LOG ON (NAME = " & clsString.QuoteString(strDBName & "_log") & ", FILENAME = " & clsData.CreateSQLText(strFullNameLdf) & ")"
+                strSQLScriptCreateDB = strSQLScriptCreateDB & " ON (NAME = " & clsString.QuoteString(strDBName) & ", FILENAME = " & clsDataSQLTools.CreateSQLText(strFullNameMdf) & ")"
+                strSQLScriptCreateDB = strSQLScriptCreateDB & " LOG ON (NAME = " & clsString.QuoteString(strDBName & "_log") & ", FILENAME = " & clsDataSQLTools.CreateSQLText(strFullNameLdf) & ")"
             End If
             ' All statements go into one batch in a fixed order: CREATE first, then owner,
             ' compatibility level and collation. Each later statement needs the database to exist.
@@ -268,7 +267,7 @@ Partial Public Class clsSqlSrvMgmt
 
             ' Only -1, the ExecuteNonQuery result for statements without row counts, counts as
             ' success.
-            Return clsData.ExecuteSqlText(cnn, strSQLScriptCreateDB) = -1
+            Return clsDataSQLTools.ExecuteSqlText(cnn, strSQLScriptCreateDB) = -1
 
         Catch ex As Exception
             clsErrHandler.DisplayError(ex, , , , , , )
@@ -912,20 +911,16 @@ Partial Public Class clsSqlSrvMgmt
             ' SMO collections are keyed by plain names, so brackets are stripped. A missing
             ' database or schema gives Nothing, and the Grant below then fails into the Catch.
             schema = srv.Databases(clsString.UnQuoteString(strDatabase)).Schemas(clsString.UnQuoteString(strSchema))
-            objPermissionSet = Nothing
-            If objPermissionSet Is Nothing Then
-                objPermissionSet = New Smo.ObjectPermissionSet
+            objPermissionSet = New Smo.ObjectPermissionSet
 
-                ' Flags set to True are granted. False flags are simply not granted; existing
-                ' permissions are not revoked.
-                objPermissionSet.[Select] = blnSELECT
-                objPermissionSet.Insert = blnINSERT
-                objPermissionSet.Update = blnUPDATE
-                objPermissionSet.Delete = blnDELETE
-                objPermissionSet.Execute = blnEXECUTE
-                objPermissionSet.ViewDefinition = blnViewDefinition
-            Else
-            End If
+            ' Flags set to True are granted. False flags are simply not granted; existing
+            ' permissions are not revoked.
+            objPermissionSet.[Select] = blnSELECT
+            objPermissionSet.Insert = blnINSERT
+            objPermissionSet.Update = blnUPDATE
+            objPermissionSet.Delete = blnDELETE
+            objPermissionSet.Execute = blnEXECUTE
+            objPermissionSet.ViewDefinition = blnViewDefinition
 
             ' Grant permissions on schema to user
             schema.Grant(objPermissionSet, clsString.UnQuoteString(strUser))
@@ -942,7 +937,6 @@ Partial Public Class clsSqlSrvMgmt
     <System.Runtime.InteropServices.ComVisible(False)>
     Public Function ListDataBaseUsers(cnn As SqlClient.SqlConnection, strDBName As String, Optional ByRef strRetUserNameList As String = "") As DataTable
         Dim strSql As String = ""
-        Dim strFields As String = ""
         Dim strOldDBName As String = ""
         Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
         Try
@@ -1101,7 +1095,6 @@ WHERE
             'The Smo.Backup will create a .bak file and place it in the given folder or in the Backup Directory of the SQL Server.
             Dim bkp As New Smo.Backup
 
-            Dim dbDB = srcSvr.Databases(strDatabase)
             Dim dt As DateTime = Now
 
             bkp.Database = strDatabase
@@ -1354,8 +1347,6 @@ WHERE
                                     Optional strRelocateLogFileLogicalName As String = "", Optional strRelocateLogFilePath As String = "",
                                     Optional strSetDBOwnerToLogIn As String = "", Optional intStatementTimeout_s As Integer = 0) As Boolean
 
-        Dim strExInfo As String = ""
-        Dim strRelocateLogFilePath_NEW As String = ""
         Dim srcServer As Smo.Server = Nothing
 
 
@@ -1365,21 +1356,10 @@ WHERE
             ' server host itself or as a shared UNC path.
             If Not File.Exists(strBackupFileFullPath) Then Throw New Exception("Die angegebene Backup-Datei ist nicht verfügbar" & vbCrLf & strBackupFileFullPath)
 
-            ' If cLogIn is Nothing, the dialog fills it through the ByRef parameter, so
-            ' TrustedConnection below is readable. A cancelled dialog leaves srcServer Nothing,
-            ' and the next line ends in the Catch.
+            ' If cLogIn is Nothing, the login dialog is shown. A cancelled dialog leaves srcServer
+            ' Nothing, and the next line ends in the Catch.
             CreateSmoServerObj(srcServer, strServerAddress, cLogIn)
             srcServer.ConnectionContext.StatementTimeout = intStatementTimeout_s
-
-            Dim sqlCnnStr As New SqlConnectionStringBuilder
-            sqlCnnStr.DataSource = strServerAddress
-            If cLogIn.TrustedConnection Then
-                sqlCnnStr.IntegratedSecurity = True
-            Else
-                sqlCnnStr.UserID = cLogIn.UsrName
-                sqlCnnStr.Password = cLogIn.PWD
-            End If
-            sqlCnnStr.InitialCatalog = "master"
 
             _rs = New Smo.Restore
             Dim db = srcServer.Databases(strDBName)
@@ -1430,8 +1410,6 @@ WHERE
             _rs.PercentCompleteNotification = 2   '%
 
             'Kill all existing Processes:
-            Dim dtTable As DataTable = srcServer.EnumProcesses()
-
             ' RESTORE needs exclusive access to the target database, so open sessions are killed
             ' first. A session that connects again between the kill and SqlRestore makes the
             ' restore fail.
@@ -2843,7 +2821,6 @@ ORDER BY 1,2,3;"
     <System.Runtime.InteropServices.ComVisible(False)>
     Public Function RebuildDataBaseIndexes(cnn As SqlClient.SqlConnection, strDBName As String, Optional blnDoReorganizeOnly As Boolean = False, Optional intCmdTimeOut_s As Integer = 0, Optional ByRef intTblErrCnt As Integer = 0) As Boolean
         Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
-        Dim strDftDB As String = ""
         Dim strSql As String = ""
         Try
             cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)

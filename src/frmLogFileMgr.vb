@@ -141,8 +141,6 @@ Public Class frmLogFileMgr
         Dim cnnSavedState As CnnOpenRetEnum
         Try
 
-            Dim strErrMsg As String = ""
-
             Dim strFnTALog As String = IO.Path.Combine(_SqlSrvMgmt.GetDefaultBackupPath(cnn), CreateBackupFileNameTALog())
             Dim strFnFull As String = IO.Path.Combine(_SqlSrvMgmt.GetDefaultBackupPath(cnn), CreateBackupFileNameFull())
 

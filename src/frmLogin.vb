@@ -92,14 +92,11 @@ Public Class frmLogin
 	Private Sub btnCreateLoginsFromListForSqlSrvAuth_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCreateLoginsFromListForSqlSrvAuth.Click
 		Dim lngCnt As Integer
 
-		Dim ObjCSV As clsCSV
-
 		' An exception ends the whole import; logins created before it remain on the server and no
 		' count is shown.
 		Try
 			Dim StrFn As String
 			lngCnt = 0
-			ObjCSV = New clsCSV()
 			StrFn = ""
 
 			'   CSV-Datei einlesen und LogIns anlegen
@@ -122,8 +119,6 @@ Public Class frmLogin
 			'   Einlesen
 			Dim StrTmp As String
 			StrTmp = ""
-			Dim ObjTxt As clsTextFiles
-			ObjTxt = New clsTextFiles()
 
 			StrTmp = My.Computer.FileSystem.ReadAllText(StrFn)
 
@@ -274,10 +269,9 @@ Public Class frmLogin
 
 	Private Sub btnShowSqlSrvLogins_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnShowSqlSrvLogins.Click
 		Dim objData As DataTable
-		Dim ObjSqlMgmt As New clsSqlSrvMgmt()
 
 		'   Liste holen
-		objData = ObjSqlMgmt.GetLoginList(cnn)
+		objData = _SqlMgmt.GetLoginList(cnn)
 
 		Dim ObjDataViewer As New IXLAROBaseLib.frmDataViewer()
 		ObjDataViewer.lblInfoText.Text = "SQL-Server-Logins"
@@ -286,8 +280,6 @@ Public Class frmLogin
 	End Sub
 
 	Private Sub btnSrvCnn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSrvCnn.Click
-		Dim ObjErrMgmt As New clsErrHandler()
-
 		Try
 			_LogIn = New clsLogIn()
 			' Every path below replaces the existing connection, so it is closed.
@@ -319,7 +311,7 @@ Public Class frmLogin
 			DisplayAdminLoginInfo()
 
 		Catch ex As Exception
-			ObjErrMgmt.DisplayError(ex)
+			clsErrHandler.DisplayError(ex)
 
 		End Try
 

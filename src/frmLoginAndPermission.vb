@@ -322,8 +322,6 @@ Public Class frmLoginAndPermission
         If String.IsNullOrEmpty(strSchemaName) Then
             strSchemaName = "dbo" '--> Immer "dbo" nehmen, wenn nicht anders angegeben.
         End If
-        Dim newSQLMgmt As New clsSqlSrvMgmt
-
         ' The dbcreator change is made once per login; the user, schema rights and backup role are
         ' then set once per database.
         For Each strLoginName As String In LoginNameList
@@ -332,7 +330,7 @@ Public Class frmLoginAndPermission
 
             '--> dbcreator-Server-Rolle zuweisen / zurücknehmen
             If blnAddLoginAsDBCreator <> IXLAROBaseLib.BooleanThreeStateEnum.Unknown Then
-                blnRet = newSQLMgmt.AddLoginToServerRole(
+                blnRet = _SQLSrvMgmt.AddLoginToServerRole(
                         cnn, strLoginName, "dbcreator",
                         Not (IXLAROBaseLib.clsNullAndNothing.BooleanThreeStateToBoolean(blnAddLoginAsDBCreator)))
                 If blnRet = False Then
@@ -348,12 +346,12 @@ Public Class frmLoginAndPermission
             Dim strUserNAme As String = strLoginName
             For Each strDBName As String In DBNameList
                 '--> DataBase-User anlegen:
-                intRet = newSQLMgmt.CreateDataBaseUser(Me.cnn, strDBName, strLoginName, strUserNAme, strSchemaName)
+                intRet = _SQLSrvMgmt.CreateDataBaseUser(Me.cnn, strDBName, strLoginName, strUserNAme, strSchemaName)
                 ' A return of 0 counts as failure. Any other value goes on to the schema grant for
                 ' this database.
                 If intRet <> 0 Then
                     'Permission-Schema vergeben:
-                    blnRet = newSQLMgmt.GrantDataBaseSchemaPermission(
+                    blnRet = _SQLSrvMgmt.GrantDataBaseSchemaPermission(
                         cnn, strDBName, strSchemaName, strUserNAme, blnSELECT, blnINSERT, blnUPDATE, blnDELETE, blnEXECUTE, blnViewDefinition)
                 End If
                 ' A failed user creation and a failed grant are logged alike.
@@ -365,7 +363,7 @@ Public Class frmLoginAndPermission
 
                 ' This runs for every database, even when user creation failed just before. The
                 ' flag is negated, so an unticked backup box passes True.
-                blnRet = newSQLMgmt.AddLoginToDatabaseRole(cnn, strDBName, strUserNAme, "db_backupoperator", Not (blnAddLoginAsBackupOperator))
+                blnRet = _SQLSrvMgmt.AddLoginToDatabaseRole(cnn, strDBName, strUserNAme, "db_backupoperator", Not (blnAddLoginAsBackupOperator))
                 If blnRet = False Then
                     intErrCnt = intErrCnt + 1
                     strLogInfo = strLogInfo & vbNewLine & "~~~~~~~~~~~~~~" & vbNewLine &

@@ -164,8 +164,6 @@ Public Class frmOrphanRecords
             ' Rows are matched by the child table's primary key, not by the FK value. Other rows
             ' with the same invalid value stay unchanged.
             objFKOrPKColVal = dgvrOrphanRec.Cells(strPK_Column).Value
-            TypeOfValue = objFKOrPKColVal.GetType
-            objFKOrPKColVal = Convert.ChangeType(objFKOrPKColVal, TypeOfValue)
             Select Case UpdOrDeleteAct
                 Case clsDataSQLTools.DataActionEnum.Update
                     'Das FK-Feld der Orphan-Records muss auf den Wert objDBNullVal abgeändert werden.

@@ -1,5 +1,5 @@
 ' Stand-in (replacement) for the maker's base library: small helper classes (password hash, WinForms,
-' NULL handling, dates, files, environment) and the two classes its callers only construct.
+' NULL handling, dates, files, environment).
 
 Public Class clsPWD
     ''' <summary>True if the lower-case hex MD5 of the password's UTF-8 bytes equals strMD5Hex (ignoring case).</summary>
@@ -66,10 +66,4 @@ Public Class clsEnvironmet
     Public Shared Function GetUserName() As String
         Return Environment.UserName
     End Function
-End Class
-
-Public Class clsCSV
-End Class
-
-Public Class clsTextFiles
 End Class

@@ -55,10 +55,6 @@ Namespace Microsoft.SqlServer.Management.Smo
             End Get
         End Property
 
-        Public Function EnumProcesses() As DataTable
-            Return ConnectionContext.Table("SELECT spid, dbid, loginame FROM sys.sysprocesses")
-        End Function
-
         ''' <summary>Ends every session in the database except this connection's own.</summary>
         Public Sub KillAllProcesses(databaseName As String)
             For Each r As DataRow In ConnectionContext.Table("SELECT DISTINCT spid FROM sys.sysprocesses WHERE dbid = (SELECT database_id FROM sys.databases WHERE name = @p0) AND spid <> @@SPID", databaseName).Rows
