@@ -229,8 +229,8 @@ Partial Public Class clsSqlSrvMgmt
                 strFullNameMdf = System.IO.Path.Combine(strCreateInFolder, strDBName & ".mdf")
                 strFullNameLdf = System.IO.Path.Combine(strCreateInFolder, strDBName & "_log.ldf")
             End If
-            Dim blnDBAlreayExists = DatabaseExists(cnn, strDBName)
-            If blnDBAlreayExists And blnDropDBIfExists Then
+            Dim blnDBAlreadyExists = DatabaseExists(cnn, strDBName)
+            If blnDBAlreadyExists And blnDropDBIfExists Then
                 ' The literal passes DropDataBase's guard. If the drop fails, nothing is created.
                 ' If the database exists and blnDropDBIfExists is False, CREATE DATABASE fails and
                 ' the method returns False.
@@ -404,11 +404,11 @@ Partial Public Class clsSqlSrvMgmt
     ''' ModelName.LogFiles(0).Growth | .GrowthType | .Size | .UsedSpace | .UsedSpacePercent | .MaxSize/* | .VolumeFreeSpace */
     ''' </remarks>
     Public Function GetLogFileInfos(cnn As DbConnection, strDBName As String) As DataTable
-        Dim strFrom As String
+        Dim strSql As String
         ' sys.database_files and FILEPROPERTY act on the current database, so the query is valid
         ' only after the switch below. Pages divided by 128 give MB, e.g. 6400 pages give 50 MB.
         ' used_quote and last_log_backup are typed placeholders filled in below.
-        strFrom = "SELECT " & clsDataSQLTools.CreateSQLText(strDBName, "NULL") & " AS DBName, name as LogFileName, physical_name, cast(size as float)/ 128.0 as file_size_MB, (CAST(FILEPROPERTY(name, 'SpaceUsed') AS float) / 128.0) AS used_space_MB, CAST(0.0 as float) AS used_quote, CAST('2000-01-01' as datetime2) last_log_backup
+        strSql = "SELECT " & clsDataSQLTools.CreateSQLText(strDBName, "NULL") & " AS DBName, name as LogFileName, physical_name, cast(size as float)/ 128.0 as file_size_MB, (CAST(FILEPROPERTY(name, 'SpaceUsed') AS float) / 128.0) AS used_space_MB, CAST(0.0 as float) AS used_quote, CAST('2000-01-01' as datetime2) last_log_backup
                 FROM sys.database_files
                 WHERE type=1;"
 
@@ -421,7 +421,7 @@ Partial Public Class clsSqlSrvMgmt
                 cnn.ChangeDatabase(strDBName)
             End If
 
-            Dim tbl As DataTable = clsDataSQLTools.GetDataTableByReader(cnn, strFrom)
+            Dim tbl As DataTable = clsDataSQLTools.GetDataTableByReader(cnn, strSql)
             With tbl
                 Dim row As DataRow
                 ' Only the first log file row is post-processed; any further log files are
@@ -1248,7 +1248,7 @@ WHERE
 
     Public Function GetDefaultBackupPath(cnn As DbConnection) As String
         Dim strRet As String = ""
-        Dim intBackupPathAPIChangeMajorVersionNo As Integer
+        Dim intMajorVersionNo As Integer
         Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
         Try
@@ -1256,10 +1256,10 @@ WHERE
             ' declared as DbConnection.
             Dim cmd As SqlClient.SqlCommand = cnn.CreateCommand
             cmd.CommandText = "SELECT SERVERPROPERTY('ProductMajorVersion') AS MajorVersion"
-            intBackupPathAPIChangeMajorVersionNo = Integer.Parse(cmd.ExecuteScalar)
+            intMajorVersionNo = Integer.Parse(cmd.ExecuteScalar)
             ' InstanceDefaultBackupPath exists only from major version 15 on. Older servers take
             ' the error branch and get "$ERROR$".
-            If intBackupPathAPIChangeMajorVersionNo >= 15 Then
+            If intMajorVersionNo >= 15 Then
                 'Available from version 15 (SQL-Server 2019)
                 cmd.CommandText = "SELECT SERVERPROPERTY('InstanceDefaultBackupPath') AS BackupDir"
                 strRet = cmd.ExecuteScalar
@@ -1401,10 +1401,10 @@ WHERE
             ' comes from a database with another name.
             _rs.ReplaceDatabase = blnReplace
 
-            Dim bakDevName As Smo.BackupDeviceItem = New Smo.BackupDeviceItem(strBackupFileFullPath, Smo.DeviceType.File)
+            Dim bkpDevItem As Smo.BackupDeviceItem = New Smo.BackupDeviceItem(strBackupFileFullPath, Smo.DeviceType.File)
 
             'Set Source Backup Device
-            _rs.Devices.Add(bakDevName)
+            _rs.Devices.Add(bkpDevItem)
             _rs.NoRewind = True
             _rs.UnloadTapeAfter = False
             _rs.PercentCompleteNotification = 2   '%
@@ -2343,11 +2343,11 @@ WITH " & If(blnWithCheck, "CHECK", "NOCHECK") & "
     ''' <remarks></remarks>
     <System.Runtime.InteropServices.ComVisible(False)>
     Public Function GetForeignKeyList(cnn As SqlClient.SqlConnection, strDBName As String, Optional strCrit As String = "") As DataTable
-        Dim strField As String
+        Dim strSelect As String
         Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         ' One row per foreign key column pair. The ON clause for foreign_key_columns follows the
         ' nested joins, so the join order must be kept when editing.
-        strField = "SELECT
+        strSelect = "SELECT
            sys.schemas.name                                                                                     AS FK_SchemaName
          , sys.tables.name                                                                                      AS FK_TableName
          , COL_NAME(sys.foreign_key_columns.parent_object_id, sys.foreign_key_columns.parent_column_id)         AS FK_ColumnName
@@ -2391,7 +2391,7 @@ WITH " & If(blnWithCheck, "CHECK", "NOCHECK") & "
             If Not cnn.Database.Equals(strDBName, StringComparison.OrdinalIgnoreCase) Then
                 cnn.ChangeDatabase(strDBName)
             End If
-            strSql = strField
+            strSql = strSelect
             If Not String.IsNullOrEmpty(strCrit) Then
                 strSql = strSql & vbCrLf & "WHERE " & strCrit
             End If
@@ -2765,7 +2765,7 @@ ORDER BY 1,2,3;"
                                              Optional strOnlyForSchemaName As String = "") As List(Of String)
         Dim lstRet As New List(Of String)
         Dim strOldDBName As String = ""
-        Dim strPropertyName As String
+        Dim strColName As String
         Dim cnnOpenRet As clsDataSQLTools.CnnOpenRetEnum
         Try
             cnnOpenRet = clsDataSQLTools.OpenCnn(cnn) 'Open Cnn (open only if closed)
@@ -2783,14 +2783,14 @@ ORDER BY 1,2,3;"
             strSql = strSql & vbCrLf & "ORDER BY TABLE_NAME"
 
             Dim tbl = clsDataSQLTools.GetDataTableByReader(cnn, strSql)
-            strPropertyName = ""
+            strColName = ""
             If blnIncludeSchemaName Then
-                strPropertyName = "sn" 'Incl. Schema-Name
+                strColName = "sn" 'Incl. Schema-Name
             Else
-                strPropertyName = "n" 'only table name
+                strColName = "n" 'only table name
             End If
             For Each row As DataRow In tbl.Rows
-                lstRet.Add(row(strPropertyName))
+                lstRet.Add(row(strColName))
             Next
             Return lstRet
 

@@ -90,13 +90,13 @@ Public Class frmLogin
 	End Sub
 
 	Private Sub btnCreateLoginsFromListForSqlSrvAuth_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCreateLoginsFromListForSqlSrvAuth.Click
-		Dim lngCnt As Integer
+		Dim intCnt As Integer
 
 		' An exception ends the whole import; logins created before it remain on the server and no
 		' count is shown.
 		Try
 			Dim StrFn As String
-			lngCnt = 0
+			intCnt = 0
 			StrFn = ""
 
 			'   CSV-Datei einlesen und LogIns anlegen
@@ -176,13 +176,13 @@ Public Class frmLogin
 				' count in the total. Example: header plus 3 rows, one of which already exists,
 				' gives "2/3".
 				If eRslt = ThreeStateReturnEnum.OK Then
-					lngCnt += 1
+					intCnt += 1
 				End If
 
 			Next
 
 			'   das wars
-			MsgBox(lngCnt.ToString + "/" + (lArrayLines.Length - 1).ToString + " LogIns wurden aus der Liste angelegt.")
+			MsgBox(intCnt.ToString + "/" + (lArrayLines.Length - 1).ToString + " LogIns wurden aus der Liste angelegt.")
 
 		Catch ex As Exception
 			clsErrHandler.DisplayError(ex, _

@@ -27,7 +27,7 @@ Partial Class frmLoginAndPermission
         Me.clbDatabaseList = New System.Windows.Forms.CheckedListBox()
         Me.btnSetPermission = New System.Windows.Forms.Button()
         Me.lblUsrList = New System.Windows.Forms.Label()
-        Me.gbxFullOrDiff = New System.Windows.Forms.GroupBox()
+        Me.gbxPermission = New System.Windows.Forms.GroupBox()
         Me.cbxPermViewDefinition = New System.Windows.Forms.CheckBox()
         Me.cbxPermExecute = New System.Windows.Forms.CheckBox()
         Me.cbxPermDelete = New System.Windows.Forms.CheckBox()
@@ -44,7 +44,7 @@ Partial Class frmLoginAndPermission
         Me.btnRefreshLoginList = New System.Windows.Forms.Button()
         Me.cbxServerRoleBackupOperator = New System.Windows.Forms.CheckBox()
         Me.txtSchemaName = New System.Windows.Forms.TextBox()
-        Me.gbxFullOrDiff.SuspendLayout()
+        Me.gbxPermission.SuspendLayout()
         CType(Me.dgvLoginList, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
@@ -96,20 +96,20 @@ Partial Class frmLoginAndPermission
         Me.lblUsrList.TabIndex = 5
         Me.lblUsrList.Text = "Logins:"
         '
-        'gbxFullOrDiff
+        'gbxPermission
         '
-        Me.gbxFullOrDiff.Controls.Add(Me.cbxPermViewDefinition)
-        Me.gbxFullOrDiff.Controls.Add(Me.cbxPermExecute)
-        Me.gbxFullOrDiff.Controls.Add(Me.cbxPermDelete)
-        Me.gbxFullOrDiff.Controls.Add(Me.cbxPermUpdate)
-        Me.gbxFullOrDiff.Controls.Add(Me.cbxPermInsert)
-        Me.gbxFullOrDiff.Controls.Add(Me.cbxPermSelect)
-        Me.gbxFullOrDiff.Location = New System.Drawing.Point(30, 455)
-        Me.gbxFullOrDiff.Name = "gbxFullOrDiff"
-        Me.gbxFullOrDiff.Size = New System.Drawing.Size(289, 190)
-        Me.gbxFullOrDiff.TabIndex = 8
-        Me.gbxFullOrDiff.TabStop = False
-        Me.gbxFullOrDiff.Text = "Berechtigung:"
+        Me.gbxPermission.Controls.Add(Me.cbxPermViewDefinition)
+        Me.gbxPermission.Controls.Add(Me.cbxPermExecute)
+        Me.gbxPermission.Controls.Add(Me.cbxPermDelete)
+        Me.gbxPermission.Controls.Add(Me.cbxPermUpdate)
+        Me.gbxPermission.Controls.Add(Me.cbxPermInsert)
+        Me.gbxPermission.Controls.Add(Me.cbxPermSelect)
+        Me.gbxPermission.Location = New System.Drawing.Point(30, 455)
+        Me.gbxPermission.Name = "gbxPermission"
+        Me.gbxPermission.Size = New System.Drawing.Size(289, 190)
+        Me.gbxPermission.TabIndex = 8
+        Me.gbxPermission.TabStop = False
+        Me.gbxPermission.Text = "Berechtigung:"
         '
         'cbxPermViewDefinition
         '
@@ -306,7 +306,7 @@ Partial Class frmLoginAndPermission
         Me.Controls.Add(Me.cbxListSystemDBs)
         Me.Controls.Add(Me.txtLogInfo)
         Me.Controls.Add(Me.lblDBList)
-        Me.Controls.Add(Me.gbxFullOrDiff)
+        Me.Controls.Add(Me.gbxPermission)
         Me.Controls.Add(Me.lblUsrList)
         Me.Controls.Add(Me.btnSetPermission)
         Me.Controls.Add(Me.clbDatabaseList)
@@ -317,8 +317,8 @@ Partial Class frmLoginAndPermission
         Me.Margin = New System.Windows.Forms.Padding(3, 4, 3, 4)
         Me.Name = "frmLoginAndPermission"
         Me.Text = "Logins und Berechtigungen"
-        Me.gbxFullOrDiff.ResumeLayout(False)
-        Me.gbxFullOrDiff.PerformLayout()
+        Me.gbxPermission.ResumeLayout(False)
+        Me.gbxPermission.PerformLayout()
         CType(Me.dgvLoginList, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
         Me.PerformLayout()
@@ -330,7 +330,7 @@ Partial Class frmLoginAndPermission
     Friend WithEvents clbDatabaseList As CheckedListBox
     Friend WithEvents btnSetPermission As Button
     Friend WithEvents lblUsrList As Label
-    Friend WithEvents gbxFullOrDiff As GroupBox
+    Friend WithEvents gbxPermission As GroupBox
     Friend WithEvents lblDBList As Label
     Friend WithEvents txtLogInfo As TextBox
     Friend WithEvents cbxListSystemDBs As CheckBox

@@ -93,16 +93,16 @@ Public Class frmLoginAndPermission
                     Me.LoginAsWAESBSys()
                 Case 2
                     _LogIn = New IXLAROBaseLib.clsLogIn
-                    Dim strConnection As String = ""
+                    Dim strServer As String = ""
                     If _cnn IsNot Nothing Then
                         ' This pre-fills the dialog with the server of the existing connection, if
                         ' there is one. Every path below replaces that connection, so it is closed.
-                        strConnection = _SQLSrvMgmt.GetCnnValue(_cnn, "server")
+                        strServer = _SQLSrvMgmt.GetCnnValue(_cnn, "server")
                         _cnn.Close()
                     End If
                     _LogIn.ShowLogInDlg(
                         prompt:="SQL-Server-Login" & vbNewLine & "Server (mit Port), Name, Kennwort",
-                        severNm:=strConnection,
+                        severNm:=strServer,
                         Auth:=IXLAROBaseLib.clsLogIn.AuthentModeEnum.IXLAROBaseLib_IsTrustedConnection)
                     If _LogIn.DlgResult = vbOK Then
                         If String.IsNullOrEmpty(_LogIn.ServerAddress) Then
@@ -343,16 +343,16 @@ Public Class frmLoginAndPermission
             End If
 
             ' The database user is always named after the login.
-            Dim strUserNAme As String = strLoginName
+            Dim strUserName As String = strLoginName
             For Each strDBName As String In DBNameList
                 '--> DataBase-User anlegen:
-                intRet = _SQLSrvMgmt.CreateDataBaseUser(Me.cnn, strDBName, strLoginName, strUserNAme, strSchemaName)
+                intRet = _SQLSrvMgmt.CreateDataBaseUser(Me.cnn, strDBName, strLoginName, strUserName, strSchemaName)
                 ' A return of 0 counts as failure. Any other value goes on to the schema grant for
                 ' this database.
                 If intRet <> 0 Then
                     'Permission-Schema vergeben:
                     blnRet = _SQLSrvMgmt.GrantDataBaseSchemaPermission(
-                        cnn, strDBName, strSchemaName, strUserNAme, blnSELECT, blnINSERT, blnUPDATE, blnDELETE, blnEXECUTE, blnViewDefinition)
+                        cnn, strDBName, strSchemaName, strUserName, blnSELECT, blnINSERT, blnUPDATE, blnDELETE, blnEXECUTE, blnViewDefinition)
                 End If
                 ' A failed user creation and a failed grant are logged alike.
                 If intRet = 0 OrElse blnRet = False Then
@@ -363,7 +363,7 @@ Public Class frmLoginAndPermission
 
                 ' This runs for every database, even when user creation failed just before. The
                 ' flag is negated, so an unticked backup box passes True.
-                blnRet = _SQLSrvMgmt.AddLoginToDatabaseRole(cnn, strDBName, strUserNAme, "db_backupoperator", Not (blnAddLoginAsBackupOperator))
+                blnRet = _SQLSrvMgmt.AddLoginToDatabaseRole(cnn, strDBName, strUserName, "db_backupoperator", Not (blnAddLoginAsBackupOperator))
                 If blnRet = False Then
                     intErrCnt = intErrCnt + 1
                     strLogInfo = strLogInfo & vbNewLine & "~~~~~~~~~~~~~~" & vbNewLine &

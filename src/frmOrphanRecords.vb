@@ -107,8 +107,8 @@ Public Class frmOrphanRecords
         Dim strFK_Column As String = ""
         Dim strPK_Column As String = ""
         Dim objSetVal As Object = ""
-        Dim objDBNullVal As Object = Nothing
-        Dim objFKOrPKColVal As Object = Nothing
+        Dim objNewFKVal As Object = Nothing
+        Dim objPKColVal As Object = Nothing
         Dim TypeOfValue As System.Type
 
         strFK_Schema = dgvrFKRowSel.Cells("FK_SchemaName").Value
@@ -132,23 +132,23 @@ Public Class frmOrphanRecords
             End If
             ' The marker is compared case-insensitively, so "$null$" also sets DBNull.
             If objSetVal.ToString.Equals("$NULL$", StringComparison.OrdinalIgnoreCase) Then
-                objDBNullVal = System.DBNull.Value
+                objNewFKVal = System.DBNull.Value
             Else
                 ' The FK value of the first selected row decides the target type. For example,
                 ' with an Int32 column the input "42" becomes Int32 42, while "abc" is shown as an
                 ' error and nothing is changed.
                 TypeOfValue = Me.dgvOrphanRec.SelectedRows(0).Cells(strFK_Column).Value.GetType
                 Try
-                    objDBNullVal = Convert.ChangeType(objSetVal, TypeOfValue)
+                    objNewFKVal = Convert.ChangeType(objSetVal, TypeOfValue)
                 Catch ex As Exception
                     clsErrHandler.DisplayError(ex)
                     Exit Sub
                 End Try
                 ' The new value is accepted only if it exists as a key in the parent table, so the
                 ' update cannot create new orphans.
-                If IsNothing(IXLAROBaseLib.clsDataSQLTools.DLookup(cnn, dgvrFKRowSel.Cells("PK_SchemaName").Value & "." & dgvrFKRowSel.Cells("PK_TableName").Value, dgvrFKRowSel.Cells("PK_ColumnName").Value, dgvrFKRowSel.Cells("PK_ColumnName").Value, objDBNullVal)) Then
+                If IsNothing(IXLAROBaseLib.clsDataSQLTools.DLookup(cnn, dgvrFKRowSel.Cells("PK_SchemaName").Value & "." & dgvrFKRowSel.Cells("PK_TableName").Value, dgvrFKRowSel.Cells("PK_ColumnName").Value, dgvrFKRowSel.Cells("PK_ColumnName").Value, objNewFKVal)) Then
 
-                    MsgBox("Der Wert " & objDBNullVal.ToString & " existiert in der Stammtabelle " & dgvrFKRowSel.Cells("PK_TableName").Value & " nicht und kann daher nicht gesetzt werden!")
+                    MsgBox("Der Wert " & objNewFKVal.ToString & " existiert in der Stammtabelle " & dgvrFKRowSel.Cells("PK_TableName").Value & " nicht und kann daher nicht gesetzt werden!")
                     Exit Sub
                 End If
             End If
@@ -163,16 +163,16 @@ Public Class frmOrphanRecords
         For Each dgvrOrphanRec As DataGridViewRow In dgvOrphanRec.SelectedRows
             ' Rows are matched by the child table's primary key, not by the FK value. Other rows
             ' with the same invalid value stay unchanged.
-            objFKOrPKColVal = dgvrOrphanRec.Cells(strPK_Column).Value
+            objPKColVal = dgvrOrphanRec.Cells(strPK_Column).Value
             Select Case UpdOrDeleteAct
                 Case clsDataSQLTools.DataActionEnum.Update
-                    'Das FK-Feld der Orphan-Records muss auf den Wert objDBNullVal abgeändert werden.
-                    'Es muss also strPK_Column = objFKOrPKColVal gematcht werden.
-                    If clsDataSQLTools.UpdateRecordToDB(cnn, {strFK_Column, objDBNullVal}, strFK_Schema & "." & strFK_Table, strPK_Column, objFKOrPKColVal) >= 0 Then
+                    'Das FK-Feld der Orphan-Records muss auf den Wert objNewFKVal abgeändert werden.
+                    'Es muss also strPK_Column = objPKColVal gematcht werden.
+                    If clsDataSQLTools.UpdateRecordToDB(cnn, {strFK_Column, objNewFKVal}, strFK_Schema & "." & strFK_Table, strPK_Column, objPKColVal) >= 0 Then
                         intActCount += 1
                     End If
                 Case clsDataSQLTools.DataActionEnum.Delete
-                    If clsDataSQLTools.DeleteRecordInDB(cnn, strFK_Schema & "." & strFK_Table, strPK_Column, objFKOrPKColVal) >= 0 Then
+                    If clsDataSQLTools.DeleteRecordInDB(cnn, strFK_Schema & "." & strFK_Table, strPK_Column, objPKColVal) >= 0 Then
                         intActCount += 1
                     End If
             End Select
@@ -228,14 +228,14 @@ Public Class frmOrphanRecords
 
     Private Sub btnListOrphanFKValuesDistinct_Click(sender As Object, e As EventArgs) Handles btnListOrphanFKValuesDistinct.Click
         Dim dgvrFKRowSel As DataGridViewRow = Me.dgvFKList.SelectedRows(0)
-        Dim tblFK_Table As String = dgvrFKRowSel.Cells("FK_TableName").Value
-        Dim colFK_Column As String = dgvrFKRowSel.Cells("FK_ColumnName").Value
+        Dim strFK_Table As String = dgvrFKRowSel.Cells("FK_TableName").Value
+        Dim strFK_Column As String = dgvrFKRowSel.Cells("FK_ColumnName").Value
         Dim dtbValues As DataTable
         ' Distinct values are taken from the grid's loaded table, not from the database. They
         ' reflect the last list shown.
-        dtbValues = IXLAROBaseLib.clsDataSQLTools.GetDataTableDistinctRows(Me.dgvOrphanRec.DataSource, {colFK_Column})
+        dtbValues = IXLAROBaseLib.clsDataSQLTools.GetDataTableDistinctRows(Me.dgvOrphanRec.DataSource, {strFK_Column})
         Dim frmDlg As New IXLAROBaseLib.frmDataViewer
-        frmDlg.TextInWindowTitle = "Ungültige Werte in " & tblFK_Table & "." & colFK_Column
+        frmDlg.TextInWindowTitle = "Ungültige Werte in " & strFK_Table & "." & strFK_Column
         frmDlg.SetDataGridDataSource(dtbValues)
     End Sub
 
@@ -243,8 +243,8 @@ Public Class frmOrphanRecords
         Dim localBtn As Button = CType(sender, Button)
         Try
             Dim SqlHelper As New clsSqlSrvMgmt
-            Dim intFkCount As Integer
-            Dim strReturnMessage As String = ""
+            Dim intErrCnt As Integer
+            Dim strErrInfo As String = ""
 
             ' The button is disabled and the wait cursor set before the call, and DoEvents paints
             ' this before the long-running work starts.
@@ -253,14 +253,14 @@ Public Class frmOrphanRecords
             Application.DoEvents()
 
             ' Works on the database the connection currently points to.
-            SqlHelper.EnableAllForeignKeysOnDBInfoFKTable(cnn, cnn.Database, True, intFkCount, strReturnMessage)
+            SqlHelper.EnableAllForeignKeysOnDBInfoFKTable(cnn, cnn.Database, True, intErrCnt, strErrInfo)
 
             Application.DoEvents()
 
-            ' The message window opens only when intFkCount is greater than 0.
-            If intFkCount > 0 Then
+            ' The message window opens only when intErrCnt is greater than 0.
+            If intErrCnt > 0 Then
                 Dim Frm As New IXLAROBaseLib.frmDisplayText
-                Frm.SetDisplayText(strReturnMessage)
+                Frm.SetDisplayText(strErrInfo)
                 Frm.Show()
             End If
 
