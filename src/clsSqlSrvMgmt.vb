@@ -255,7 +255,7 @@ Partial Public Class clsSqlSrvMgmt
                 strSQLScriptCreateDB = strSQLScriptCreateDB & vbCrLf & "ALTER AUTHORIZATION ON DATABASE::" & clsString.QuoteString(strDBName) & " TO " & clsString.QuoteString(strAuthorizationToUsr) & ";"
             End If
 
-            If intCompatibilityLevel > 0 Then
+            If intCompatibilityLevel > SqlSrvcompatibilityLevelEnum.None Then
                 strSQLScriptCreateDB = strSQLScriptCreateDB & vbCrLf & "ALTER DATABASE " & clsString.QuoteString(strDBName) & " SET COMPATIBILITY_LEVEL = " & intCompatibilityLevel.ToString("D") & ";"
             End If
 

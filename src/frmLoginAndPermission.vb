@@ -325,7 +325,7 @@ Public Class frmLoginAndPermission
         ' The dbcreator change is made once per login; the user, schema rights and backup role are
         ' then set once per database.
         For Each strLoginName As String In LoginNameList
-            Dim intRet As Int32
+            Dim intRet As IXLAROBaseLib.ThreeStateReturnEnum
             Dim blnRet As Boolean
 
             '--> dbcreator-Server-Rolle zuweisen / zurücknehmen
@@ -347,15 +347,15 @@ Public Class frmLoginAndPermission
             For Each strDBName As String In DBNameList
                 '--> DataBase-User anlegen:
                 intRet = _SQLSrvMgmt.CreateDataBaseUser(Me.cnn, strDBName, strLoginName, strUserName, strSchemaName)
-                ' A return of 0 counts as failure. Any other value goes on to the schema grant for
-                ' this database.
-                If intRet <> 0 Then
+                ' Failed counts as failure. Any other value goes on to the schema grant for this
+                ' database.
+                If intRet <> IXLAROBaseLib.ThreeStateReturnEnum.Failed Then
                     'Permission-Schema vergeben:
                     blnRet = _SQLSrvMgmt.GrantDataBaseSchemaPermission(
                         cnn, strDBName, strSchemaName, strUserName, blnSELECT, blnINSERT, blnUPDATE, blnDELETE, blnEXECUTE, blnViewDefinition)
                 End If
                 ' A failed user creation and a failed grant are logged alike.
-                If intRet = 0 OrElse blnRet = False Then
+                If intRet = IXLAROBaseLib.ThreeStateReturnEnum.Failed OrElse blnRet = False Then
                     intErrCnt = intErrCnt + 1
                     strLogInfo = strLogInfo & vbNewLine & "~~~~~~~~~~~~~~" & vbNewLine &
                                 "Login: " & strLoginName & "; Database: " & strDBName & ": Failed to set permissions." & vbNewLine
