@@ -1,7 +1,7 @@
 Imports Microsoft.SqlServer.Management
 
-''' <summary>A5 (backup, restore, backup history), A6 (log file, shrink, CHECKDB, indexes, recovery model, table names)
-''' and F3 (frmLogFileMgr) against the SQL Server stand-in, then their error paths.</summary>
+''' <summary>Backup, restore and backup history, maintenance (log file, shrink, CHECKDB, indexes, recovery model, table
+''' names) and frmLogFileMgr against the SQL Server stand-in, then their error paths.</summary>
 Public Class BackupTests
     Private ReadOnly _mgmt As New clsSqlSrvMgmt
 
@@ -26,7 +26,7 @@ Public Class BackupTests
     End Function
 
     <Fact>
-    Public Sub A5_BackupDatabase_FullDiffLogCopyOnlyScriptOnly()
+    Public Sub BackupDatabase_FullDiffLogCopyOnlyScriptOnly()
         Using cnn = OpenSa()
             Dim db = NewDb(cnn), strDir = "", strFile = db & ".bak", dblSize As Double, strScript = "", strEx = ""
             Assert.True(_mgmt.BackupDatabase(cnn, db, strDir, strFile, dblRet_SizeMB:=dblSize, strRet_ExInfo:=strEx), strEx)
@@ -56,7 +56,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub A5_ShowBakFileContent_ListsTheSetsInAViewer()
+    Public Sub ShowBakFileContent_ListsTheSetsInAViewer()
         Using cnn = OpenSa(), dc As New DialogCloser
             Dim db = NewDb(cnn), strDir = TempDir(), strFile = "x.bak"
             _mgmt.BackupDatabase(cnn, db, strDir, strFile, strBackupSetName:="erste")
@@ -73,7 +73,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub A5_RestoreDatabase_ReplaceRelocateOwner_BringsBackTheRows()
+    Public Sub RestoreDatabase_ReplaceRelocateOwner_BringsBackTheRows()
         Using cnn = OpenSa(), dc As New DialogCloser
             Dim db = NewDb(cnn), strDir = TempDir(), strFile = "r.bak", strLogin = NewName("own")
             Assert.True(_mgmt.BackupDatabase(cnn, db, strDir, strFile))
@@ -96,7 +96,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub A5_BackupHistory_ListsTheBackups()
+    Public Sub BackupHistory_ListsTheBackups()
         Using cnn = OpenSa(), dc As New DialogCloser
             Dim db = NewDb(cnn), strDir = TempDir(), dtm As DateTime
             Assert.False(_mgmt.IsBackupTypeInBackupHistory(cnn, db, "D", dtm))
@@ -120,7 +120,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub A6_GetLogFileInfos_LogGrowsIsFreedByLogBackupAndShrinks()
+    Public Sub GetLogFileInfos_LogGrowsIsFreedByLogBackupAndShrinks()
         Using cnn = OpenSa()
             Dim db = NewDb(cnn), strDir = TempDir()
             Using cmd As New SqlCommand("INSERT INTO [" & db & "].dbo.T VALUES(@id, @v)", cnn)
@@ -149,7 +149,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub A6_Maintenance_ShrinkCheckRebuildTableNames()
+    Public Sub Maintenance_ShrinkCheckRebuildTableNames()
         Using cnn = OpenSa(), dc As New DialogCloser
             Dim db = NewDb(cnn)
             Using cnnDb = OpenSa(db)
@@ -185,7 +185,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub A6_RecoveryModel_GetSet_SimpleRefusesLogBackup()
+    Public Sub RecoveryModel_GetSet_SimpleRefusesLogBackup()
         Using cnn = OpenSa()
             Dim db = NewDb(cnn), strDir = TempDir(), strEx = ""
             Assert.Equal(clsSqlSrvMgmt.DataBaseRecoveryModelEnum.FULL, _mgmt.GetDatabaseRecoveryModel(cnn, db))
@@ -200,7 +200,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub F3_LogFileMgr_ShowsTheLogBacksItUpAndListsHistory()
+    Public Sub LogFileMgr_ShowsTheLogBacksItUpAndListsHistory()
         Using cnn = OpenSa(), frm As New frmLogFileMgr, dc As New DialogCloser
             Dim db = NewDb(cnn)
             frm.cnn = cnn
@@ -237,7 +237,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub F3_LogFileMgr_MoreTools_ShrinksTheLogAndSetsSimpleRecovery()
+    Public Sub LogFileMgr_MoreTools_ShrinksTheLogAndSetsSimpleRecovery()
         Dim intChoice = 3
         Using cnn = OpenSa(), frm As New frmLogFileMgr, dc As New DialogCloser(Function(f) ChooseValue(f, intChoice))
             Dim db = NewDb(cnn)
@@ -258,7 +258,7 @@ Public Class BackupTests
     ''' <summary>On another host the folder is named in a message; on this host Explorer, which this machine lacks,
     ''' gives an error box and the form stays open.</summary>
     <Fact>
-    Public Sub F3_LogFileMgr_OpenBackupDir_NamesTheFolderOrShowsExplorersError()
+    Public Sub LogFileMgr_OpenBackupDir_NamesTheFolderOrShowsExplorersError()
         Using cnn = OpenSa(), frm As New frmLogFileMgr, dc As New DialogCloser
             frm.cnn = cnn
             frm.Show()
@@ -307,7 +307,7 @@ Public Class BackupTests
     End Sub
 
     <Fact>
-    Public Sub A5_Verify_ChecksTheSetJustWritten()
+    Public Sub Verify_ChecksTheSetJustWritten()
         Using cnn = OpenSa()
             Dim db = NewDb(cnn), strDir = TempDir(), strPath = IO.Path.Combine(strDir, "d.bak")
             Assert.True(_mgmt.BackupDatabase(cnn, db, strDir, "d.bak"))

@@ -1,9 +1,9 @@
-''' <summary>A10 (system-user sign-in through LoginBroker and the SBBaseLib stand-in), F6 (COM helpers) and
+''' <summary>System-user sign-in through LoginBroker and the SBBaseLib stand-in, the COM helpers and
 ''' frmLoginAndPermission's choice 1, which the admin password check refuses.</summary>
 Public Class CallerTests
 
     <Fact>
-    Public Sub A10_LoginBroker_SignsInTheSystemUser()
+    Public Sub LoginBroker_SignsInTheSystemUser()
         Dim cSB As New LoginBroker
         Dim cLogIn As clsLogIn = Nothing
         cSB.GetLogInSysUsr(cLogIn)
@@ -26,7 +26,7 @@ Public Class CallerTests
     End Sub
 
     <Fact>
-    Public Sub F6_ComHelpers_ShowTheirMessages()
+    Public Sub ComHelpers_ShowTheirMessages()
         Using dc As New DialogCloser, frm As New frmPwdChange
             Call New clsDummy().DummySub()
             frm.COMDummy()
@@ -38,7 +38,7 @@ Public Class CallerTests
     End Sub
 
     <Fact>
-    Public Sub F2_Choice1_SystemUser_IsRefusedByAdminCheck()
+    Public Sub Choice1_SystemUser_IsRefusedByAdminCheck()
         Dim lstFilled As New List(Of String)
         Using frm As New frmLoginAndPermission
             frm.Show()

@@ -1,4 +1,4 @@
-''' <summary>A1 databases and A2 database state through clsSqlSrvMgmt, then their error paths.</summary>
+''' <summary>Databases and database state through clsSqlSrvMgmt, then their error paths.</summary>
 Public Class DatabaseTests
     Private ReadOnly _mgmt As New clsSqlSrvMgmt
 
@@ -7,10 +7,10 @@ Public Class DatabaseTests
     End Function
 
     <Fact>
-    Public Sub A1_CreateDataBase_InFolderWithOwnerLevelCollation_RunScript_Drop()
-        Dim strDB = NewName("A1"), strLogin = NewName("A1")
-        Dim strDir = IO.Path.Combine(IO.Path.GetTempPath, NewName("elretix-a1"))
-        Dim strScriptFile = IO.Path.Combine(IO.Path.GetTempPath, NewName("a1") & ".sql")
+    Public Sub CreateDataBase_InFolderWithOwnerLevelCollation_RunScript_Drop()
+        Dim strDB = NewName("Db"), strLogin = NewName("Owner")
+        Dim strDir = IO.Path.Combine(IO.Path.GetTempPath, NewName("elretix-db"))
+        Dim strScriptFile = IO.Path.Combine(IO.Path.GetTempPath, NewName("script") & ".sql")
         IO.File.WriteAllText(strScriptFile, "CREATE TABLE T1(ID int NOT NULL PRIMARY KEY, Txt nvarchar(20))" & vbCrLf & "GO" & vbCrLf & "INSERT INTO T1 VALUES(1, N'eins')" & vbCrLf & "GO" & vbCrLf)
         Using cnn = OpenSa()
             _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, "Elre-Tix.Pw1")
@@ -40,8 +40,8 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub A1_Errors_ExistingDatabase_Guard_MissingDatabase()
-        Dim strDB = NewName("A1e")
+    Public Sub Errors_ExistingDatabase_Guard_MissingDatabase()
+        Dim strDB = NewName("Db")
         Using cnn = OpenSa(), dc As New DialogCloser
             Assert.True(_mgmt.CreateDataBase(cnn, strDB))
             Assert.False(_mgmt.CreateDataBase(cnn, strDB))
@@ -56,8 +56,8 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub A2_DatabaseState_KillReadOnlySingleUserOwnerDetachAttach()
-        Dim strDB = NewName("A2"), strLogin = NewName("A2")
+    Public Sub DatabaseState_KillReadOnlySingleUserOwnerDetachAttach()
+        Dim strDB = NewName("Db"), strLogin = NewName("Owner")
         Using cnn = OpenSa()
             _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, "Elre-Tix.Pw1")
             Assert.True(_mgmt.CreateDataBase(cnn, strDB))

@@ -1,4 +1,4 @@
-''' <summary>F4 frmOrphanRecords, A7 clearing and identity, A8 foreign keys through the library's own code, then
+''' <summary>frmOrphanRecords, clearing and identity, and foreign keys through the library's own code, then
 ''' their error paths. Each test makes a database with a parent table, a child table with orphans (98, 99, NULL) and
 ''' a foreign key added WITH NOCHECK (enabled, not trusted).</summary>
 Public Class ForeignKeyTests
@@ -85,7 +85,7 @@ Public Class ForeignKeyTests
     End Function
 
     <Fact>
-    Public Sub F4_OrphanRecords_List_Distinct_SetValue_Delete_ParentTable_EnableFKs()
+    Public Sub OrphanRecords_List_Distinct_SetValue_Delete_ParentTable_EnableFKs()
         WithOrphanDb(True, {"2", "1", "Name LIKE N'z%'"}, Sub(cnn, strDB, dc)
             Dim frm = OpenOrphanForm(cnn, strDB)
             Dim dgvOrphan = Ctl(Of DataGridView)(frm, "dgvOrphanRec")
@@ -114,7 +114,7 @@ Public Class ForeignKeyTests
     End Sub
 
     <Fact>
-    Public Sub F4_NewValueMissingInParent_And_CompositeKey_AreRefused()
+    Public Sub NewValueMissingInParent_And_CompositeKey_AreRefused()
         WithOrphanDb(False, {"77", "abc"}, Sub(cnn, strDB, dc)
             Dim frm = OpenOrphanForm(cnn, strDB)
             SelectOrphan(frm, 98)
@@ -136,7 +136,7 @@ Public Class ForeignKeyTests
 
     ''' <summary>Moving to another key with the arrow keys lists that key's orphans, so the actions work on the rows shown.</summary>
     <Fact>
-    Public Sub F4_ArrowKeyToAnotherKey_ListsItsOrphans()
+    Public Sub ArrowKeyToAnotherKey_ListsItsOrphans()
         WithOrphanDb(False, {}, Sub(cnn, strDB, dc)
             Exec(cnn, "CREATE TABLE dbo.Other(ID int PRIMARY KEY, ParentID int NULL); INSERT INTO dbo.Other VALUES(1, 55);
                 ALTER TABLE dbo.Other WITH NOCHECK ADD CONSTRAINT FK_Other_Parent FOREIGN KEY (ParentID) REFERENCES dbo.Parent(ID)")
@@ -149,7 +149,7 @@ Public Class ForeignKeyTests
     End Sub
 
     <Fact>
-    Public Sub A8_ForeignKeyList_DBInfoFK_DisableAndReEnable()
+    Public Sub ForeignKeyList_DBInfoFK_DisableAndReEnable()
         WithOrphanDb(True, {}, Sub(cnn, strDB, dc)
             Dim rowFK = _mgmt.GetForeignKeyList(cnn, strDB).Rows.Cast(Of DataRow).Single()
             Assert.Equal(New Object() {"dbo", "Child", "ParentID", "dbo", "Parent", "ID", "FK_Child_Parent", "NO_ACTION", True},
@@ -174,7 +174,7 @@ Public Class ForeignKeyTests
     End Sub
 
     <Fact>
-    Public Sub A8_WithCheck_FKConflict_KeepsKeyNotTrusted_FormShowsErrorText()
+    Public Sub WithCheck_FKConflict_KeepsKeyNotTrusted_FormShowsErrorText()
         WithOrphanDb(True, {}, Sub(cnn, strDB, dc)
             Dim strMsg As String = ""
             Assert.False(_mgmt.EnableForeignKey(cnn, "dbo", "Child", "FK_Child_Parent", False, True, strMsg))
@@ -191,7 +191,7 @@ Public Class ForeignKeyTests
     End Sub
 
     <Fact>
-    Public Sub A7_ClearDatabase_SkipList_Reseed_IdentityInfo_IdentityInsert()
+    Public Sub ClearDatabase_SkipList_Reseed_IdentityInfo_IdentityInsert()
         WithOrphanDb(False, {}, Sub(cnn, strDB, dc)
             Exec(cnn, "CREATE TABLE dbo.Keep(ID int IDENTITY(5,5) NOT NULL PRIMARY KEY, Txt nvarchar(10)); INSERT INTO dbo.Keep(Txt) VALUES(N'x')")
             cnn.ChangeDatabase("master")
@@ -236,7 +236,7 @@ Public Class ForeignKeyTests
     End Sub
 
     <Fact>
-    Public Sub A7_ClearDatabase_GuardWord_And_SkippedChildBlocksParent()
+    Public Sub ClearDatabase_GuardWord_And_SkippedChildBlocksParent()
         WithOrphanDb(False, {}, Sub(cnn, strDB, dc)
             Dim intErr As Integer, strErr As String = ""
             _mgmt.ClearDatabase(cnn, strDB, "ja", , intErr, strErr)
@@ -254,7 +254,7 @@ Public Class ForeignKeyTests
     End Sub
 
     <Fact>
-    Public Sub A7_ReseedDatabaseEmptyTables_LeavesFilledTablesAlone()
+    Public Sub ReseedDatabaseEmptyTables_LeavesFilledTablesAlone()
         WithOrphanDb(False, {}, Sub(cnn, strDB, dc)
             Exec(cnn, "DELETE FROM dbo.Child")
             Dim intErr As Integer, strErr As String = "", strList As String = ""

@@ -1,4 +1,4 @@
-''' <summary>F1 frmLogin, F2 frmLoginAndPermission, F5 frmPwdChange, A3 logins and A4 database users and rights,
+''' <summary>frmLogin, frmLoginAndPermission, frmPwdChange, logins, and database users and rights,
 ''' then the error paths they rest on.</summary>
 Public Class LoginTests
     Private ReadOnly _mgmt As New clsSqlSrvMgmt
@@ -53,8 +53,8 @@ Public Class LoginTests
     End Function
 
     <Fact>
-    Public Sub F1_frmLogin_CreatesSqlWindowsAndCsvLogins()
-        Dim strLogin = NewName("F1"), strWin = "ELRETIX\" & NewName("F1w"), strCsvA = NewName("F1a"), strCsvB = NewName("F1b")
+    Public Sub frmLogin_CreatesSqlWindowsAndCsvLogins()
+        Dim strLogin = NewName("Login"), strWin = "ELRETIX\" & NewName("WinUser"), strCsvA = NewName("CsvA"), strCsvB = NewName("CsvB")
         Dim strCsv = IO.Path.Combine(IO.Path.GetTempPath, NewName("logins") & ".csv")
         IO.File.WriteAllText(strCsv, "LogInName;Password" & vbCrLf & """" & strCsvA & """;""" & Pwd & """" & vbCrLf &
                              """" & strCsvB & """;""" & Pwd & """" & vbCrLf & """" & strLogin & """;""" & Pwd & """" & vbCrLf)
@@ -116,8 +116,8 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub F2_frmLoginAndPermission_SetsPermissionsForTickedLogins()
-        Dim strLogin = NewName("F2"), strDB = "IXLARO_" & NewName("F2")
+    Public Sub frmLoginAndPermission_SetsPermissionsForTickedLogins()
+        Dim strLogin = NewName("Login"), strDB = NewName("IXLARO")
         Using cnn = OpenSa()
             Assert.Equal(ThreeStateReturnEnum.OK, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, Pwd))
             Assert.True(_mgmt.CreateDataBase(cnn, strDB))
@@ -189,8 +189,8 @@ Public Class LoginTests
     ''' <summary>The database's owner has no user of its own name there: creating it is refused, the role step that
     ''' follows for the same name fails too, and the log box turns red with both errors.</summary>
     <Fact>
-    Public Sub F2_SetPermissions_OwnerLoginIsRefused()
-        Dim strLogin = NewName("F2o"), strDB = NewName("F2o")
+    Public Sub SetPermissions_OwnerLoginIsRefused()
+        Dim strLogin = NewName("Owner"), strDB = NewName("Db")
         Using cnn = OpenSa()
             _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, Pwd)
             Assert.True(_mgmt.CreateDataBase(cnn, strDB, strAuthorizationToUsr:=strLogin))
@@ -210,7 +210,7 @@ Public Class LoginTests
                 Assert.Equal(Drawing.Color.OrangeRed, txtLog.BackColor)
 
                 ' A schema the database lacks: the user is made, the failed grant is counted.
-                Dim strLogin2 = NewName("F2s")
+                Dim strLogin2 = NewName("Login")
                 _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin2, Pwd)
                 frm.LoadLoginList()
                 CType(Ctl(Of DataGridView)(frm, "dgvLoginList").DataSource, DataTable).Select("Login_Name='" & strLogin2 & "'")(0)("Checked") = True
@@ -227,8 +227,8 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub F5_frmPwdChange_ChangesOwnPassword()
-        Dim strLogin = NewName("F5"), strNew = "Neu-" & Pwd
+    Public Sub frmPwdChange_ChangesOwnPassword()
+        Dim strLogin = NewName("Login"), strNew = "Neu-" & Pwd
         Using cnn = OpenSa()
             _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, Pwd)
         End Using
@@ -253,8 +253,8 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub A3_Logins_CreateListChangePasswordAndServerRoles()
-        Dim strLogin = NewName("A3"), strWin = "ELRETIX\" & NewName("A3w")
+    Public Sub Logins_CreateListChangePasswordAndServerRoles()
+        Dim strLogin = NewName("Login"), strWin = "ELRETIX\" & NewName("WinUser")
         Using cnn = OpenSa()
             Assert.Equal(ThreeStateReturnEnum.OK, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, Pwd, blnPwdCheckExpiration:=True, blnPwdMustChange:=True))
             Assert.Equal(ThreeStateReturnEnum.OK, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.Windows, strWin))
@@ -282,13 +282,13 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub A3_CreateLogin_RefusesExistingEmptyPasswordAndMustChangeWithoutPolicy_ChangeRefusesWrongOldPassword()
-        Dim strLogin = NewName("A3e")
+    Public Sub CreateLogin_RefusesExistingEmptyPasswordAndMustChangeWithoutPolicy_ChangeRefusesWrongOldPassword()
+        Dim strLogin = NewName("Login")
         Using cnn = OpenSa()
             Assert.Equal(ThreeStateReturnEnum.OK, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, Pwd))
             Assert.Equal(ThreeStateReturnEnum.Cancel, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, Pwd))
-            Assert.Equal(ThreeStateReturnEnum.Failed, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, NewName("A3e"), ""))
-            Assert.Equal(ThreeStateReturnEnum.Failed, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, NewName("A3e"), Pwd, blnPwdMustChange:=True))
+            Assert.Equal(ThreeStateReturnEnum.Failed, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, NewName("Login"), ""))
+            Assert.Equal(ThreeStateReturnEnum.Failed, _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, NewName("Login"), Pwd, blnPwdMustChange:=True))
             Using dc As New DialogCloser
                 Assert.False(_mgmt.ChangeLoginPassword(cnn, strLogin, "Neu-" & Pwd, "falsch"))
                 Assert.Contains("Cannot alter the login '" & strLogin & "'", dc.AllText)
@@ -299,8 +299,8 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub A4_DatabaseUsers_CreateGrantListScriptAndDrop()
-        Dim strLogin = NewName("A4"), strDB = NewName("A4")
+    Public Sub DatabaseUsers_CreateGrantListScriptAndDrop()
+        Dim strLogin = NewName("Login"), strDB = NewName("Db")
         Using cnn = OpenSa(), dc As New DialogCloser
             _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin, Pwd)
             Assert.True(_mgmt.CreateDataBase(cnn, strDB))
@@ -328,7 +328,7 @@ Public Class LoginTests
             Assert.True(_mgmt.GrantDataBaseSchemaPermission(cnn, strDB, "Sales", strLogin))
             Assert.Equal(6, _mgmt.ListDataBaseUserPermissionOnSchema(cnn, strDB, strLogin, "Sales").Rows.Count)
 
-            Dim strLogin2 = NewName("A4")
+            Dim strLogin2 = NewName("Login")
             _mgmt.CreateLogin(cnn, clsSqlSrvMgmt.SqlSrvAuthMethod.MixedMode, strLogin2, Pwd)
             _mgmt.CreateDataBaseUser(cnn, strDB, strLogin2, strLogin2)
             Assert.Equal(strLogin & ";" & strLogin2, _mgmt.DropDatabaseAllUsers(cnn, strDB))
@@ -341,7 +341,7 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub A4_UnknownDatabase_IsReported()
+    Public Sub UnknownDatabase_IsReported()
         Dim strDB = NewName("fehlt")
         Using cnn = OpenSa(), dc As New DialogCloser
             Assert.Null(_mgmt.ListDataBaseUsers(cnn, strDB))

@@ -1,10 +1,10 @@
-''' <summary>A1 (database and object existence, scripts), A9 (server and connection information) and A11 through the SQL Server
+''' <summary>Database and object existence, scripts, server and connection information and the Windows consoles through the SQL Server
 ''' stand-in's core, and the sign-in check of clsLogIn.</summary>
 Public Class ServerTests
     Private ReadOnly mgmt As New clsSqlSrvMgmt
 
     <Fact>
-    Public Sub A1_DatabaseExists()
+    Public Sub DatabaseExists()
         Using cnn = OpenSa()
             Assert.True(mgmt.DatabaseExists(cnn, "master"))
             Assert.False(mgmt.DatabaseExists(cnn, NewName("NoDb")))
@@ -12,7 +12,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub A1_SqlSrvObjectExists_ForTableMadeByScript()
+    Public Sub SqlSrvObjectExists_ForTableMadeByScript()
         Dim strTbl = NewName("Tbl")
         Using cnn = OpenSa("tempdb")
             mgmt.ExecuteSQLScript(cnn, "CREATE TABLE [dbo].[" & strTbl & "] ([ID] [int] NOT NULL PRIMARY KEY, [Name] [nvarchar](50) NULL)" & vbCrLf &
@@ -25,7 +25,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub A9_ServerName_And_HostCheck()
+    Public Sub ServerName_And_HostCheck()
         Dim strExpected = If(Environment.GetEnvironmentVariable("ELRETIX_SQL_SERVERNAME"), Environment.MachineName)
         Using cnn = OpenSa()
             Assert.Equal(strExpected.Split("\"c)(0), mgmt.GetSqlSrvServerName(cnn))
@@ -34,7 +34,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub A9_HostCheck_OtherHost_IsFalse()
+    Public Sub HostCheck_OtherHost_IsFalse()
         Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         l.Start()
         Dim intPort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
@@ -64,7 +64,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub A9_CnnInfoString_And_CnnValue()
+    Public Sub CnnInfoString_And_CnnValue()
         Using cnn As New SqlConnection(CnnString())
             Assert.Equal("Server: " & ServerAddress & vbCrLf & "Login: " & SaLogin & vbCrLf & "Database: master", mgmt.GetCnnInfoString(cnn))
             Assert.Equal("Server: " & ServerAddress & vbCrLf & "Login: ···", mgmt.GetCnnInfoString(cnn, False, True))
@@ -78,7 +78,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub A9_ServiceAccount_Edition_ActiveLogins_And_SmoServers()
+    Public Sub ServiceAccount_Edition_ActiveLogins_And_SmoServers()
         Using cnn As New SqlConnection(CnnString())
             Assert.Null(mgmt.CreateSmoServerObjFromCnn(cnn, False))
             Dim blnOpened As Boolean
@@ -105,9 +105,9 @@ Public Class ServerTests
         Assert.Null(srvDlg)
     End Sub
 
-    ''' <summary>A11: the Windows consoles can't start here; their error boxes are shown.</summary>
+    ''' <summary>The Windows consoles can't start here; their error boxes are shown.</summary>
     <Fact>
-    Public Sub A11_WindowsConsoles_ShowTheirErrors()
+    Public Sub WindowsConsoles_ShowTheirErrors()
         Using dc As New DialogCloser(Function(f) ChooseValue(f, 15))
             mgmt.OpenSqlSrvConfigMgr()
             Assert.Single(dc.Texts)
