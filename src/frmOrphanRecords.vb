@@ -100,7 +100,6 @@ Public Class frmOrphanRecords
             Exit Sub
         End If
 
-        Dim strResultMsg As String = ""
         Dim dgvrFKRowSel As DataGridViewRow = Me.dgvFKList.SelectedRows(0)
         Dim strFK_Schema As String = ""
         Dim strFK_Table As String = ""
