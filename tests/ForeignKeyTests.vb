@@ -143,7 +143,7 @@ Public Class ForeignKeyTests
             Dim frm = OpenOrphanForm(cnn, strDB)
             Dim dgvFK = Ctl(Of DataGridView)(frm, "dgvFKList")
             dgvFK.Rows(1).Selected = True
-            GetType(Control).GetMethod("OnKeyUp", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(dgvFK, {New KeyEventArgs(Keys.Down)})
+            Invoke(dgvFK, "OnKeyUp", New KeyEventArgs(Keys.Down))
             Assert.Equal({55}, Ctl(Of DataGridView)(frm, "dgvOrphanRec").Rows.Cast(Of DataGridViewRow).Select(Function(r) CInt(r.Cells("ParentID").Value)))
         End Sub)
     End Sub
